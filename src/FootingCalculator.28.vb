@@ -1,0 +1,296 @@
+Imports System.Math
+Imports Autodesk.AutoCAD.Runtime 'Кэд функция
+Imports Autodesk.AutoCAD.ApplicationServices 'Кэд функция
+Imports Autodesk.AutoCAD.DatabaseServices 'Кэд функция
+Imports Autodesk.AutoCAD.EditorInput 'Кэд функция
+Imports Autodesk.AutoCAD.Geometry 'Кэд функция
+
+Partial Public Class FootingCalculator
+
+    ''' <summary>
+    ''' PX is "x^y". Grid files hold a flag line, then one coordinate per line, at most 100 each.
+    ''' The flag that takes effect is the one in GRIDY.TXT, because it is read last.
+    ''' </summary>
+    Function GRIDP(ByRef PX)
+        Dim ix, ipx, nx, ny As Integer
+        Dim ptx, pty As Single
+        Dim ax(100), by(100) As Single
+        Dim sax, sby, bvx(100) As String
+        Dim eto As String
+        eto = ""
+        sax = ""
+        sby = ""
+        ptx = NthField(PX, 1, "^")
+        pty = NthField(PX, 2, "^")
+        FileOpen(1, "GRIDX.TXT", Microsoft.VisualBasic.OpenMode.Input)
+        ipx = LineInput(1)
+        ix = 0
+        Do While Not EOF(1)
+            ix = ix + 1
+            ax(ix) = LineInput(1)
+        Loop
+        nx = ix
+        FileClose(1)
+        FileOpen(2, "GRIDY.TXT", Microsoft.VisualBasic.OpenMode.Input)
+        ipx = LineInput(2)
+        ix = 0
+        Do While Not EOF(2)
+            ix = ix + 1
+            by(ix) = LineInput(2)
+        Loop
+        ny = ix
+        FileClose(2)
+        If ipx = 1 Then
+            For ix = 1 To nx
+                If Abs(ptx - ax(ix)) <= 0.002 Then
+                    sax = Chr(64 + ix)
+                End If
+            Next ix
+            For ix = 1 To ny
+                If Abs(pty - by(ix)) <= 0.002 Then
+                    sby = ix
+                End If
+            Next ix
+        End If
+        If ipx = 2 Then
+            For ix = 1 To ny
+                If Abs(pty - by(ix)) <= 0.002 Then
+                    sax = Chr(64 + ix)
+                End If
+            Next ix
+            For ix = 1 To nx
+                If Abs(ptx - ax(ix)) <= 0.002 Then
+                    sby = ix
+                End If
+            Next ix
+        End If
+        eto = sax & sby
+        GRIDP = eto
+    End Function
+
+    <CommandMethod("DFOOT")>
+    Public Sub DFOOT()
+        ' Show returns without waiting, so foottype is read as the form holds it when matching
+        ' reaches it.
+        DeepFootingForm.Show()
+
+        'Загружаем документ и базу данных
+        Dim adoc As Document = Core.Application.DocumentManager.MdiActiveDocument
+        Dim db As Database = adoc.Database
+        Dim blockTbl As BlockTable
+        Dim blockTblRecMS As BlockTableRecord
+
+        'Объявляем переменные
+        Dim PromptSel As PromptSelectionResult
+        Dim CurSelSet As SelectionSet
+        Dim lcount As Integer
+        ' Arrays hold up to 5000 columns and points, filled from index 1.
+        Dim SelObject1(5000) As SelectedObject
+        Dim result(1), result2(1), result3(1) As Object
+        Dim st1, st2, st3, st4, nvs, vsp, vstk, fir As Integer
+        Dim itld, ise4 As Integer
+
+        Dim y1(5000), y2(5000), yp(5000), ytdp(5000) As Point3d
+        Dim fi(5000), a, x2, y2t, xp, yp1, fia As Single
+        Dim levelst(5000), levelstp(5000), loadst(5000), lrbeam(5000) As String
+        Dim levelelst(5000) As String
+        Dim swallst(5000), sttxt As String
+        Dim du, dfi As String
+        Dim avic As Boolean
+
+        PromptSel = adoc.Editor.GetSelection
+        If PromptSel.Status <> PromptStatus.OK Then Exit Sub
+        CurSelSet = PromptSel.Value
+        lcount = CurSelSet.Count
+
+        sttxt = ""
+        st2 = 0
+        st4 = 0
+        'Запустить транзакцию
+        Dim myT As Transaction = db.TransactionManager.StartTransaction
+
+        For li As Integer = 0 To lcount - 1
+            SelObject1(li) = CurSelSet.Item(li)
+            Dim SelectedEnt As ObjectId = SelObject1(li).ObjectId
+
+            Dim DxfName As String = SelectedEnt.ObjectClass.DxfName
+            Dim obj As DBObject = myT.GetObject(SelObject1(li).ObjectId, OpenMode.ForRead)
+
+            'LINE
+            If DxfName = "LINE" Then
+
+                Dim olin As Line = obj
+                Dim cmonl As Point3d = olin.StartPoint
+                Dim ctmal As Point3d = olin.EndPoint
+                ' Rounding both ends to three decimals puts lines and points on the same grid, so
+                ' the exact equality test below can match them.
+                cmonl = New Point3d(Format(cmonl.X, "#0.000"),
+                             Format(cmonl.Y, "#0.000"), Format(cmonl.Z, "#0.000"))
+                ctmal = New Point3d(Format(ctmal.X, "#0.000"),
+                             Format(ctmal.Y, "#0.000"), Format(ctmal.Z, "#0.000"))
+                GETEXTDATA(obj, result, result2, "VALLETRO")
+
+                ' A line counts as a column only when its VALLETRO text contains "COLUMN", in any
+                ' case.
+                avic = InStr(1, result2(1), "COLUMN", CompareMethod.Text) <> 0
+                If avic Then
+                    st2 = st2 + 1
+                    y1(st2) = cmonl
+                    y2(st2) = ctmal
+                    levelst(st2) = result2(1)
+                End If
+            End If
+
+            'POINT
+            If DxfName = "POINT" Then
+
+                Dim oplin As DBPoint = obj
+                Dim colp As Point3d = oplin.Position
+                colp = New Point3d(Format(colp.X, "#0.000"),
+                             Format(colp.Y, "#0.000"), Format(colp.Z, "#0.000"))
+                GETEXTDATA(obj, result, result2, "VALLETRO")
+
+                ' Load points are tagged "TLD". Markers ";WL" and ";EL" pull extra text from
+                ' CADMAXW and CADMAXQ. Otherwise the slot is set to "", so every index has a
+                ' value.
+                itld = InStr(1, result2(1), "TLD", CompareMethod.Text)
+                If itld Then
+                    st4 = st4 + 1
+                    yp(st4) = colp
+                    levelstp(st4) = result2(1)
+
+                    ise4 = InStr(1, levelstp(st4), ";WL", CompareMethod.Text)
+                    If Not ise4 = 0 Then
+                        GETEXTDATA(obj, result, result2, "CADMAXW")
+                        swallst(st4) = result2(1)
+                    Else
+                        swallst(st4) = ""
+                    End If
+                    ise4 = InStr(1, levelstp(st4), ";EL", CompareMethod.Text)
+                    If Not ise4 = 0 Then
+                        GETEXTDATA(obj, result, result2, "CADMAXQ")
+                        levelelst(st4) = result2(1)
+                    Else
+                        levelelst(st4) = ""
+                    End If
+
+                End If
+            End If
+
+        Next li
+
+        vsp = st2
+        vstk = st4
+        st3 = 0
+        For st1 = 1 To vsp
+            ' Field 2 is the shape: "R" reads three values and "C" reads two, using the one size
+            ' for both x2 and a. The last value is taken as degrees below. Any other shape keeps
+            ' the previous column's values.
+            du = NthField(levelst(st1), 2, "^")
+            If du = "R" Then
+                fir = 1
+                a = NthField(levelst(st1), 3, "^")
+                x2 = NthField(levelst(st1), 4, "^")
+                y2t = NthField(levelst(st1), 5, "^")
+            End If
+            If du = "C" Then
+                fir = 2
+                a = NthField(levelst(st1), 3, "^")
+                x2 = a
+                y2t = NthField(levelst(st1), 4, "^")
+            End If
+
+            For st2 = 1 To vstk
+                ' A column gets a footing only when its start point equals a load point and lies
+                ' at Z 0 or lower. Each matching pair adds one footing.
+                If yp(st2) = y1(st1) And y1(st1).Z <= 0 Then 'wall or column
+
+                    ' Field 1 of foottype picks the footing routine.
+                    dfi = NthField(DeepFootingForm.foottype, 1, "^")
+                    If dfi = "ISFOOT" Then
+                        Call IFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                    End If
+                    If dfi = "IRFOOT" Then
+                        Call RFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                    End If
+                    If dfi = "IEFOOT" Then
+                        Call EFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                    End If
+                    If dfi = "ICFOOT" Then
+                        Call CFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                    End If
+
+                    st3 = st3 + 1
+                    ytdp(st3) = yp(st2)
+                    lrbeam(st3) = sttxt
+                    fia = DegreesToRadians(y2t)
+                    fi(st3) = fia
+                End If
+
+            Next st2
+
+        Next st1
+
+        vsp = st3
+        For st1 = 1 To vsp
+            Call SetLayer("FOOT")
+            Dim rdt As String
+            rdt = lrbeam(st1)
+
+            ' The value starts four characters after the tag, skipping the tag and one separator.
+            nvs = InStr(1, rdt, "ELX", CompareMethod.Text)
+            result3 = NEXTSTR(rdt, nvs + 4, "^")
+            x2 = result3(1)
+            nvs = InStr(1, rdt, "ELY", CompareMethod.Text)
+            result3 = NEXTSTR(rdt, nvs + 4, "^")
+            y2t = result3(1)
+            nvs = InStr(1, rdt, "ECC", CompareMethod.Text)
+            ' ECC holds two values, x then y. Without ECC, xp and yp1 keep earlier values, which
+            ' are zero for the first footing.
+            If nvs Then
+                result3 = NEXTSTR(rdt, nvs + 4, "^")
+                xp = result3(1)
+                result3 = NEXTSTR(rdt, result3(0), "^")
+                yp1 = result3(1)
+            End If
+
+            ' The outline is centred on the load point shifted by the eccentricity. For point
+            ' (10,20), ELX 2, ELY 1.5 and ECC 0.25,0, it spans X 9.25–11.25 and Y 19.25–20.75.
+            Dim fx(3) As Point2d
+            fx(0) = New Point2d((ytdp(st1).X + xp - x2 / 2), (ytdp(st1).Y + yp1 - y2t / 2))
+            fx(1) = New Point2d((ytdp(st1).X + xp + x2 / 2), (ytdp(st1).Y + yp1 - y2t / 2))
+            fx(2) = New Point2d((ytdp(st1).X + xp + x2 / 2), (ytdp(st1).Y + yp1 + y2t / 2))
+            fx(3) = New Point2d((ytdp(st1).X + xp - x2 / 2), (ytdp(st1).Y + yp1 + y2t / 2))
+
+            'Откроем таблицу блоков
+            blockTbl = myT.GetObject(db.BlockTableId, OpenMode.ForRead)
+            blockTblRecMS = myT.GetObject(blockTbl(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
+
+            'Создадим ПОЛИЛИНИИ
+            Dim PolLine As New Polyline()
+            PolLine.AddVertexAt(0, fx(0), 0, 0, 0)
+            PolLine.AddVertexAt(1, fx(1), 0, 0, 0)
+            PolLine.AddVertexAt(2, fx(2), 0, 0, 0)
+            PolLine.AddVertexAt(3, fx(3), 0, 0, 0)
+
+            PolLine.ColorIndex = 2
+            PolLine.Closed = True 'сделаем замкнутой последнюю пол-линию
+            blockTblRecMS.AppendEntity(PolLine)
+            myT.AddNewlyCreatedDBObject(PolLine, True)
+
+            Dim aresbufflpp As New ResultBuffer
+            Dim xobj As DBObject = myT.GetObject(PolLine.ObjectId, OpenMode.ForWrite)
+            ' The full footing text is stored under VALLETRO, so it can be read back like the
+            ' column and point tags.
+            aresbufflpp.Add(New TypedValue(1001, "VALLETRO"))
+            aresbufflpp.Add(New TypedValue(1000, rdt))
+            xobj.XData = aresbufflpp
+
+        Next st1
+
+        CurSelSet.Dispose()
+        ' All outlines are committed in the single transaction opened before the loop.
+        myT.Commit()
+    End Sub
+
+End Class
