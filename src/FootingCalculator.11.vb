@@ -61,9 +61,9 @@ Partial Public Class FootingCalculator
             End If
             ' Names carry no folder, so all files resolve against the current working
             ' directory.
-            FileOpen(2, L1, OpenMode.Output)
-            FileOpen(3, L2, OpenMode.Output)
-            FileOpen(1, Fname, OpenMode.Input)
+            FileOpen(2, L1, Microsoft.VisualBasic.OpenMode.Output)
+            FileOpen(3, L2, Microsoft.VisualBasic.OpenMode.Output)
+            FileOpen(1, Fname, Microsoft.VisualBasic.OpenMode.Input)
 
 
 
@@ -161,7 +161,7 @@ Partial Public Class FootingCalculator
             FileClose(1)
 
             'Open element forces (CSV) file
-            FileOpen(1, CsvName, OpenMode.Input)
+            FileOpen(1, CsvName, Microsoft.VisualBasic.OpenMode.Input)
             ' Skips the CSV header row.
             L4 = LineInput(1)
 
@@ -259,10 +259,10 @@ Partial Public Class FootingCalculator
         Dim wl1, wl2, wl3, wl4, wl5 As String
 
 
-        FileOpen(5, "STAADWL_MEMB.TXT", OpenMode.Output)
+        FileOpen(5, "STAADWL_MEMB.TXT", Microsoft.VisualBasic.OpenMode.Output)
 
-        FileOpen(1, L1, OpenMode.Input)
-        FileOpen(3, Gname, OpenMode.Input)
+        FileOpen(1, L1, Microsoft.VisualBasic.OpenMode.Input)
+        FileOpen(3, Gname, Microsoft.VisualBasic.OpenMode.Input)
 
         ' The X and Y files are read in step, so they must hold the same lines in the same
         ' order. If the keys before "/" differ, the X line is written unchanged.
@@ -329,12 +329,12 @@ Partial Public Class FootingCalculator
         FileClose(3) : FileClose(1) : FileClose(5)
 
 
-        FileOpen(6, "STAADWL_NODE.TXT", OpenMode.Output)
+        FileOpen(6, "STAADWL_NODE.TXT", Microsoft.VisualBasic.OpenMode.Output)
 
 
-        FileOpen(2, L2, OpenMode.Input)
+        FileOpen(2, L2, Microsoft.VisualBasic.OpenMode.Input)
 
-        FileOpen(4, TFNAME, OpenMode.Input)
+        FileOpen(4, TFNAME, Microsoft.VisualBasic.OpenMode.Input)
 
         Do While EOF(2) = False
 

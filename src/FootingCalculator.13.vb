@@ -14,7 +14,7 @@ Partial Public Class FootingCalculator
     Public Sub ANALYSE()
 
         'Screen and drawing set up
-        Dim doc As Document = Application.DocumentManager.MdiActiveDocument
+        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
 
         Dim db As Database = doc.Database
 

@@ -17,7 +17,7 @@ Partial Public Class FootingCalculator
 
         Dim Element As String = ""
 
-        FileOpen(2, "GRIDX.TXT", OpenMode.Input)
+        FileOpen(2, "GRIDX.TXT", Microsoft.VisualBasic.OpenMode.Input)
         I1 = LineInput(2)
         ' The first line of GRIDX.TXT holds the grid count; above 3, the result is an empty
         ' string.
@@ -38,7 +38,7 @@ Partial Public Class FootingCalculator
             Loop
             FileClose(2)
             '----------- GET VERTICAL -----------------
-            FileOpen(2, "GRIDY.TXT", OpenMode.Input)
+            FileOpen(2, "GRIDY.TXT", Microsoft.VisualBasic.OpenMode.Input)
             ' Reads past GRIDY.TXT's header line so numbering starts at its first coordinate.
             I2 = LineInput(2)
             II = 0

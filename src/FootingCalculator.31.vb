@@ -96,7 +96,7 @@ Bloop:
         Next
 ' A square footing uses the larger steel area both ways, so the Y fields of the record repeat the
 ' X count, diameter and spacing.
-Cloop: ASTMAX = Max(AST1, AST2)
+Cloop: ASTMAX = Math.Max(AST1, AST2)
         If LOCT <= 450 Then DF1 = 200 Else DF1 = LOCT / 2
         Call FSTEEL2(TQTY, ASTMAX, TRDX, NRX, SPACX)
 

@@ -357,14 +357,14 @@ Partial Public Class FootingCalculator
                     height_depth_u = 0.0
                     height_width_u = 0.0
                 End If
-                flange_depth = Max(flange_depth, flange_depth_uci)
-                flange_width = Max(flange_width, flange_width_uci)
-                width_depth = Max(width_depth, width_depth_u)
-                height_depth = Max(height_depth, height_depth_u)
-                web_depth = Max(web_depth, web_depth_uci)
-                web_width = Max(web_width, web_width_uci)
-                width_width = Max(width_width, width_width_u)
-                height_width = Max(height_width, height_width_u)
+                flange_depth = Math.Max(flange_depth, flange_depth_uci)
+                flange_width = Math.Max(flange_width, flange_width_uci)
+                width_depth = Math.Max(width_depth, width_depth_u)
+                height_depth = Math.Max(height_depth, height_depth_u)
+                web_depth = Math.Max(web_depth, web_depth_uci)
+                web_width = Math.Max(web_width, web_width_uci)
+                width_width = Math.Max(width_width, width_width_u)
+                height_width = Math.Max(height_width, height_width_u)
                 qmx1 = 1.5 * (web_depth + web_width)
                 qmy1 = 1.5 * (flange_depth + flange_width)
                 ' A combination that needs an absent side load gets zero moments, so it is still
@@ -634,8 +634,8 @@ Partial Public Class FootingCalculator
                     For j = nlev To 2 Step -1
                         If mxq(pointer(j)) <> mxq(pointer(j - 1)) Or myq(pointer(j)) <> myq(pointer(j - 1)) Then
                             ichg = 1
-                            xmx = Max(mxq(pointer(j)), mxq(pointer(j - 1)))
-                            ymx = Max(myq(pointer(j)), myq(pointer(j - 1)))
+                            xmx = Math.Max(mxq(pointer(j)), mxq(pointer(j - 1)))
+                            ymx = Math.Max(myq(pointer(j)), myq(pointer(j - 1)))
                         End If
                     Next
                 End If

@@ -16,7 +16,7 @@ Partial Public Class FootingCalculator
     <CommandMethod("DESPEXEL")>
     Public Sub DESPEXEL()
         pfdespro.Show()
-        Dim doc As Document = Application.DocumentManager.MdiActiveDocument
+        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim SS As SelectionSet, Rs As PromptSelectionResult
         Dim I, J, K, N, IFOOT, IBEAM, ICOLUMN, INOD, JTLD, IG, IG1, IG2, IG3, IG5, IG6, V As Integer

@@ -22,7 +22,7 @@ Partial Public Class FootingCalculator
         ' The file is opened in Append mode, so repeated calls add several beams to one file. File
         ' number 12 must be free when this is called, and it is released only by the FileClose at
         ' the end.
-        FileOpen(12, FLNAME, OpenMode.Append)
+        FileOpen(12, FLNAME, Microsoft.VisualBasic.OpenMode.Append)
         ' NEXTSTR replaces this array. ARRY(1) holds the field just read, and ARRY(0) is passed
         ' back as the start position of the next read.
         Dim ARRY(1)

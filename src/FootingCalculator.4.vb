@@ -49,18 +49,18 @@ Partial Public Class FootingCalculator
         D = Dist3d(pt2, pt3)
         E = Dist3d(pt3, pt4)
         f = Dist3d(pt4, pt1)
-        g = Max(c, E)
-        h = Max(D, f)
+        g = Math.Max(c, E)
+        h = Math.Max(D, f)
         i = Min(g, h)
-        j = Max(g, h)
+        j = Math.Max(g, h)
         c = Dist2d(pt1, pt2)
         D = Dist2d(pt2, pt3)
         E = Dist2d(pt3, pt4)
         f = Dist2d(pt4, pt1)
-        g = Max(c, E)
-        h = Max(D, f)
+        g = Math.Max(c, E)
+        h = Math.Max(D, f)
         c = Min(g, h)
-        D = Max(g, h)
+        D = Math.Max(g, h)
         ai = NthField(exstr1, 7, "^")
         ' Types 1 and 2 span the shorter plan side, 3 and 4 the longer. Types 1 and 3 use wl²/10,
         ' span/32 and a 0.4 deflection factor; types 2 and 4 use wl²/8 and span/26.
@@ -69,14 +69,14 @@ Partial Public Class FootingCalculator
             ly = D
             rx = i / c
             Id = j / D
-            K = Max(rx, Id)
+            K = Math.Max(rx, Id)
 
         Else
             lx = D
             ly = c
             rx = j / D
             Id = i / c
-            K = Max(rx, Id)
+            K = Math.Max(rx, Id)
 
         End If
 

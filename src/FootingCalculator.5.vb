@@ -244,18 +244,18 @@ Partial Public Class FootingCalculator
         L1 = Dist3d(pt2, pt3)
         L2 = Dist3d(pt3, pt4)
         L3 = Dist3d(pt4, pt1)
-        LSD = Max(LO, L2)
-        LLD = Max(L1, L3)
+        LSD = Math.Max(LO, L2)
+        LLD = Math.Max(L1, L3)
         LNTP = Min(LSD, LLD)
-        LLDA = Max(LSD, LLD)
+        LLDA = Math.Max(LSD, LLD)
         LO = Dist2d(pt1, pt2)
         L1 = Dist2d(pt2, pt3)
         L2 = Dist2d(pt3, pt4)
         L3 = Dist2d(pt4, pt1)
-        LSD = Max(LO, L2)
-        LLD = Max(L1, L3)
+        LSD = Math.Max(LO, L2)
+        LLD = Math.Max(L1, L3)
         LO = Min(LSD, LLD)
-        L1 = Max(LSD, LLD)
+        L1 = Math.Max(LSD, LLD)
         Dim LX, LY, P5, TL1, TL2 As Single
         Dim I21 As Integer, AOR As Single
         LX = LO
@@ -264,7 +264,7 @@ Partial Public Class FootingCalculator
         TL1 = LLDA / L1
         ' Each ratio is a span's Dist3d length over its Dist2d length, for example 4.12/4.00 =
         ' 1.03. AOR, the larger one, scales dead load and bar weights.
-        AOR = Max(P5, TL1)
+        AOR = Math.Max(P5, TL1)
 
         Dim LL, FF As Single, LP As Single
         Dim N As Integer = NthField(exstr1, 7, "^")

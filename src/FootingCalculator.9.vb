@@ -45,9 +45,9 @@ Partial Public Class FootingCalculator
                 eqcsv = "STAADEQY.CSV"
             End If
             ' Output names carry no folder, so they resolve against the current working directory.
-            FileOpen(2, mestdfname, OpenMode.Output)
-            FileOpen(3, nodestdfname, OpenMode.Output)
-            FileOpen(1, stdfname, OpenMode.Input)
+            FileOpen(2, mestdfname, Microsoft.VisualBasic.OpenMode.Output)
+            FileOpen(3, nodestdfname, Microsoft.VisualBasic.OpenMode.Output)
+            FileOpen(1, stdfname, Microsoft.VisualBasic.OpenMode.Input)
             tempag = ""
             ' The seventh line is expected to be "JOINT COORDINATES", and parsing then runs up to
             ' "MEMBER INCIDENCES".
@@ -124,7 +124,7 @@ Partial Public Class FootingCalculator
             Next ctr
             FileClose(1)
             ' Handle 1 is reused, so the model file has to be closed first.
-            FileOpen(1, eqcsv, OpenMode.Input)
+            FileOpen(1, eqcsv, Microsoft.VisualBasic.OpenMode.Input)
             tempag = LineInput(1)
             ' Each member takes two CSV lines, start end then far end. Field 3 is the node number
             ' and fields 4 to 9 are the six force values. The loop reads MaxMem pairs after the
@@ -214,9 +214,9 @@ Partial Public Class FootingCalculator
         nodestdfname1 = "STAADEQ_NODE.TXT"
         Dim mfi, mfj, myminf, mymaxf As Single
         Dim xflex, yflex, myflex, xat As String
-        FileOpen(5, mestdfname1, OpenMode.Output)
-        FileOpen(1, mestdfnameX, OpenMode.Input)
-        FileOpen(3, mestdfnameY, OpenMode.Input)
+        FileOpen(5, mestdfname1, Microsoft.VisualBasic.OpenMode.Output)
+        FileOpen(1, mestdfnameX, Microsoft.VisualBasic.OpenMode.Input)
+        FileOpen(3, mestdfnameY, Microsoft.VisualBasic.OpenMode.Input)
         ' The X and Y files are read in step, one line each, so both must list the same members in
         ' the same order. Only the X file is checked for end of file.
         Do Until EOF(1) = True
@@ -282,9 +282,9 @@ Partial Public Class FootingCalculator
         FileClose(1)
         FileClose(5)
 
-        FileOpen(6, nodestdfname1, OpenMode.Output)
-        FileOpen(2, nodestdfnameX, OpenMode.Input)
-        FileOpen(4, nodestdfnameY, OpenMode.Input)
+        FileOpen(6, nodestdfname1, Microsoft.VisualBasic.OpenMode.Output)
+        FileOpen(2, nodestdfnameX, Microsoft.VisualBasic.OpenMode.Input)
+        FileOpen(4, nodestdfnameY, Microsoft.VisualBasic.OpenMode.Input)
         Do Until EOF(2) = True
 
             tempag = LineInput(2)

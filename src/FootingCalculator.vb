@@ -34,7 +34,7 @@ Partial Public Class FootingCalculator
     <CommandMethod("FACIA")>
     Public Sub FACIA()
         pffacia.Show()
-        Dim DWG As Document = Application.DocumentManager.MdiActiveDocument
+        Dim DWG As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = DWG.Database
         Dim ftr As PromptPointResult
         Dim PPO As New PromptPointOptions("")
@@ -106,7 +106,7 @@ Partial Public Class FootingCalculator
     <CommandMethod("WALL")>
     Public Sub WALL()
         pfwall.Show()
-        Dim DWG As Document = Application.DocumentManager.MdiActiveDocument
+        Dim DWG As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = DWG.Database
         Dim tran As Transaction
         Dim ftr As PromptPointResult
@@ -172,7 +172,7 @@ Partial Public Class FootingCalculator
         Dim lldint As String = NthField(ldinp, 1, ",")
         Dim flfsh As String = NthField(ldinp, 2, ",")
         Dim ltwl As String = NthField(ldinp, 3, ",")
-        Dim doc As Document = Application.DocumentManager.MdiActiveDocument
+        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim resultTarget As PromptSelectionResult = doc.Editor.GetSelection()
         Dim sset As SelectionSet = resultTarget.Value
@@ -245,7 +245,7 @@ Partial Public Class FootingCalculator
 
     <CommandMethod("EDITXDATA")>
     Public Sub EDITXDATA()
-        Dim doc As Document = Application.DocumentManager.MdiActiveDocument
+        Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim resultTarget As PromptSelectionResult = doc.Editor.GetSelection()
         Dim sset As SelectionSet = resultTarget.Value

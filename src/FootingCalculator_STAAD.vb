@@ -39,10 +39,10 @@ Partial Public Class FootingCalculator
         Filnamsave_LMM = "STAADDLLLMM.CSV"
 
         ' These are relative names, so the files land in the process working directory.
-        FileOpen(2, Filnamsave, OpenMode.Output)
-        FileOpen(3, Filnamsave_FXX, OpenMode.Output)
+        FileOpen(2, Filnamsave, Microsoft.VisualBasic.OpenMode.Output)
+        FileOpen(3, Filnamsave_FXX, Microsoft.VisualBasic.OpenMode.Output)
 
-        FileOpen(1, Filnamstd, OpenMode.Input)   '----for STD file
+        FileOpen(1, Filnamstd, Microsoft.VisualBasic.OpenMode.Input)   '----for STD file
         line2 = ""
         ' The seventh line is expected to be the JOINT COORDINATES header.
         For ss = 1 To 7
@@ -137,8 +137,8 @@ Partial Public Class FootingCalculator
         S2 = ss
 
         FileClose(1)
-        FileOpen(4, Filnamsave_LMM, OpenMode.Input)
-        FileOpen(1, Filnamsave_FFL, OpenMode.Input)
+        FileOpen(4, Filnamsave_LMM, Microsoft.VisualBasic.OpenMode.Input)
+        FileOpen(1, Filnamsave_FFL, Microsoft.VisualBasic.OpenMode.Input)
 
 
         line2 = LineInput(1)
