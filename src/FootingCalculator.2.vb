@@ -57,9 +57,10 @@ Partial Public Class FootingCalculator
                     P2 = New Point3d(Format(P2.X, "#.000"), Format(P2.Y, "#.000"), Format(P2.Z, "#.000"))
                     P3 = New Point3d(Format(P3.X, "#.000"), Format(P3.Y, "#.000"), Format(P3.Z, "#.000"))
                     P4 = New Point3d(Format(P4.X, "#.000"), Format(P4.Y, "#.000"), Format(P4.Z, "#.000"))
-                    ' Only the part before ';' is kept, and the old design results after it
-                    ' are replaced by the new MSG below.
+                    ' Only the part before ';' is kept. MSG starts as the slab's own design
+                    ' results, which a redesign below replaces; a cantilever keeps them.
                     typ = NthField(rbWrite(1), 1, ";")
+                    MSG = Mid(rbWrite(1), Len(typ) + 2)
                     ' Spans use the longer of each pair of opposite edges. An out-of-square
                     ' panel with edge 1-2 = 4.0 and edge 3-4 = 4.2 gets LX = 4.2.
                     LX = Dist2d(P1, P2)

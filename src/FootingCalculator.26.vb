@@ -82,7 +82,7 @@ Partial Public Class FootingCalculator
                 ' and the 0.001 tolerances below compare rounded values.
                 Dim zz1 As New Point3d(Format(z1.X, "#0.000"), Format(z1.Y, "#0.000"), Format(z1.Z, "#0.000"))
                 Dim zz2 As New Point3d(Format(z2.X, "#0.000"), Format(z2.Y, "#0.000"), Format(z2.Z, "#0.000"))
-                Dim CKX As String = "CADMAX"
+                Dim CKX As String = "VALLETRO"
 
                 GETEXTDATA(Obj, Entx, Enty, CKX)
                 If NthField(Enty(1), 1, "^") = "BEAM" Then

@@ -57,7 +57,7 @@ Partial Public Class FootingCalculator
                         ' and the 0.15 test work on the same values.
                         lp1 = New Point3d(Format(lp1.X, "#0.000"), Format(lp1.Y, "#0.000"), Format(lp1.Z, "#0.000"))
                         lp2 = New Point3d(Format(lp2.X, "#0.000"), Format(lp2.Y, "#0.000"), Format(lp2.Z, "#0.000"))
-                        GETEXTDATA(dbobj, buffer1, buffer2, "CADMAX")
+                        GETEXTDATA(dbobj, buffer1, buffer2, "VALLETRO")
                         If Left(buffer2(1), 6) = "COLUMN" Then
                             colnumberr = colnumberr + 1
                             ptcol1(colnumberr) = lp1
@@ -70,7 +70,7 @@ Partial Public Class FootingCalculator
                         p = dbobj
                         pt = p.Position
                         pt = New Point3d(Format(pt.X, "#0.000"), Format(pt.Y, "#0.000"), Format(pt.Z, "#0.000"))
-                        GETEXTDATA(dbobj, buffer1, buffer2, "CADMAX")
+                        GETEXTDATA(dbobj, buffer1, buffer2, "VALLETRO")
 
                         'MATCHING TEXT LABELS
                         v = InStr(1, buffer2(1), "TLD", 1)
@@ -341,7 +341,7 @@ SK2:
                     newpt(2) = ptline.GetPoint2dAt(2)
                     newpt(3) = ptline.GetPoint2dAt(3)
 
-                    GETEXTDATA(dbobj, buffer1, buffer2, "CADMAX")
+                    GETEXTDATA(dbobj, buffer1, buffer2, "VALLETRO")
                     ' Only outlines whose CADMAX data has FOOT at characters 3 to 6 are taken, and
                     ' each must have at least four vertices.
                     If Mid(buffer2(1), 3, 4) = "FOOT" Then

@@ -282,9 +282,9 @@ Partial Public Class FootingCalculator
                             Else
                                 STELBQ(IBEAM) = ""
                             End If
-                            GETEXTDATA(DBOG, DATA, PSTY, "VALLETRO2")
+                            GETEXTDATA(DBOG, DATA, PSTY, "CADMAX2")
                             STELBT(IBEAM) = PSTY(1)
-                            GETEXTDATA(DBOG, DATA, PSTY, "VALLETRO3")
+                            GETEXTDATA(DBOG, DATA, PSTY, "CADMAX3")
                             STELBV(IBEAM) = PSTY(1)
                             ' Each beam is written by PROBEAM as soon as it is read. This block
                             ' never opens channel 12 itself.

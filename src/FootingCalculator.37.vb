@@ -231,9 +231,9 @@ Partial Public Class FootingCalculator
                             Else
                                 ent9(n01) = ""
                             End If
-                            GETEXTDATA(acspacedel, bpost, apost, "VALLETRO2")
+                            GETEXTDATA(acspacedel, bpost, apost, "CADMAX2")
                             ent10(n01) = apost(1)
-                            GETEXTDATA(acspacedel, bpost, apost, "VALLETRO3")
+                            GETEXTDATA(acspacedel, bpost, apost, "CADMAX3")
                             ent11(n01) = apost(1)
                             ' Each beam is passed to PROBEAM with the output path as soon as
                             ' it passes the level filter. No file is opened in this method for

@@ -59,7 +59,7 @@ Partial Public Class FootingCalculator
                     PT1 = New Point3d(Format(PT1.X, "#0.000"), Format(PT1.Y, "#0.000"), Format(PT1.Z, "#0.000"))
                     PT2 = New Point3d(Format(PT2.X, "#0.000"), Format(PT2.Y, "#0.000"), Format(PT2.Z, "#0.000"))
 
-                    GETEXTDATA(Obj, ret1, ret2, "CADMAX")
+                    GETEXTDATA(Obj, ret1, ret2, "VALLETRO")
                     If InStr(1, ret2(1), "BEAM", CompareMethod.Text) <> 0 Then
                         ' Both endpoints must lie within the inclusive elevation range. A line
                         ' crossing either bound is skipped.
@@ -105,7 +105,7 @@ Partial Public Class FootingCalculator
                     Dim PT2 As Point3d = objline.EndPoint
                     PT1 = New Point3d(Format(PT1.X, "#0.000"), Format(PT1.Y, "#0.000"), Format(PT1.Z, "#0.000"))
                     PT2 = New Point3d(Format(PT2.X, "#0.000"), Format(PT2.Y, "#0.000"), Format(PT2.Z, "#0.000"))
-                    GETEXTDATA(Obj, ret1, ret2, "CADMAX")
+                    GETEXTDATA(Obj, ret1, ret2, "VALLETRO")
                     ' Write-back requires the first field to be exactly BEAM. Collection accepts
                     ' BEAM anywhere in the record.
                     If NthField(ret2(1), 1, "^") = "BEAM" Then
@@ -120,7 +120,7 @@ Partial Public Class FootingCalculator
                                 ' BEAM^width^depth^ head is followed by the original record from
                                 ' field 4 on.
                                 If exdb4(ii) <> "" Then
-                                    xData.Add(New TypedValue(1001, "CADMAX"))
+                                    xData.Add(New TypedValue(1001, "VALLETRO"))
                                     xData.Add(New TypedValue(1000, (exdb4(ii) + NthFieldRemainder(ret2(1), 4, "^"))))
                                     Obj.XData = xData
                                 End If

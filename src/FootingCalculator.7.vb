@@ -473,6 +473,9 @@ Partial Public Class FootingCalculator
                     ' is written without a sign.
                     FaciaLoad1 = FaciaWidth * FaciaLen1 * 25
                     FaciaLoad2 = FaciaWidth * FaciaLen2 * 25
+                    ' Each end's load goes with its distance, so when the second vertex is the
+                    ' nearer one it starts the TRAP with its own load.
+                    If Dist2 >= Dist4 Then FaciaLoad1 = FaciaWidth * FaciaLen2 * 25 : FaciaLoad2 = FaciaWidth * FaciaLen1 * 25
 
                     If FaciaLoad1 > 0 Then DataStringSlab(i) = "TRAP GY " & "-" & FaciaLoad1
                     If FaciaLoad1 = 0 Then DataStringSlab(i) = "TRAP GY " & FaciaLoad1

@@ -57,7 +57,7 @@ Partial Public Class FootingCalculator
         Dim LRNAME As String = pffacia.LRNAME.ToString
         SetLayer(LRNAME)
         ' The application name must be registered before a 1001 group naming it can be attached.
-        RegApp("CADMAX")
+        RegApp("VALLETRO")
         ' Vertices run start-bottom, end-bottom, end-top, start-top, so the four edges go round
         ' the face without crossing. The bottom runs from elw1 to elw2, and each end rises by its
         ' own height.
@@ -96,7 +96,7 @@ Partial Public Class FootingCalculator
         Using Tr As Transaction = db.TransactionManager.StartTransaction
             pObj = Tr.GetObject(face.ObjectId, OpenMode.ForWrite)
             ' Add the Regapp name for the Xdata, default is 1001
-            Rb.Add(New TypedValue(1001, "CADMAX"))
+            Rb.Add(New TypedValue(1001, "VALLETRO"))
             Rb.Add(New TypedValue(1000, sXData))
             pObj.XData = Rb
             Tr.Commit()
@@ -127,7 +127,7 @@ Partial Public Class FootingCalculator
         ww = pfwall.ww
         Dim LRNAME As String = pfwall.LRNAME
         SetLayer(LRNAME)
-        RegApp("CADMAX")
+        RegApp("VALLETRO")
 
         Dim point1 As New Point3d(ftr.Value.X, ftr.Value.Y, elw1)
         point1 = New Point3d(Format(point1.X, "#0.000"), Format(point1.Y, "#0.000"), Format(point1.Z, "#0.000"))
@@ -152,7 +152,7 @@ Partial Public Class FootingCalculator
         Dim Rb As ResultBuffer = New ResultBuffer
         pObj = tran.GetObject(face.ObjectId, OpenMode.ForWrite)
         ' Add the Regapp name for the Xdata, default is 1001
-        Rb.Add(New TypedValue(1001, "CADMAX"))
+        Rb.Add(New TypedValue(1001, "VALLETRO"))
         Rb.Add(New TypedValue(1000, sXData))
         pObj.XData = Rb
         tran.Commit()
@@ -190,7 +190,7 @@ Partial Public Class FootingCalculator
                 Case "3DFACE"
                     pObj = tran.GetObject(objectArray(i).ObjectId, OpenMode.ForRead)
                     Dim fc As Face = pObj
-                    GETEXTDATA(pObj, rbf, rb, "CADMAX")
+                    GETEXTDATA(pObj, rbf, rb, "VALLETRO")
                     ' Only faces whose CADMAX string has SLAB as its first field are touched.
                     ' Faces made by WALL and FACIA carry WALL or FACIA there instead.
                     If NthField(rb(1), 1, "^") = "SLAB" Then
@@ -228,7 +228,7 @@ Partial Public Class FootingCalculator
                             ' Create an empty ResultBuffer
                             Dim Rbx As ResultBuffer = New ResultBuffer
                             ' Add the Regapp name for the Xdata, default is 1001
-                            Rbx.Add(New TypedValue(1001, "CADMAX"))
+                            Rbx.Add(New TypedValue(1001, "VALLETRO"))
                             Rbx.Add(New TypedValue(1000, pd))
                             ' This buffer replaces the face's CADMAX data with the single rebuilt
                             ' string.
@@ -263,7 +263,7 @@ Partial Public Class FootingCalculator
                     pObj = tran.GetObject(objectArray(i).ObjectId, OpenMode.ForRead)
                     Dim lnn As Line = pObj
                     Dim Rbx As ResultBuffer
-                    GETEXTDATA(pObj, rbf, rb, "CADMAX")
+                    GETEXTDATA(pObj, rbf, rb, "VALLETRO")
                     MsgBox(rb(1))
                     ' The current string is offered as the default, so confirming it unchanged
                     ' rewrites the same value. The entered text replaces the line's whole CADMAX
@@ -271,7 +271,7 @@ Partial Public Class FootingCalculator
                     strt = InputBox("eNTER String", , rb(1))
                     pObj.UpgradeOpen()
                     Rbx = New ResultBuffer
-                    Rbx.Add(New TypedValue(1001, "CADMAX"))
+                    Rbx.Add(New TypedValue(1001, "VALLETRO"))
                     Rbx.Add(New TypedValue(1000, strt))
                     pObj.XData = Rbx
             End Select

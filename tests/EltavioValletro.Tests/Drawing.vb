@@ -1,6 +1,5 @@
 ' Test helper: opens a new drawing in a fresh folder and runs commands through the stand-in's command line.
-Imports System.Reflection
-Imports Autodesk.AutoCAD.ApplicationServices
+Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.EditorInput
 Imports StandIn
@@ -9,6 +8,10 @@ Public Class Drawing
     Public ReadOnly Folder As String
     Public ReadOnly Plugin As FootingCalculator
     Private ReadOnly log As New StringWriter()
+    Private ReadOnly replies As New Queue(Of String)
+    Private ReadOnly unexpected As New List(Of String)
+    Private seen As Form
+    Private WithEvents dialogWatch As New Timer With {.Interval = 50}
 
     ''' <summary>A new empty drawing TEST.DWG in a new folder, which becomes the current folder.</summary>
     Public Sub New()
@@ -18,27 +21,73 @@ Public Class Drawing
         CommandLine.Open(GetType(FootingCalculator).Assembly, Path.Combine(Folder, "TEST.DWG"))
         Plugin = CommandLine.Instance(GetType(FootingCalculator))
         Editor.Output = log
+        dialogWatch.Start()
     End Sub
 
-    ''' <summary>Runs a command, answering its prompts with the given lines; returns what it printed.</summary>
+    ''' <summary>Replies for the InputBox and MsgBox dialogs that the next commands show, in order:
+    ''' the text to type in an InputBox, or the caption of the MsgBox button to press.</summary>
+    Public Sub Answer(ParamArray texts As String())
+        Array.ForEach(texts, AddressOf replies.Enqueue)
+    End Sub
+
+    ''' <summary>Runs a command, answering its prompts with the given lines; returns what it printed.
+    ''' The command must end without an error, and every reply given to Answer must be used.</summary>
     Public Function Run(command As String, ParamArray answers As String()) As String
         Dim start = log.ToString().Length
         Editor.Input = New StringReader(String.Join(vbLf, answers))
         CommandLine.Execute(command)
         Dim printed = log.ToString().Substring(start)
         Assert.DoesNotContain("; error", printed)
+        Assert.Empty(unexpected)
+        Assert.Empty(replies)
         Return printed
+    End Function
+
+    ''' <summary>Answers an open InputBox or MsgBox as a user would, by typing and pressing a button.</summary>
+    Private Sub dialogWatch_Tick(sender As Object, e As EventArgs) Handles dialogWatch.Tick
+        For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+            If Not f.Modal OrElse Not f.Visible Then Continue For
+            ' A dialog is answered at the tick after it is first seen, once it has loaded.
+            If f IsNot seen Then seen = f : Return
+            Dim controls = AllControls(f)
+            If replies.Count = 0 Then
+                unexpected.Add(String.Join(" ", controls.Select(Function(c) c.Text)))
+                f.DialogResult = DialogResult.Cancel
+                Return
+            End If
+            Dim reply = replies.Dequeue()
+            Dim box = controls.OfType(Of TextBox)().FirstOrDefault()
+            If box IsNot Nothing Then box.Text = reply : reply = "OK"
+            controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = reply).PerformClick()
+            Return
+        Next
+    End Sub
+
+    Private Shared Function AllControls(parent As Control) As List(Of Control)
+        Dim found As New List(Of Control)
+        For Each c As Control In parent.Controls
+            found.Add(c)
+            found.AddRange(AllControls(c))
+        Next
+        Return found
     End Function
 
     ''' <summary>The entities of model space that are not erased.</summary>
     Public Function Entities() As List(Of Entity)
-        Return Application.DocumentManager.MdiActiveDocument.Database.ModelSpace.Entities().ToList()
+        Return Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database.ModelSpace.Entities().ToList()
     End Function
 
     ''' <summary>The single data string that an entity's record of the given application holds.</summary>
     Public Shared Function Record(e As Entity, app As String) As String
         Dim rb = e.GetXDataForApplication(app)
         Return If(rb Is Nothing, Nothing, CStr(rb.AsArray()(1).Value))
+    End Function
+
+    ''' <summary>The drawing listing, as the command line's LIST prints it.</summary>
+    Public Function Listing() As String
+        Dim w As New StringWriter()
+        CommandLine.List(Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database, w)
+        Return w.ToString()
     End Function
 
     Public Function ReadFile(name As String) As String
