@@ -10,8 +10,11 @@ Public Class Drawing
     Private ReadOnly log As New StringWriter()
     Private ReadOnly replies As New Queue(Of String)
     Private ReadOnly unexpected As New List(Of String)
-    Private seen As Form
-    Private WithEvents dialogWatch As New Timer With {.Interval = 50}
+    Private Shared seen As Form
+    Private Shared current As Drawing
+    ' Tests may run on several threads, so the dialogs are watched from a timer thread and
+    ' answered on their own thread, for the drawing made last.
+    Private Shared ReadOnly dialogWatch As New Threading.Timer(Sub() WatchDialogs(), Nothing, 50, 50)
 
     ''' <summary>A new empty drawing TEST.DWG in a new folder, which becomes the current folder.</summary>
     Public Sub New()
@@ -21,7 +24,7 @@ Public Class Drawing
         CommandLine.Open(GetType(FootingCalculator).Assembly, Path.Combine(Folder, "TEST.DWG"))
         Plugin = CommandLine.Instance(GetType(FootingCalculator))
         Editor.Output = log
-        dialogWatch.Start()
+        current = Me
     End Sub
 
     ''' <summary>Replies for the InputBox and MsgBox dialogs that the next commands show, in order:
@@ -44,11 +47,20 @@ Public Class Drawing
     End Function
 
     ''' <summary>Answers an open InputBox or MsgBox as a user would, by typing and pressing a button.</summary>
-    Private Sub dialogWatch_Tick(sender As Object, e As EventArgs) Handles dialogWatch.Tick
+    Private Shared Sub WatchDialogs()
         For Each f In Application.OpenForms.Cast(Of Form)().ToList()
             If Not f.Modal OrElse Not f.Visible Then Continue For
             ' A dialog is answered at the tick after it is first seen, once it has loaded.
             If f IsNot seen Then seen = f : Return
+            seen = Nothing
+            Dim d = current
+            f.BeginInvoke(Sub() d.AnswerDialog(f))
+            Return
+        Next
+    End Sub
+
+    Private Sub AnswerDialog(f As Form)
+        SyncLock replies
             Dim controls = AllControls(f)
             If replies.Count = 0 Then
                 unexpected.Add(String.Join(" ", controls.Select(Function(c) c.Text)))
@@ -59,8 +71,7 @@ Public Class Drawing
             Dim box = controls.OfType(Of TextBox)().FirstOrDefault()
             If box IsNot Nothing Then box.Text = reply : reply = "OK"
             controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = reply).PerformClick()
-            Return
-        Next
+        End SyncLock
     End Sub
 
     Private Shared Function AllControls(parent As Control) As List(Of Control)

@@ -1,0 +1,93 @@
+' Tests of the load and analysis jobs: BEAMLOAD, ANALYSE, PTLOAD, JERASE.
+Imports Autodesk.AutoCAD.DatabaseServices
+
+Public Class LoadAnalysisTests
+
+    ''' <summary>Four columns 0 to 6 m high at the corners of a 5 by 4 bay, four beams at 3 m,
+    ''' a two-way slab on them, a wall on the first beam and a facia on the third.</summary>
+    Private Shared Function Frame() As Drawing
+        Dim d As New Drawing()
+        d.Plugin.ActiveColumnForm.Elev2 = 6
+        For Each p In {"0,0", "5,0", "5,4", "0,4"}
+            d.Run("COLUMN", p)
+        Next
+        d.Run("BEAM", "0,0", "5,0")
+        d.Run("BEAM", "5,0", "5,4")
+        d.Run("BEAM", "5,4", "0,4")
+        d.Run("BEAM", "0,4", "0,0")
+        d.Answer("1")
+        d.Run("SLAB", "0,0", "5,0", "5,4", "0,4", "1", "T", "Y", "3")
+        d.Run("WALL", "0,0", "5,0")
+        d.Run("FACIA", "5,4", "0,4")
+        Return d
+    End Function
+
+    Private Shared Function Beams(d As Drawing) As List(Of Line)
+        Return d.Entities().OfType(Of Line)().Where(Function(l) l.Layer = "BEAM").ToList()
+    End Function
+
+    <Fact>
+    Public Sub BeamloadWritesTheStaadInputAndTheLoadsOnEachBeam()
+        Dim d = Frame()
+        d.Run("BEAMLOAD", "ALL")
+        Dim std = d.ReadFile("TEST.STD")
+        ' Each column is split at the beam level, so the frame has 12 joints and 12 members.
+        Assert.Contains("9 0 6 0; 10 5 6 0; 11 5 6 -4; 12 0 6 -4;", std)
+        Assert.Contains("1 1 5; 2 5 9;", std)
+        Assert.Contains("11 7 8; 12 8 5;", std)
+        Assert.Contains("1 TO 4 PINNED", std)
+        Assert.Contains(" 9 TRAP GY -13.8 -13.8 0 5", std)
+        Assert.Contains(" 11 TRAP GY -1.5 -1.5 0 5", std)
+        Assert.Contains("YRANGE 3 3 FLOAD -4.5 XRA 0 5 ZRA -4 0 GY", std)
+        Assert.EndsWith("PERFORM ANALYSIS" & vbLf & "FINISH" & vbLf, std)
+        Dim recs = Beams(d).Select(Function(b) Drawing.Record(b, "VALLETRO")).ToList()
+        Assert.StartsWith("BEAM^230^450^1^1^0^;WLD^0.23^0.00^3.00^5.00^3.00^SLD^4^", recs(0))
+        Assert.StartsWith("BEAM^230^450^1^1^0^;SLD^3^", recs(1))
+        Assert.StartsWith("BEAM^230^450^1^1^0^;FLD^0.1^.00^.60^5.00^.60^SLD^4^", recs(2))
+    End Sub
+
+    <Fact>
+    Public Sub BeamloadPutsEachFaciaEndsLoadAtItsOwnDistance()
+        Dim d As New Drawing()
+        d.Run("BEAM", "0,0", "5,0")
+        d.Plugin.pffacia.hw2 = 0.2
+        d.Run("FACIA", "5,0", "0,0")
+        d.Run("BEAMLOAD", "ALL")
+        ' The facia is 0.6 high at x = 5 and 0.2 high at x = 0.
+        Assert.Matches("1 TRAP GY -0\.5\d* -1\.5 0 5", d.ReadFile("TEST.STD"))
+        Assert.EndsWith(";FLD^0.1^.00^.20^5.00^.60^", Drawing.Record(Beams(d).Single(), "VALLETRO"))
+    End Sub
+
+    <Fact>
+    Public Sub AnalyseWritesBeamResultsAndJointLoads()
+        Dim d = Frame()
+        d.Run("BEAMLOAD", "ALL")
+        d.Run("ANALYSE", "ALL")
+        Assert.All(Beams(d), Sub(b) Assert.Matches("^KFL\^.*\^FEM\^.*\^SFS\^.*\^FMD\^.*\^SFD\^.*\^FMM\^", Drawing.Record(b, "ELTAVIO")))
+        Dim joints = d.Entities().OfType(Of DBPoint)().ToList()
+        Assert.Equal(12, joints.Count)
+        Assert.All(joints, Sub(j) Assert.Equal("JOINT", j.Layer))
+        Assert.All(joints, Sub(j) Assert.StartsWith("TLD^", Drawing.Record(j, "VALLETRO")))
+        ' A joint at the beam level carries the moments of the storeys below and above it.
+        Dim mid = joints.Single(Function(j) j.Position.ToString() = "(0,0,3)")
+        Assert.Matches("^TLD\^[0-9.]+\^[0-9.]+\^DMD\^.*DMU\^.*LMD\^.*LMU\^", Drawing.Record(mid, "VALLETRO"))
+    End Sub
+
+    <Fact>
+    Public Sub PtloadMovesJointLoadsOntoTheBeamsUnderThemAndJeraseErasesJoints()
+        Dim d = Frame()
+        d.Run("BEAMLOAD", "ALL")
+        d.Run("ANALYSE", "ALL")
+        Dim corner = d.Entities().OfType(Of DBPoint)().Single(Function(j) j.Position.ToString() = "(0,0,3)")
+        Dim loads = Drawing.Record(corner, "VALLETRO").Substring(4)
+        d.Run("PTLOAD", Hex(corner.Handle), "ALL")
+        Assert.DoesNotContain(corner, d.Entities())
+        Assert.EndsWith("^PPL^0.00^" & loads, Drawing.Record(Beams(d)(0), "VALLETRO"))
+        Assert.EndsWith("^PPL^4.00^" & loads, Drawing.Record(Beams(d)(3), "VALLETRO"))
+        Assert.DoesNotContain("PPL", Drawing.Record(Beams(d)(1), "VALLETRO"))
+        d.Run("JERASE", "ALL")
+        Assert.Empty(d.Entities().OfType(Of DBPoint)())
+        Assert.Equal(11, d.Entities().Count)
+    End Sub
+
+End Class
