@@ -40,6 +40,12 @@ Namespace CadmaxForms
             MyBase.OnVisibleChanged(e)
         End Sub
 
+        ''' <summary>Shows the form; one already on the screen shows the field values a command wrote since.</summary>
+        Public Shadows Sub Show()
+            If Visible Then RefreshControls()
+            MyBase.Show()
+        End Sub
+
         Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
             MyBase.OnFormClosing(e)
             If e.CloseReason = CloseReason.UserClosing Then
