@@ -404,7 +404,7 @@ Partial Public Class FootingCalculator
                                     slbtx(p1, theta, theta + DegreesToRadians(90), nbars, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta) >= 180.0 Then
-                                    slbtx(p1, theta + DegreesToRadians(180), theta + DegreesToRadians(270), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p3, theta + DegreesToRadians(180), theta + DegreesToRadians(270), nbars, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
