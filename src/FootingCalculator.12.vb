@@ -114,7 +114,7 @@ Partial Public Class FootingCalculator
                                 STR1 = CType(Buffer1(1), String)
                                 ' The ;WL marker is appended only once, so running the command
                                 ' again does not repeat it.
-                                k = InStr(1, STR1, ";WL", vbTextCompare)
+                                k = InStr(1, STR1, ";WL^", vbTextCompare)
                                 If k = 0 Then
                                     Dim XdataBuf = New ResultBuffer
                                     XdataBuf.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))

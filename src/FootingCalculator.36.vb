@@ -270,13 +270,13 @@ Partial Public Class FootingCalculator
                             GETEXTDATA(DBOG, DATA, PSTY, "ELTAVIO")
                             STELBT1(IBEAM) = PSTY(1)
                             'WIND data (if any) here from WL structure
-                            If InStr(1, STELBT1(IBEAM), ";WL", CompareMethod.Text) Then
+                            If InStr(1, STELB(IBEAM), ";WL^", CompareMethod.Text) Then
                                 GETEXTDATA(DBOG, DATA, PSTY, "CADMAXW")
                                 STELBW(IBEAM) = PSTY(1)
                             Else
                                 STELBW(IBEAM) = ""
                             End If
-                            If InStr(1, STELBT1(IBEAM), ";EL", CompareMethod.Text) Then
+                            If InStr(1, STELB(IBEAM), ";EL^", CompareMethod.Text) Then
                                 GETEXTDATA(DBOG, DATA, PSTY, "CADMAXQ")
                                 STELBQ(IBEAM) = PSTY(1)
                             Else

@@ -214,17 +214,17 @@ Partial Public Class FootingCalculator
                             ent6(n01) = apost(1)
                             GETEXTDATA(acspacedel, bpost, apost, "ELTAVIO")
                             ent7(n01) = apost(1)
-                            ' Wind and earthquake data are read only when the ELTAVIO record
-                            ' contains the ;WL or ;EL tags. Otherwise empty strings are
+                            ' Wind and earthquake data are read only when the VALLETRO record
+                            ' contains the ;WL^ or ;EL^ tags. Otherwise empty strings are
                             ' stored, and those entries are skipped later.
-                            k = InStr(1, ent7(n01), ";WL", vbTextCompare)
+                            k = InStr(1, ent6(n01), ";WL^", vbTextCompare)
                             If k Then
                                 GETEXTDATA(acspacedel, bpost, apost, "CADMAXW")
                                 ent8(n01) = apost(1)
                             Else
                                 ent8(n01) = ""
                             End If
-                            k = InStr(1, ent7(n01), ";EL", vbTextCompare)
+                            k = InStr(1, ent6(n01), ";EL^", vbTextCompare)
                             If k Then
                                 GETEXTDATA(acspacedel, bpost, apost, "CADMAXQ")
                                 ent9(n01) = apost(1)

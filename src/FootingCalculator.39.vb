@@ -72,15 +72,15 @@ Partial Public Class FootingCalculator
                             exdb(j) = ret2(1)
                             GETEXTDATA(Obj, ret1, ret2, "ELTAVIO")
                             exdb1(j) = ret2(1)
-                            ' Wind and seismic records are read only when the ELTAVIO record
-                            ' mentions WL or EL. Otherwise the empty string makes DBEAM1 use zero.
-                            If InStr(1, exdb1(j), "WL", CompareMethod.Text) <> 0 Then
+                            ' Wind and seismic records are read only when the VALLETRO record
+                            ' holds the ;WL^ or ;EL^ mark. Otherwise the empty string makes DBEAM1 use zero.
+                            If InStr(1, exdb(j), ";WL^", CompareMethod.Text) <> 0 Then
                                 GETEXTDATA(Obj, ret1, ret2, "CADMAXW")
                                 exdbw(j) = ret2(1)
                             Else
                                 exdbw(j) = ((""))
                             End If
-                            If InStr(1, exdb1(j), "EL", CompareMethod.Text) <> 0 Then
+                            If InStr(1, exdb(j), ";EL^", CompareMethod.Text) <> 0 Then
                                 GETEXTDATA(Obj, ret1, ret2, "CADMAXQ")
                                 exdbq(j) = ret2(1)
                             Else
