@@ -220,18 +220,17 @@ Partial Public Class FootingCalculator
         If xl = 2 Then
             Print(12, Chr(34) & "CRITICAL MIDSPAN MOMENT(DL+LL)=" & Chr(34) & "," & CONVAL(DM1, 10, 2) & ",KN.M.," & Chr(10) _
             & Chr(34) & "DISTANCE FROM SUP 1=" & Chr(34) & "," & CONVAL(X1, 5, 2) & ",M.," & Chr(10))
-            ' The CSV path reads these strings by fixed column: width 8 starting at columns 5, 13,
-            ' 25 and 33. Columns 21 to 24 are never read. CSng throws if a slice is not numeric.
+            ' The CSV path reads fields 2, 3, 5 and 6 of these "^"-separated strings.
             If EXDBW <> "" Then Print(12, Chr(34) & "WIND FORCES:" & Chr(34) & ",,," & Chr(10) _
-            & Chr(34) & "WIND LOAD MOMENT AT SUP1=" & Chr(34) & "," & CSng(Mid(EXDBW, 5, 8)) & ",KN.M.," & Chr(10) _
-            & Chr(34) & "WIND LOAD MOMENT AT SUP 2=" & Chr(34) & "," & CSng(Mid(EXDBW, 13, 8)) & ",KN.M.," & Chr(10) _
-            & Chr(34) & "WIND LOAD SHEAR AT SUP 1=" & Chr(34) & "," & CSng(Mid(EXDBW, 25, 8)) & ",KN.," & Chr(10) _
-            & Chr(34) & "WIND LOAD SHEAR AT SUP 2=" & Chr(34) & "," & CSng(Mid(EXDBW, 33, 8)) & ",KN.," & Chr(10))
+            & Chr(34) & "WIND LOAD MOMENT AT SUP1=" & Chr(34) & "," & CSng(NthField(EXDBW, 2, "^")) & ",KN.M.," & Chr(10) _
+            & Chr(34) & "WIND LOAD MOMENT AT SUP 2=" & Chr(34) & "," & CSng(NthField(EXDBW, 3, "^")) & ",KN.M.," & Chr(10) _
+            & Chr(34) & "WIND LOAD SHEAR AT SUP 1=" & Chr(34) & "," & CSng(NthField(EXDBW, 5, "^")) & ",KN.," & Chr(10) _
+            & Chr(34) & "WIND LOAD SHEAR AT SUP 2=" & Chr(34) & "," & CSng(NthField(EXDBW, 6, "^")) & ",KN.," & Chr(10))
             If EXDBQ <> "" Then Print(12, Chr(34) & "EQ.  FORCES:" & Chr(34) & ",,," & Chr(10) _
-            & Chr(34) & "EQ. LOAD  MOMENT AT SUP1=" & Chr(34) & "," & CSng(Mid(EXDBQ, 5, 8)) & ",KN.M.," & Chr(10) _
-            & Chr(34) & "EQ. LOAD  MOMENT AT SUP 2=" & Chr(34) & "," & CSng(Mid(EXDBQ, 13, 8)) & ",KN.M.," & Chr(10) _
-            & Chr(34) & "EQ. LOAD  SHEAR AT SUP 1=" & Chr(34) & "," & CSng(Mid(EXDBQ, 25, 8)) & ",KN.," & Chr(10) _
-            & Chr(34) & "EQ. LOAD  SHEAR AT SUP 2=" & Chr(34) & "," & CSng(Mid(EXDBQ, 33, 8)) & ",KN.," & Chr(10))
+            & Chr(34) & "EQ. LOAD  MOMENT AT SUP1=" & Chr(34) & "," & CSng(NthField(EXDBQ, 2, "^")) & ",KN.M.," & Chr(10) _
+            & Chr(34) & "EQ. LOAD  MOMENT AT SUP 2=" & Chr(34) & "," & CSng(NthField(EXDBQ, 3, "^")) & ",KN.M.," & Chr(10) _
+            & Chr(34) & "EQ. LOAD  SHEAR AT SUP 1=" & Chr(34) & "," & CSng(NthField(EXDBQ, 5, "^")) & ",KN.," & Chr(10) _
+            & Chr(34) & "EQ. LOAD  SHEAR AT SUP 2=" & Chr(34) & "," & CSng(NthField(EXDBQ, 6, "^")) & ",KN.," & Chr(10))
             'print extra information
             Print(12, Chr(34) & "DESIGN PROCEDURE:" & Chr(34) & ",,," & Chr(10))
         End If
