@@ -47,7 +47,9 @@ Partial Public Class FootingCalculator
                 Dim nc1 As Integer = CInt(NthField(CS, 1, "^")) + CInt(NthField(CS, 3, "^"))
                 Dim txt1 As String = NthField(TS, 1, "^") & "-" & NthField(TS, 2, "^") & IIf(NthField(TS, 3, "^") = "0", "", " + " & NthField(TS, 3, "^") & "-" & NthField(TS, 4, "^"))
                 Dim txc1 As String = NthField(CS, 1, "^") & "-" & NthField(CS, 2, "^") & IIf(NthField(CS, 3, "^") = "0", "", " + " & NthField(CS, 3, "^") & "-" & NthField(CS, 4, "^"))
-                secbeam(psk1, nf, df, wb, dpth, nt1, nc1, txt1, txc1, txst, Btr, Tr, db)
+                ' secbeam puts its first count at the top: tension is at the top over a support
+                ' and at the bottom at midspan.
+                secbeam(psk1, nf, df, wb, dpth, IIf(i = 2, nc1, nt1), IIf(i = 2, nt1, nc1), txt1, txc1, txst, Btr, Tr, db)
                 Dim below As Point3d = polar3d(psk1, 270, dpth / 500 + 0.4)
                 actext1(titles(i \ 2) & " " & tags(i) & " " & txt1 & " / " & tags(i + 1) & " " & txc1, below, 0.08, 0, 2, 3, Btr, Tr)
                 actext1(txst, polar3d(below, 270, 0.15), 0.08, 0, 2, 3, Btr, Tr)
