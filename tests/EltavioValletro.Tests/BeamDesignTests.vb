@@ -1,0 +1,130 @@
+' Tests of the beam design jobs: DBEAM, BEAMD (drawing through BEAMD1), and the BEAM part of DESPROC and DESPEXEL.
+Imports Autodesk.AutoCAD.DatabaseServices
+
+Public Class BeamDesignTests
+
+    ''' <summary>Four columns and four beams round a two-way slab, a wall on the beam 0,0-5,0 and a
+    ''' cantilever 5,0-6.5,0, loaded by BEAMLOAD and analysed by ANALYSE.</summary>
+    Private Shared Function Frame() As Drawing
+        Dim d As New Drawing()
+        For Each p In {"0,0", "5,0", "0,4", "5,4"}
+            d.Run("COLUMN", p)
+        Next
+        For Each ends In {({"0,0", "5,0"}), ({"5,0", "5,4"}), ({"5,4", "0,4"}), ({"0,4", "0,0"})}
+            d.Run("BEAM", ends)
+        Next
+        d.Plugin.ActiveBeamForm.EPS = False
+        d.Run("BEAM", "5,0", "6.5,0")
+        d.Answer("1")
+        d.Run("SLAB", "0,0", "5,0", "5,4", "0,4", "1", "T", "Y", "3")
+        d.Run("WALL", "0,0", "5,0")
+        d.Run("BEAMLOAD", "ALL")
+        d.Run("ANALYSE", "ALL")
+        Return d
+    End Function
+
+    Private Shared Function Beam(d As Drawing, x1 As Double, y1 As Double, x2 As Double, y2 As Double) As Entity
+        Return d.Entities().OfType(Of Line)().Single(Function(l) l.Layer = "BEAM" AndAlso
+            l.StartPoint.X = x1 AndAlso l.StartPoint.Y = y1 AndAlso l.EndPoint.X = x2 AndAlso l.EndPoint.Y = y2)
+    End Function
+
+    ''' <summary>The n-th field after a tag in a record, e.g. FMD's first value.</summary>
+    Private Shared Function Field(record As String, tag As String, n As Integer) As Single
+        Return CSng(record.Substring(record.IndexOf(tag & "^")).Split("^"c)(n))
+    End Function
+
+    <Fact>
+    Public Sub DbeamDesignsTheBeamsInItsElevationRange()
+        Dim d = Frame()
+        d.Plugin.BeamInput.elevmax = 2
+        d.Run("DBEAM", "ALL")
+        Assert.Null(Drawing.Record(Beam(d, 0, 0, 5, 0), "CADMAX3"))
+        d.Plugin.BeamInput.elevmax = 3
+        d.Run("DBEAM", "ALL")
+        Dim span = Beam(d, 0, 0, 5, 0)
+        Assert.StartsWith("MX^", Drawing.Record(span, "CADMAX2"))
+        Assert.Matches("^SIZE\^230\^450\^T1\^.*C1\^.*T2\^.*C2\^.*TM\^.*CM\^.*ST\^8\^2\^\d+\^$", Drawing.Record(span, "CADMAX3"))
+        ' The cantilever, free at its end, is designed at its support only.
+        Assert.Matches("^SIZE\^230\^450\^T1\^[\d^]+C1\^[\d^]+ST\^[\d^]+$", Drawing.Record(Beam(d, 5, 0, 6.5, 0), "CADMAX3"))
+    End Sub
+
+    <Fact>
+    Public Sub BeamdListsTheBeamsAndDrawsTheirSectionsUntilEsc()
+        Dim d = Frame()
+        d.Run("DBEAM", "ALL")
+        d.Run("BEAMD", "ALL", "ESC")
+        Assert.DoesNotContain(d.Entities(), Function(e) e.Layer = "BEAMD")
+        Dim lines = d.ReadFile("BEAMD.TXT").Split({vbLf}, StringSplitOptions.None)
+        Assert.Equal("BEAMD", lines(0))
+        Assert.Equal({"0^0^3^", "5^0^3^", "1^100^1^1^2^300^2^300^", Drawing.Record(Beam(d, 0, 0, 5, 0), "CADMAX3")}, lines.Skip(3).Take(4))
+        Assert.Equal(3 + 5 * 4 + 1, lines.Length)
+
+        ' A second run finds the file closed; the span gets three sections, the cantilever one.
+        d.Run("BEAMD", "ALL", "20,0", "20,-5", "20,-10", "20,-15", "20,-20")
+        Dim texts = d.Entities().OfType(Of DBText)().Select(Function(t) t.TextString).ToList()
+        Assert.Equal({"START T1 2-16 / C1 2-16", "MID TM 4-16 / CM 2-16", "END T2 2-16 / C2 2-16"}, texts.Where(Function(t) t.Contains(" / ")).Take(3))
+        Assert.Equal("START T1 2-16 / C1 2-16", texts.Where(Function(t) t.Contains(" / ")).Last())
+        Assert.Equal(13, texts.Where(Function(t) t.Contains(" / ")).Count())
+        ' The span's section 0,0-5,0 has one slab: its flange underside lies 100 mm (0.2) down, on one side.
+        Assert.Contains(d.Entities().OfType(Of Polyline)(), Function(p) p.Layer = "BEAMD" AndAlso Math.Abs(p.GetPoint2dAt(2).X - 20.38) < 0.001 AndAlso Math.Abs(p.GetPoint2dAt(2).Y + 0.2) < 0.001)
+        ' At midspan the tension bars (TM, 4) lie at the bottom and the compression bars (CM, 2) at the top.
+        Dim mid = d.Entities().OfType(Of Circle)().Where(Function(c) Math.Abs(c.Center.X - 22.46) < 0.3 AndAlso c.Center.Y > -1).ToList()
+        Assert.Equal(2, mid.Where(Function(c) c.Center.Y > -0.45).Count())
+        Assert.Equal(4, mid.Where(Function(c) c.Center.Y < -0.45).Count())
+        ' Over the start support the tension bars T1 lie at the top.
+        Assert.Equal(2, d.Entities().OfType(Of Circle)().Count(Function(c) Math.Abs(c.Center.X - 20) < 0.3 AndAlso c.Center.Y > -0.45 AndAlso c.Center.Y < 0))
+    End Sub
+
+    <Fact>
+    Public Sub ReportsWriteEachBeamsAnalysisAndDesign()
+        Dim d = Frame()
+        d.Run("DBEAM", "ALL")
+        d.Answer("1")
+        d.Run("GRIDLINE", "ALL", "-1,-1", "11,6")
+        d.Plugin.pfdespro.memb = "BEAM"
+        d.Run("DESPROC", "ALL")
+        d.Run("DESPEXEL", "ALL")
+        Dim text = d.ReadFile("TEST.OUT")
+        Assert.Equal(5, text.Split({"ANALYSIS AND DESIGN FOR BEAM:"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("REINFORCEMENT AT MIDS:TM=4#16CM=2#16" & vbLf, text)
+        Assert.Contains("REINFORCEMENT AT SUP :T1=2#16C1=2#16" & vbLf, text)
+        Dim csv = d.ReadFile("TEST.CSV")
+        Assert.Equal(5, csv.Split({"""DESIGN FOR BEAM:"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("REINFORCEMENT AT MIDS:TM=4#16CM=2#16,,," & vbLf, csv)
+        Assert.DoesNotContain("WIND", text & csv)
+    End Sub
+
+    ''' <summary>Wind forces on the beam that carries a wall (;WLD^ in its record) and seismic forces
+    ''' on another reach DBEAM and both reports.</summary>
+    <Fact>
+    Public Sub WindAndSeismicForcesReachBeamDesignAndReports()
+        Dim d = Frame()
+        File.WriteAllText(Path.Combine(d.Folder, "STAADWL_MEMB.TXT"), "1,0,0,3,5,0,3/FMW^120.50^3.40^SFW^5.00^60.00^" & vbLf)
+        File.WriteAllText(Path.Combine(d.Folder, "STAADEQ_MEMB.TXT"), "3,5,4,3,0,4,3/FMQ^60.00^3.40^SFQ^5.00^6.00^" & vbLf)
+        File.WriteAllText(Path.Combine(d.Folder, "STAADWL_NODE.TXT"), "")
+        File.WriteAllText(Path.Combine(d.Folder, "STAADEQ_NODE.TXT"), "")
+        d.Run("STAADWLIMPORT", "ALL")
+        d.Run("STAADEQIMPORT", "ALL")
+        d.Run("DBEAM", "ALL")
+        Dim walled = Beam(d, 0, 0, 5, 0), quaked = Beam(d, 5, 4, 0, 4)
+        Assert.EndsWith(";WL^", Drawing.Record(walled, "VALLETRO"))
+        Assert.EndsWith(";EL^", Drawing.Record(quaked, "VALLETRO"))
+        ' The support moment is 1.5 (dead + wind), or 1.5 (dead + seismic).
+        Assert.Equal(Format(1.5 * (Field(Drawing.Record(walled, "ELTAVIO"), "FMD", 1) + 120.5), "0.00"), Field(Drawing.Record(walled, "CADMAX2"), "MX", 1).ToString("0.00"))
+        Assert.Equal(Format(1.5 * (Field(Drawing.Record(quaked, "ELTAVIO"), "FMD", 1) + 60), "0.00"), Field(Drawing.Record(quaked, "CADMAX2"), "MX", 1).ToString("0.00"))
+
+        d.Answer("1")
+        d.Run("GRIDLINE", "ALL", "-1,-1", "11,6")
+        d.Plugin.pfdespro.memb = "BEAM"
+        d.Run("DESPROC", "ALL")
+        d.Run("DESPEXEL", "ALL")
+        Dim text = d.ReadFile("TEST.OUT")
+        Assert.Contains("WIND FORCES:FMW^120.50^3.40^SFW^5.00^60.00^" & vbLf, text)
+        Assert.Contains("EQ.  FORCES:FMQ^60.00^3.40^SFQ^5.00^6.00^" & vbLf, text)
+        Dim csv = d.ReadFile("TEST.CSV")
+        Assert.Contains("""WIND LOAD MOMENT AT SUP1="",120.5,KN.M.," & vbLf & """WIND LOAD MOMENT AT SUP 2="",3.4,KN.M.," & vbLf &
+                        """WIND LOAD SHEAR AT SUP 1="",5,KN.," & vbLf & """WIND LOAD SHEAR AT SUP 2="",60,KN.,", csv)
+        Assert.Contains("""EQ. LOAD  MOMENT AT SUP1="",60,KN.M.,", csv)
+    End Sub
+
+End Class
