@@ -1,7 +1,7 @@
 Imports System.Math
 
 Partial Public Class FootingCalculator
-    Sub FINDPBCIR(fck, fy, DX, DC, pfck1, ByVal PUB)
+    Sub FINDPBCIR(fck, fy, DX, DC, pfck1, ByRef PUB)
         Dim PI As Single = 3.14
         Dim Dratio, Asum As Single
         Dratio = DC / DX
@@ -73,7 +73,7 @@ Partial Public Class FootingCalculator
         PUBA = totforstl + totzz
         PUB = PUBA
     End Sub
-    Sub FINDPBREC(fck, fy, DX, DC, pfck1, ByVal PUB)
+    Sub FINDPBREC(fck, fy, DX, DC, pfck1, ByRef PUB)
         Const NS = 6
         Dim A(NS) As Single
         ' Edge layers carry 0.3 each and inner layers 0.1 each, which sums to one.
