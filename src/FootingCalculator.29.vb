@@ -98,7 +98,7 @@ Partial Public Class FootingCalculator
         If DA = "LR" Then CY = (DX / 2000.0) - (DF1 / 2.0) : CT = (A1 / 2.0) - (DY / 2000.0)
         If DA = "UL" Then CY = (DF1 / 2.0) - (DX / 2000.0) : CT = (DY / 2000.0) - (A1 / 2.0)
         If DA = "UR" Then CY = (DX / 2000.0) - (DF1 / 2.0) : CT = (DY / 2000.0) - (A1 / 2.0)
-        If FTN > 450 Then FTN = (A / 2) Else FTN = 200
+        If A > 450 Then FTN = (A / 2) Else FTN = 200
 
         ' L is nonzero only when EXDJ contains "MNO" in any case, and only then does the
         ' record carry H5.
