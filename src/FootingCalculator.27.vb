@@ -285,15 +285,16 @@ SK2:
             Next l1
             FileOpen(2, "COLD1.TXT", Microsoft.VisualBasic.OpenMode.Output)
             ' COLD1.TXT holds the group count and the range count, then for each group its joined
-            ' grid labels, its layer line and its stored range lines.
+            ' grid labels, its layer line and two lines for every range, ";" for a range the column
+            ' does not reach.
             Print(2, brk3 & vbLf)
             Print(2, norcolumn & vbLf)
             For l1 = 1 To brk3
                 Print(2, foot(l1) & vbLf)
                 Print(2, footlab1(l1) & vbLf)
                 For i = 1 To norcolumn
-                    If secbeamheader(l1, i) <> "" Then Print(2, secbeamheader(l1, i) & vbLf)
-                    If secremaining(l1, i) <> "" Then Print(2, secremaining(l1, i) & vbLf)
+                    Print(2, If(secbeamheader(l1, i) = "", ";", secbeamheader(l1, i)) & vbLf)
+                    Print(2, If(secremaining(l1, i) = "", ";", secremaining(l1, i)) & vbLf)
                 Next i
             Next l1
             FileClose(2)
