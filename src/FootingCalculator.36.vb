@@ -192,12 +192,12 @@ Partial Public Class FootingCalculator
                 If BC = 0 Then
                     b2 = DY * PLL * (DX / 2 - DY1 / 2000) ^ 2 / 2
                 End If
-                ' With a positive eccentricity the projection is the whole length less half the
-                ' column size.
-                If AB > 0 Then
+                ' With an eccentricity the projection is the whole length less half the column
+                ' size.
+                If AB <> 0 Then
                     b1 = DY * DX * (PLL - DX1 / 2000) ^ 2 / 2
                 End If
-                If BC > 0 Then
+                If BC <> 0 Then
                     b2 = DY * PLL * (DX - DY1 / 2000) ^ 2 / 2
                 End If
                 Print(12, """MOMENT ALONG X-DIRN.=""" & "," & CONVAL(b1, 10, 2) & ",KN.M.," & vbLf)
@@ -487,7 +487,7 @@ Partial Public Class FootingCalculator
                         If STELCW(ECOLN1(J + 1)) <> "" Then
                             ABM11 = STELCW(ECOLN1(J + 1))
                             ABM5 = NthField(ABM11, 2, "^")
-                            V = InStr(1, ABM11, "FMU", CompareMethod.Text)
+                            V = InStr(1, ABM11, "FMD", CompareMethod.Text)
                             If V Then
                                 DATAA = NEXTSTR(ABM11, V + 4, "^")
                                 DATAA = NEXTSTR(ABM11, DATAA(0), "^")
@@ -587,19 +587,19 @@ Partial Public Class FootingCalculator
                         Print(12, """LOAD COMBINATION:1.5DL+1.5WL""" & ",,," & vbLf)
                     End If
                     If IG1 = 3 Then
-                        Print(12, """LOAD COMBINATION:1.5DL+1.5WL""" & ",,," & vbLf)
+                        Print(12, """LOAD COMBINATION:1.5DL-1.5WL""" & ",,," & vbLf)
                     End If
                     If IG1 = 4 Then
                         Print(12, """LOAD COMBINATION:1.5DL+1.5EQ""" & ",,," & vbLf)
                     End If
                     If IG1 = 5 Then
-                        Print(12, """LOAD COMBINATION:1.5DL+1.5EQ""" & ",,," & vbLf)
+                        Print(12, """LOAD COMBINATION:1.5DL-1.5EQ""" & ",,," & vbLf)
                     End If
                     If IG1 = 6 Then
                         Print(12, """LOAD COMBINATION:1.2DL+1.2LL+1.2WL""" & ",,," & vbLf)
                     End If
                     If IG1 = 7 Then
-                        Print(12, """LOAD COMBINATION:1.2DL+1.2LL+1.2WL""" & ",,," & vbLf)
+                        Print(12, """LOAD COMBINATION:1.2DL+1.2LL-1.2WL""" & ",,," & vbLf)
                     End If
                     If IG1 = 8 Then
                         Print(12, """LOAD COMBINATION:1.2DL+1.2LL+1.2EQ""" & ",,," & vbLf)

@@ -171,10 +171,10 @@ Partial Public Class FootingCalculator
                 ' kN.m.
                 If eu = 0 Then mux = psv * dxe * (B / 2 - dx / 2000) ^ 2 / 2
                 If ey = 0 Then muy = psv * B * (dxe / 2 - dy / 2000) ^ 2 / 2
-                ' With a positive eccentricity the cantilever spans the full width B less half
-                ' the column. The earlier result for that direction is replaced.
-                If eu > 0 Then mux = psv * dxe * (B - dx / 2000) ^ 2 / 2
-                If ey > 0 Then muy = psv * B * (dxe - dy / 2000) ^ 2 / 2
+                ' With an eccentricity the cantilever spans the full width B less half the
+                ' column.
+                If eu <> 0 Then mux = psv * dxe * (B - dx / 2000) ^ 2 / 2
+                If ey <> 0 Then muy = psv * B * (dxe - dy / 2000) ^ 2 / 2
                 Print(12, "MOMENT ALONG X-DIRN.=" & CONVAL(mux, 10, 2) & "KN.M." & vbLf)
                 Print(12, "MOMENT ALONG Y-DIRN.=" & CONVAL(muy, 10, 2) & "KN.M." & vbLf)
                 Print(12, "DEPTH OF FOOTING=" & CONVAL(df, 5, 0) & "mm. EDGE DEPTH=" & CONVAL(df1, 5, 0) & "mm." & vbLf)
@@ -436,13 +436,13 @@ Partial Public Class FootingCalculator
                     Print(12, "DESIGN PROCEDURE:" & vbLf)
                     If n = 1 Then Print(12, "LOAD COMBINATION:1.5DL+1.5LL" & vbLf)
                     If n = 2 Then Print(12, "LOAD COMBINATION:1.5DL+1.5WL" & vbLf)
-                    If n = 3 Then Print(12, "LOAD COMBINATION:1.5DL+1.5WL" & vbLf)
+                    If n = 3 Then Print(12, "LOAD COMBINATION:1.5DL-1.5WL" & vbLf)
                     If n = 4 Then Print(12, "LOAD COMBINATION:1.5DL+1.5EQ" & vbLf)
-                    If n = 5 Then Print(12, "LOAD COMBINATION:1.5DL+1.5EQ" & vbLf)
+                    If n = 5 Then Print(12, "LOAD COMBINATION:1.5DL-1.5EQ" & vbLf)
                     If n = 6 Then Print(12, "LOAD COMBINATION:1.2DL+1.2LL+1.2WL" & vbLf)
-                    If n = 7 Then Print(12, "LOAD COMBINATION:1.2DL+1.2LL+1.2WL" & vbLf)
+                    If n = 7 Then Print(12, "LOAD COMBINATION:1.2DL+1.2LL-1.2WL" & vbLf)
                     If n = 8 Then Print(12, "LOAD COMBINATION:1.2DL+1.2LL+1.2EQ" & vbLf)
-                    If n = 9 Then Print(12, "LOAD COMBINATION:1.2DL+1.2LL+1.2EQ" & vbLf)
+                    If n = 9 Then Print(12, "LOAD COMBINATION:1.2DL+1.2LL-1.2EQ" & vbLf)
                     If n = 10 Then Print(12, "LOAD COMBINATION:0.9DL+1.5EQ" & vbLf)
                     Print(12, "DESIGN FACTORED LOADS: Pu=" & pd & "KN. Mux=" & mux & "KN.M. Muy=" & muy & "KN.M." & vbLf)
                     i1 = InStr(1, ent4(i(k + 1)), "DS2", vbTextCompare)
