@@ -99,27 +99,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Me.Target = target
         End Sub
 
-        Public ReadOnly Property IsNull As Boolean
-            Get
-                Return Target Is Nothing
-            End Get
-        End Property
-
-        Public ReadOnly Property Handle As Long
-            Get
-                Return If(Target Is Nothing, 0, Target.Handle)
-            End Get
-        End Property
-
         Public ReadOnly Property ObjectClass As RXClass
             Get
                 Return New RXClass(Target.DxfName)
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return Hex(Handle)
-        End Function
     End Structure
 
     Public MustInherit Class DBObject
@@ -183,10 +167,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Function
 
         Public Sub UpgradeOpen()
-        End Sub
-
-        Public Sub [Erase]()
-            IsErased = True
         End Sub
 
         Public Sub [Erase](erasing As Boolean)
@@ -263,12 +243,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Public Function GetPoint2dAt(index As Integer) As Point2d
             Return vertices(index)
         End Function
-
-        Public ReadOnly Property NumberOfVertices As Integer
-            Get
-                Return vertices.Count
-            End Get
-        End Property
 
         Public Overrides ReadOnly Property DxfName As String = "LWPOLYLINE"
 
@@ -450,7 +424,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Implements IDisposable
 
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
-            If id.IsNull Then Throw New InvalidOperationException("eNullObjectId")
+            If id.Target Is Nothing Then Throw New InvalidOperationException("eNullObjectId")
             If id.Target.IsErased Then Throw New InvalidOperationException("eWasErased")
             Return id.Target
         End Function
@@ -459,9 +433,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
 
         Public Sub Commit()
-        End Sub
-
-        Public Sub Abort()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -99,10 +99,6 @@ Namespace Autodesk.AutoCAD.EditorInput
             End Get
         End Property
 
-        Public Function GetObjectIds() As ObjectId()
-            Return items.Select(Function(s) s.ObjectId).ToArray()
-        End Function
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return items.GetEnumerator()
         End Function
@@ -134,10 +130,6 @@ Namespace Autodesk.AutoCAD.EditorInput
     Public Class Editor
         Public Shared Property Input As TextReader = Console.In
         Public Shared Property Output As TextWriter = Console.Out
-
-        Public Sub WriteMessage(message As String)
-            Output.Write(message)
-        End Sub
 
         ''' <summary>Reads the next line of Input, echoed, keeping WinForms messages flowing while it waits.</summary>
         Friend Shared Function ReadLine() As String

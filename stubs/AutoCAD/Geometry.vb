@@ -10,12 +10,9 @@ Namespace Autodesk.AutoCAD.Geometry
             Me.X = x : Me.Y = y : Me.Z = z
         End Sub
 
-        Public Function DistanceTo(p As Point3d) As Double
-            Return Math.Sqrt((p.X - X) ^ 2 + (p.Y - Y) ^ 2 + (p.Z - Z) ^ 2)
-        End Function
-
+        ''' <summary>Equal within the host's default tolerance of 1e-10.</summary>
         Public Shared Operator =(a As Point3d, b As Point3d) As Boolean
-            Return a.DistanceTo(b) <= 0.0000000001
+            Return Math.Sqrt((a.X - b.X) ^ 2 + (a.Y - b.Y) ^ 2 + (a.Z - b.Z) ^ 2) <= 0.0000000001
         End Operator
 
         Public Shared Operator <>(a As Point3d, b As Point3d) As Boolean
@@ -39,10 +36,6 @@ Namespace Autodesk.AutoCAD.Geometry
             Return New Vector2d(p.X - X, p.Y - Y)
         End Function
 
-        Public Function DistanceTo(p As Point2d) As Double
-            Return GetVectorTo(p).Length
-        End Function
-
         Public Overrides Function ToString() As String
             Return String.Format(Globalization.CultureInfo.InvariantCulture, "({0},{1})", X, Y)
         End Function
@@ -55,12 +48,6 @@ Namespace Autodesk.AutoCAD.Geometry
         Public Sub New(x As Double, y As Double)
             Me.X = x : Me.Y = y
         End Sub
-
-        Public ReadOnly Property Length As Double
-            Get
-                Return Math.Sqrt(X * X + Y * Y)
-            End Get
-        End Property
 
         ''' <summary>Angle from +X, counterclockwise, in radians from 0 up to 2 pi.</summary>
         Public ReadOnly Property Angle As Double
