@@ -79,7 +79,7 @@ Partial Public Class FootingCalculator
                             ptlab1(labelnumber) = pt
                             labellayer(labelnumber) = buffer2(1)
                             ' The label text is read from the separate ELTAVIO data, replacing
-                            ' what the CADMAX read left in buffer2.
+                            ' what the VALLETRO read left in buffer2.
                             GETEXTDATA(dbobj, buffer1, buffer2, "ELTAVIO")
                             labelstr(labelnumber) = buffer2(1)
                         End If
@@ -343,7 +343,7 @@ SK2:
                     newpt(3) = ptline.GetPoint2dAt(3)
 
                     GETEXTDATA(dbobj, buffer1, buffer2, "VALLETRO")
-                    ' Only outlines whose CADMAX data has FOOT at characters 3 to 6 are taken, and
+                    ' Only outlines whose VALLETRO data has FOOT at characters 3 to 6 are taken, and
                     ' each must have at least four vertices.
                     If Mid(buffer2(1), 3, 4) = "FOOT" Then
                         brk = brk + 1

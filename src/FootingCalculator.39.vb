@@ -116,7 +116,7 @@ Partial Public Class FootingCalculator
                             If p3d1(ii) = PT1 And pmid(ii) = PT2 Then
                                 Obj.UpgradeOpen()
                                 Dim xData As New ResultBuffer
-                                ' The CADMAX record is replaced only for a deepened beam. The new
+                                ' The VALLETRO record is replaced only for a deepened beam. The new
                                 ' BEAM^width^depth^ head is followed by the original record from
                                 ' field 4 on.
                                 If exdb4(ii) <> "" Then
@@ -483,7 +483,7 @@ Partial Public Class FootingCalculator
         End If
 
         ' DTRY holds the depth read from the record. EXDB4 is non-empty only when the
-        ' minimum-depth rule raised it, and only then is the CADMAX record rewritten.
+        ' minimum-depth rule raised it, and only then is the VALLETRO record rewritten.
         If DMIN > DTRY Then
             EXDB4 = ("BEAM^" & Format(BDCH, "#0") & "^" & Format(DMIN, "#0") & "^")
         Else

@@ -191,7 +191,7 @@ Partial Public Class FootingCalculator
                     pObj = tran.GetObject(objectArray(i).ObjectId, OpenMode.ForRead)
                     Dim fc As Face = pObj
                     GETEXTDATA(pObj, rbf, rb, "VALLETRO")
-                    ' Only faces whose CADMAX string has SLAB as its first field are touched.
+                    ' Only faces whose VALLETRO string has SLAB as its first field are touched.
                     ' Faces made by WALL and FACIA carry WALL or FACIA there instead.
                     If NthField(rb(1), 1, "^") = "SLAB" Then
                         p0 = fc.GetVertexAt(0)
@@ -230,7 +230,7 @@ Partial Public Class FootingCalculator
                             ' Add the Regapp name for the Xdata, default is 1001
                             Rbx.Add(New TypedValue(1001, "VALLETRO"))
                             Rbx.Add(New TypedValue(1000, pd))
-                            ' This buffer replaces the face's CADMAX data with the single rebuilt
+                            ' This buffer replaces the face's VALLETRO data with the single rebuilt
                             ' string.
                             pObj.XData = Rbx
                         End If
@@ -266,7 +266,7 @@ Partial Public Class FootingCalculator
                     GETEXTDATA(pObj, rbf, rb, "VALLETRO")
                     MsgBox(rb(1))
                     ' The current string is offered as the default, so confirming it unchanged
-                    ' rewrites the same value. The entered text replaces the line's whole CADMAX
+                    ' rewrites the same value. The entered text replaces the line's whole VALLETRO
                     ' string.
                     strt = InputBox("eNTER String", , rb(1))
                     pObj.UpgradeOpen()
