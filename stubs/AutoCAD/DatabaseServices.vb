@@ -33,7 +33,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Structure
 
     Public Class ResultBuffer
-        Implements IEnumerable, IDisposable
+        Implements IDisposable
         Private ReadOnly items As New List(Of TypedValue)
 
         Public Sub New(ParamArray values As TypedValue())
@@ -52,16 +52,11 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return New ResultBufferEnumerator(items)
         End Function
 
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return GetEnumerator()
-        End Function
-
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
     Public Class ResultBufferEnumerator
-        Implements IEnumerator
         Private ReadOnly items As List(Of TypedValue)
         Private index As Integer = -1
 
@@ -75,20 +70,10 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             End Get
         End Property
 
-        Private ReadOnly Property Current1 As Object Implements IEnumerator.Current
-            Get
-                Return Current
-            End Get
-        End Property
-
-        Public Function MoveNext() As Boolean Implements IEnumerator.MoveNext
+        Public Function MoveNext() As Boolean
             index += 1
             Return index < items.Count
         End Function
-
-        Public Sub Reset() Implements IEnumerator.Reset
-            index = -1
-        End Sub
     End Class
 
     ''' <summary>Names one object of a database; the stand-in keeps the object itself.</summary>
@@ -399,7 +384,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class BlockTableRecord
         Inherits SymbolTableRecord
-        Implements IEnumerable
         Public Const ModelSpace As String = "*Model_Space"
         Private ReadOnly appended As New List(Of Entity)
 
@@ -415,9 +399,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return appended.Where(Function(e) Not e.IsErased).ToList()
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return Entities().Select(Function(e) e.ObjectId).GetEnumerator()
-        End Function
     End Class
 
     Public Class Transaction
@@ -461,7 +442,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         Public Sub New()
             Dim blocks As New BlockTable(), layers As New LayerTable()
-            For Each table As SymbolTable In {blocks, layers, RegAppTable, linetypes, New SymbolTable()}
+            For Each table As SymbolTable In {blocks, layers, RegAppTable, linetypes}
                 AddObject(table)
             Next
             BlockTableId = blocks.ObjectId : LayerTableId = layers.ObjectId

@@ -80,7 +80,7 @@ Namespace Autodesk.AutoCAD.EditorInput
     End Class
 
     Public Class SelectionSet
-        Implements IEnumerable, IDisposable
+        Implements IDisposable
         Private ReadOnly items As List(Of SelectedObject)
 
         Friend Sub New(ids As IEnumerable(Of ObjectId))
@@ -98,10 +98,6 @@ Namespace Autodesk.AutoCAD.EditorInput
                 Return items(index)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return items.GetEnumerator()
-        End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
