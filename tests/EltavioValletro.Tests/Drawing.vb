@@ -48,15 +48,19 @@ Public Class Drawing
 
     ''' <summary>Answers an open InputBox or MsgBox as a user would, by typing and pressing a button.</summary>
     Private Shared Sub WatchDialogs()
-        For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-            If Not f.Modal OrElse Not f.Visible Then Continue For
-            ' A dialog is answered at the tick after it is first seen, once it has loaded.
-            If f IsNot seen Then seen = f : Return
-            seen = Nothing
-            Dim d = current
-            f.BeginInvoke(Sub() d.AnswerDialog(f))
-            Return
-        Next
+        Try
+            For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                If Not f.Modal OrElse Not f.Visible Then Continue For
+                ' A dialog is answered at the tick after it is first seen, once it has loaded.
+                If f IsNot seen Then seen = f : Return
+                seen = Nothing
+                Dim d = current
+                f.BeginInvoke(Sub() d.AnswerDialog(f))
+                Return
+            Next
+        Catch ex As InvalidOperationException
+            ' A form opened or closed while the list was read, or closed before it was answered: the next tick looks again.
+        End Try
     End Sub
 
     Private Sub AnswerDialog(f As Form)
