@@ -22,6 +22,7 @@ Namespace CadmaxForms
                 box.Multiline = True
                 box.Height = 120
                 box.ScrollBars = ScrollBars.Vertical
+                ClientSize = New Size(ClientSize.Width, Controls(0).PreferredSize.Height)
                 box.Text = ranges
                 AddHandler box.TextChanged, Sub() WriteRanges()
             End If

@@ -130,7 +130,8 @@ Namespace Autodesk.AutoCAD.EditorInput
         ''' <summary>Reads the next line of Input, echoed, keeping WinForms messages flowing while it waits.</summary>
         Friend Shared Function ReadLine() As String
             Output.Flush()
-            Dim pending = Input.ReadLineAsync()
+            Dim reader = Input
+            Dim pending = Threading.Tasks.Task.Run(Function() reader.ReadLine())
             While Not pending.Wait(20)
                 System.Windows.Forms.Application.DoEvents()
             End While
