@@ -101,12 +101,12 @@ Partial Public Class FootingCalculator
                 pan1 = "#" & a1 & "@" & a2
                 pan2 = "#" & a3 & "@" & a4
 
-                current_layer = pfstaird.LRNAME
-                SetLayer(current_layer)
                 CLS_Point = New PromptPointOptions("")
                 CLS_Point.Message = vbLf & "pick point to start staircase detailing:"
                 getstairheight = acDoc.Editor.GetPoint(CLS_Point)
                 startpt_stair = getstairheight.Value
+                current_layer = pfstaird.LRNAME
+                SetLayer(current_layer)
                 landingArea2ndsetTRLdr_interiorcorner1 = New Point2d(startpt_stair.X, startpt_stair.Y)
                 StrtPt_stair = New Point2d(startpt_stair.X, startpt_stair.Y)
                 TR = CSng(pfstaird.tr.ToString)

@@ -652,10 +652,10 @@ Partial Public Class FootingCalculator
                         Print(12, """Long Column-""" & ABM & ",,," & vbLf)
                     End If
                     If NthField(STELBS(I), 2, "^") = "C" Then
-                        ' For a circular column the area is pc percent of the diameter squared
-                        ' times a fixed factor. Example: pc=2 and D=400 give 0.02*0.0535714*160000
-                        ' = 171 mm2.
-                        AREQ = PCENT / 100 * 0.05357142857142857 * PUX2 ^ 2
+                        ' For a circular column the area is pc percent of the gross area, 0.785 (pi/4)
+                        ' times the diameter squared, as in DESPROC. Example: pc=0.3 and D=400 give
+                        ' 0.003*0.785*160000 = 377 mm2.
+                        AREQ = PCENT / 100 * 0.785 * PUX2 ^ 2
                         Print(12, """Pu/FckD2=""" & "," & CONVAL(PUX32, 5, 3) & ",," & vbLf & """Mux/FckD3=""" & "," & CONVAL(PUY32, 5, 3) & ",," & vbLf & """Muy/FckD3=""" & "," & CONVAL(PUZ32, 5, 3) & ",," & vbLf)
                         Print(12, """pc=""" & "," & PCENT & ",," & vbLf & """Areq=""" & "," & CONVAL(AREQ, 8, 0) & ",mm2," & vbLf)
                         Print(12, """FROM CHARTS Mux1/FckD3=""" & "," & CONVAL(MUX1, 5, 3) & ",," & vbLf & """Muy1/FckD3=""" & "," & CONVAL(MUY1, 5, 3) & ",," & vbLf)

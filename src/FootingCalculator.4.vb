@@ -272,7 +272,7 @@ DEFLEND1:
 
         If NP = 1 Then
             Print(2, "SLAB THICKNESS=" & CONVAL(thk, 5, 0) & "mm." & "TOTAL LOAD=" & CONVAL(tl, 5, 2) & "KN/M2" & Chr(10))
-            Print(3, "SLAB THICKNESS=," & Format(thk, "##") & ",mm.," & Chr(10) & "TOTAL LOAD=," & Format(tl, "##") & ",KN/M2," & Chr(10))
+            Print(3, "SLAB THICKNESS=," & Format(thk, "##") & ",mm.," & Chr(10) & "TOTAL LOAD=," & Format(tl, "#0.00") & ",KN/M2," & Chr(10))
             Print(2, "DESIGN MOMENT=" & CONVAL(dm, 8, 2) & "KN.M." & "Mu/bd2=" & CONVAL(mub, 5, 3) & "N/mm2" & Chr(10))
             Print(3, "DESIGN MOMENT=," & Format(dm, "#0.00") & ",KN.M.," & Chr(10) & "Mu/bd2=," & Format(mub, "#0.000") & ",N/mm2," & Chr(10))
             Print(2, "% STEEL REQUIREMENT=" & CONVAL(pt, 5, 3) & "AREA OF STEEL/M.WIDTH=" & CONVAL(dd, 8, 0) & "mm2" & Chr(10))

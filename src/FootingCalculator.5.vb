@@ -433,7 +433,7 @@ NEXTJ:
 
         'INSTANTHIC EXCLUDING SHRINK'
         DISPL1 = 0.013020833333333334 * (MX1 / 0.125) * TLOAD * Pow((LX * 1000#), 4) / (FCM * Ie)
-        If Not (N = 9) Or Not (N = 6) Then DISPL1 = DISPL1 * 0.3
+        If Not (N = 9 Or N = 6) Then DISPL1 = DISPL1 * 0.3
 
         'DEFLECTION DUE TO SHRINK'
         PSTEEL = 100# * ACRR / (1000# * EDG)
@@ -443,7 +443,7 @@ NEXTJ:
         CUR2 = ER * SH / TN
         DELFS6 = MX1 / 0.125
         DISPL2 = DELFS6 * CUR2 * Pow((LX * 1000#), 2)
-        If Not (N = 9) Or Not (N = 6) Then DISPL2 = DISPL2 * 0.3
+        If Not (N = 9 Or N = 6) Then DISPL2 = DISPL2 * 0.3
 
         'LONG TERM CHK DEFL FOR LOAD
         CON3 = FCM / 2.6
@@ -467,7 +467,7 @@ NEXTJ:
         'CREEP OF CONCRETE FOR TOTAL LOAD'
         DISPL4 = DISPL3 * 1.6
 
-        If Not (N = 9) Or Not (N = 6) Then
+        If Not (N = 9 Or N = 6) Then
             DISPL3 = DISPL3 * 0.3
             DISPL4 = DISPL4 * 0.3
         End If

@@ -159,6 +159,24 @@ Public Class ColumnFootingTests
     End Sub
 
     <Fact>
+    Public Sub CircularColumnReportsGiveTheSameSteelArea()
+        Dim d As New Drawing()
+        Grid(d)
+        d.Plugin.ActiveColumnForm.Panel1 = False
+        d.Plugin.ActiveColumnForm.DCD = 400
+        d.Run("COLUMN", "0,0")
+        ' pc = 0.3 % of a 400 mm circle: 0.003 * 0.785 * 400^2 = 377 mm2
+        Const design = "^DS1^66.23^23.10^15.68^DS2^0^0^0.020^0.023^0.010^0.3^0.036^0.038^1721^0.038^1.000^0.897^DS3^400^400^377^6^12^^^8^175^"
+        Joint(d, 0, 0, 0, "VALLETRO", "TLD^34.15^10.00^DMU^0^11.66^90^8.01^LMU^0^3.74^90^2.44^", "ELTAVIO", "1" & design)
+        Joint(d, 0, 0, 3, "VALLETRO", "TLD^34.15^10.00^DMD^0^11.66^90^8.01^LMD^0^3.74^90^2.44^", "ELTAVIO", "1" & design)
+        d.Plugin.pfdespro.memb = "COLUMN"
+        d.Run("DESPROC", "ALL")
+        d.Run("DESPEXEL", "ALL")
+        Assert.Contains("pc=0.3%Areq=377mm2", Lines(d, "TEST.OUT").Select(Function(l) l.Replace(" ", "")))
+        Assert.Contains("""Areq="",377,mm2,", Lines(d, "TEST.CSV").Select(Function(l) l.Replace(" ", "")))
+    End Sub
+
+    <Fact>
     Public Sub FootingReportsTakeTheMomentOfAnEdgeFootingWithNegativeEccentricity()
         ' A column at the right edge (RX) gets a negative X eccentricity and cantilevers the whole
         ' footing length less half the column.

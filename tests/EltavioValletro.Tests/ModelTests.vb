@@ -72,6 +72,22 @@ Public Class ModelTests
         Assert.Contains("TYPE OF SLAB:ONEWAY SLAB", report)
         Assert.Contains("TYPE OF SLAB:CANTILEVER SLAB", report)
         Assert.Contains("SHORT SPAN RODS=,#8@150,,", d.ReadFile("SLABDESIGN.CSV"))
+        ' The one-way slab's total load is written with two decimals, as in the report.
+        Dim oneWay = d.ReadFile("SLABDESIGN.CSV").Split({"TYPE OF SLAB:"}, StringSplitOptions.None)(2)
+        Assert.Contains("TOTAL LOAD=,6.50,KN/M2,", oneWay)
+    End Sub
+
+    <Fact>
+    Public Sub TwoWaySlabWithBoundaryCodeNineKeepsItsFullDeflectionAndIsDesignedThicker()
+        ' Codes 6 and 9 are left out of the 0.3 reduction of the computed deflections; with it,
+        ' this slab passed at 150 mm with #10@125.
+        Dim d As New Drawing()
+        d.Plugin.pfslabinput.ll = 3
+        d.Plugin.pfslabinput.lp = 0
+        d.Plugin.pfslabinput.stk = 150
+        d.Answer("9")
+        d.Run("SLAB", "0,0", "5,0", "5,6", "0,6", "1", "T", "Y", "3")
+        Assert.StartsWith("SLAB^1^T^3^1^0^9^;200^8^100^", Drawing.Record(d.Entities().Single(), "VALLETRO"))
     End Sub
 
     <Fact>

@@ -1,6 +1,8 @@
 ' Tests of the slab and stair detail jobs: SLABD and STAIRD on slabs made by SLAB.
 Imports System.Windows.Forms
 Imports Autodesk.AutoCAD.DatabaseServices
+Imports Autodesk.AutoCAD.EditorInput
+Imports StandIn
 
 Public Class SlabStairTests
 
@@ -100,6 +102,38 @@ Public Class SlabStairTests
         Dim table = form.Controls.OfType(Of TableLayoutPanel)().Single()
         Dim shown = Function(field As String) table.Controls(table.Controls.IndexOf(table.Controls.OfType(Of Label)().First(Function(l) l.Text.StartsWith(field & " "))) + 1).Text
         Assert.Equal({"2.4", "1.2"}, {shown("Hdist"), shown("Vdist")})
+    End Sub
+
+    ''' <summary>Answers the prompts with the given lines and, as each start point is typed, types
+    ''' the next layer name into the STAIRDINPUT form, as a user fills it while the prompt waits.</summary>
+    Private Class LayerTyping
+        Inherits StringReader
+        Private ReadOnly form As CadmaxForms.STAIRDINPUT
+        Private ReadOnly layers As Queue(Of String)
+
+        Public Sub New(form As CadmaxForms.STAIRDINPUT, lines As String(), ParamArray layers As String())
+            MyBase.New(String.Join(vbLf, lines))
+            Me.form = form
+            Me.layers = New Queue(Of String)(layers)
+        End Sub
+
+        Public Overrides Function ReadLine() As String
+            Dim line = MyBase.ReadLine()
+            If line IsNot Nothing AndAlso line.Contains(",") Then form.LRNAME = layers.Dequeue()
+            Return line
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub StairdDrawsEachSectionOnTheLayerTypedForIt()
+        Dim d As New Drawing()
+        StairSlab(d, 0, 3, 1.5)
+        StairSlab(d, 5, 3, 1.5)
+        Editor.Input = New LayerTyping(d.Plugin.pfstaird, {"ALL", "20,0", "30,0"}, "STAIR1", "STAIR2")
+        CommandLine.Execute("STAIRD")
+        Dim steps = d.Entities().OfType(Of Polyline)()
+        Assert.Equal(13, steps.Count(Function(p) p.Layer = "STAIR1"))
+        Assert.Equal(13, steps.Count(Function(p) p.Layer = "STAIR2"))
     End Sub
 
 End Class
