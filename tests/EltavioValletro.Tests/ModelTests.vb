@@ -85,9 +85,10 @@ Public Class ModelTests
         d.Plugin.pfslabinput.ll = 3
         d.Plugin.pfslabinput.lp = 0
         d.Plugin.pfslabinput.stk = 150
+        d.Plugin.pfslabinput.mrd = 10
         d.Answer("9")
         d.Run("SLAB", "0,0", "5,0", "5,6", "0,6", "1", "T", "Y", "3")
-        Assert.StartsWith("SLAB^1^T^3^1^0^9^;200^8^100^", Drawing.Record(d.Entities().Single(), "VALLETRO"))
+        Assert.StartsWith("SLAB^1^T^3^1^0^9^;200^10^175^", Drawing.Record(d.Entities().Single(), "VALLETRO"))
     End Sub
 
     <Fact>
