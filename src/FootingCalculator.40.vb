@@ -212,8 +212,9 @@ Partial Public Class FootingCalculator
             ASTRA([IF]) = 3.14 * ARION([IF]) ^ 2 / 4
         Next [IF]
         DIA = CType(BeamInput.DIAMAIN, Single) : PIF = DIA
-        For [IF] = 0 To 6
-            If PIF = ARION([IF]) Then GoTo 9
+        ' A bar that is not in the table takes the next size up, and one above it the last, 25 mm.
+        For [IF] = 0 To 5
+            If ARION([IF]) >= PIF Then GoTo 9
         Next [IF]
 9:      Do While [IF] < 6
             TEMP = 2 * ASTRA([IF]) + 3 * ASTRA([IF] + 1)

@@ -114,6 +114,19 @@ Public Class BeamDesignTests
     End Sub
 
     <Fact>
+    Public Sub AMainBarNotInTheTableTakesTheNextSizeUp()
+        ' 14 mm takes 16 mm (three bars for 500 mm2) and 32 mm the largest, 25 mm (two bars).
+        Dim d As New Drawing()
+        Dim ex As String = ""
+        d.Plugin.BeamInput.DIAMAIN = 14
+        d.Plugin.STEEL2(1000, 500, ex)
+        Assert.Equal("3^16^0^0^", ex)
+        d.Plugin.BeamInput.DIAMAIN = 32
+        d.Plugin.STEEL2(1000, 500, ex)
+        Assert.Equal("2^25^0^0^", ex)
+    End Sub
+
+    <Fact>
     Public Sub ReportsWriteEachBeamsAnalysisAndDesign()
         Dim d = Frame()
         d.Run("DBEAM", "ALL")
