@@ -199,6 +199,12 @@ Public Class ColumnFootingTests
         Assert.StartsWith("ISFOOT^^LFT^500^SBC^200.00^ELX^1.70^ELY^1.70^", rec)
         Assert.Equal(-0.85, foots(0).GetPoint2dAt(0).X, 3)
         Assert.Equal(-0.85, foots(0).GetPoint2dAt(0).Y, 3)
+        ' FOOTD passes over a polyline of two vertices that is not a footing.
+        Dim db = Autodesk.AutoCAD.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Dim other As New Polyline()
+        other.AddVertexAt(0, New Point2d(10, 10), 0, 0, 0)
+        other.AddVertexAt(1, New Point2d(12, 10), 0, 0, 0)
+        db.ModelSpace.AppendEntity(other)
         Dim before = d.Entities().Count
         d.Run("FOOTD", "ALL", "30,0")
         Assert.Equal({"A1,B1", "ISFOOTLFT" & rec.Substring(rec.IndexOf("^LFT^") + 4)}, Lines(d, "FOOTD.TXT"))
