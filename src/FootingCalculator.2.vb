@@ -201,10 +201,12 @@ Partial Public Class FootingCalculator
         ptD = ACADDOC.Editor.GetPoint(ppo)
         If ptD.Status = PromptStatus.Cancel Then Exit Sub
         Dim pintrslt As PromptIntegerResult = ACADDOC.Editor.GetInteger("Enter slab no:") ' integer for slab no
+        If pintrslt.Status = PromptStatus.Cancel Then Exit Sub
         M = pintrslt.Value
         ' The reply is compared whole after upper-casing, so only O, T or C selects a design.
         ' Any other reply still draws the face but stores an empty record.
         Dim ps1 As PromptResult = ACADDOC.Editor.GetString(vbLf + "Oneway/Twoway/Cantiliver slab")
+        If ps1.Status = PromptStatus.Cancel Then Exit Sub
         S2 = UCase(ps1.StringResult)
         ' The values ll, ff and lp from the input form become fields 4, 5 and 6 of the record.
         B1 = pfslabinput.LRNAME.ToString
@@ -216,11 +218,13 @@ Partial Public Class FootingCalculator
         ' the drawing before use.
         RegApp("VALLETRO")  ' register application created by valletro
         Dim ps4 As PromptResult = ACADDOC.Editor.GetString(vbLf + "Enter Elevation of corners are same?<Yes/No>")
+        If ps4.Status = PromptStatus.Cancel Then Exit Sub
         Dim SZ As Double, S4 As String
         S4 = UCase(ps4.StringResult)
         ' Only the first letter is checked, so Y, y and Yes all mean one common elevation.
         If UCase(Mid(S4, 1, 1)) = "Y" Then
             Dim getdbl2 As PromptDoubleResult = ACADDOC.Editor.GetDouble(vbLf + "Enter elevation of corners in M.:")
+            If getdbl2.Status = PromptStatus.Cancel Then Exit Sub
             SZ = getdbl2.Value
             A1 = New Point3d(Format(ptA.Value.X, "#0.000"), Format(ptA.Value.Y, "#0.000"), Format(SZ, "#0.000"))
             B11 = New Point3d(Format(ptB.Value.X, "#0.000"), Format(ptB.Value.Y, "#0.000"), Format(SZ, "#0.000"))
@@ -228,15 +232,19 @@ Partial Public Class FootingCalculator
             D1 = New Point3d(Format(ptD.Value.X, "#0.000"), Format(ptD.Value.Y, "#0.000"), Format(SZ, "#0.000"))
         Else
             Dim getdbl As PromptDoubleResult = ACADDOC.Editor.GetDouble(vbLf + "Enter elevation of point-1 in M.:")
+            If getdbl.Status = PromptStatus.Cancel Then Exit Sub
             SZ = getdbl.Value
             A1 = New Point3d(Format(ptA.Value.X, "#0.000"), Format(ptA.Value.Y, "#0.000"), Format(SZ, "#0.000"))
             getdbl = ACADDOC.Editor.GetDouble(vbLf + "Enter elevation of point-2 in M.:")
+            If getdbl.Status = PromptStatus.Cancel Then Exit Sub
             SZ = getdbl.Value
             B11 = New Point3d(Format(ptB.Value.X, "#.000"), Format(ptB.Value.Y, "#.000"), Format(SZ, "#0.000"))
             getdbl = ACADDOC.Editor.GetDouble(vbLf + "Enter elevation of point-3 in M.:")
+            If getdbl.Status = PromptStatus.Cancel Then Exit Sub
             SZ = getdbl.Value
             C1 = New Point3d(Format(ptC.Value.X, "#.000"), Format(ptC.Value.Y, "#.000"), Format(SZ, "#0.000"))
             getdbl = ACADDOC.Editor.GetDouble(vbLf + "Enter elevation of point-4 in M.:")
+            If getdbl.Status = PromptStatus.Cancel Then Exit Sub
             SZ = getdbl.Value
             D1 = New Point3d(Format(ptD.Value.X, "#.000"), Format(ptD.Value.Y, "#.000"), Format(SZ, "#0.000"))
         End If

@@ -178,6 +178,10 @@ Public Class ModelTests
         d.Run("SLAB", "0,0", "5,0", "5,4", "0,4", "1", "O", "Y", "3")
         d.Answer("1", "")
         d.Run("SLAB", "0,0", "5,0", "5,4", "0,4", "1", "C", "Y", "3")
+        ' Nor when it is cancelled at a prompt after its points.
+        For Each replies In {({"ESC"}), ({"1", "ESC"}), ({"1", "T", "ESC"}), ({"1", "T", "Y", "ESC"}), ({"1", "T", "N", "3", "ESC"})}
+            d.Run("SLAB", {"0,0", "5,0", "5,4", "0,4"}.Concat(replies).ToArray())
+        Next
         Assert.Empty(d.Entities())
     End Sub
 
