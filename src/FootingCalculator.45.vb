@@ -23,6 +23,8 @@ Partial Public Class FootingCalculator
             Dim EP As String = LineInput(3)
             Dim DISTB As String = LineInput(3)
             Dim REC As String = LineInput(3)
+            ' A beam that DBEAM has not designed has no record and is passed over.
+            If REC = "" Then Continue While
             Dim pp As New PromptPointOptions("")
             pp.Message = ControlChars.Lf & "Pick point for beam " & NthField(SP, 1, "^") & "," & NthField(SP, 2, "^") & " - " & NthField(EP, 1, "^") & "," & NthField(EP, 2, "^") & ": "
             Dim PP2 As PromptPointResult = doc.Editor.GetPoint(pp)

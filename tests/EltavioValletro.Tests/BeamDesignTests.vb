@@ -46,6 +46,9 @@ Public Class BeamDesignTests
         d.Plugin.BeamInput.elevmax = 2
         d.Run("DBEAM", "ALL")
         Assert.Null(Drawing.Record(Beam(d, 0, 0, 5, 0), "CADMAX3"))
+        ' BEAMD passes over the beams that are not designed.
+        d.Run("BEAMD", "ALL", "20,0")
+        Assert.DoesNotContain(d.Entities(), Function(e) e.Layer = "BEAMD")
         d.Plugin.BeamInput.elevmax = 3
         d.Run("DBEAM", "ALL")
         Dim span = Beam(d, 0, 0, 5, 0)
