@@ -116,25 +116,25 @@ Partial Public Class FootingCalculator
         For i = 1 To m
             strtot(i) = ""
         Next
-        Dim strtyp(5000) As String
-        Dim pointer(5000) As Integer
-        Dim line_type_id(5000) As Integer
-        Dim mxfemd(5000) As Single
-        Dim mxfwmd(5000) As Single
-        Dim mxfwmu(5000) As Single
-        Dim mxq(5000) As Single
-        Dim myq(5000) As Single
-        Dim mzq(5000) As Single
-        Dim mxw(5000) As Single
-        Dim myw(5000) As Single
-        Dim mzw(5000) As Single
-        Dim mxb(5000) As Single
-        Dim myb(5000) As Single
-        Dim mzb(5000) As Single
+        Dim strtyp(ss_count) As String
+        Dim pointer(ss_count) As Integer
+        Dim line_type_id(ss_count) As Integer
+        Dim mxfemd(ss_count) As Single
+        Dim mxfwmd(ss_count) As Single
+        Dim mxfwmu(ss_count) As Single
+        Dim mxq(ss_count) As Single
+        Dim myq(ss_count) As Single
+        Dim mzq(ss_count) As Single
+        Dim mxw(ss_count) As Single
+        Dim myw(ss_count) As Single
+        Dim mzw(ss_count) As Single
+        Dim mxb(ss_count) As Single
+        Dim myb(ss_count) As Single
+        Dim mzb(ss_count) As Single
         Dim datall As String
         Dim dataalpha As String
         Dim datanum As String
-        Dim data11(5000) As String
+        Dim data11(ss_count) As String
         Dim ddd(1) As Object
         Dim xlcol As Single
         Dim ylcol As Single

@@ -88,7 +88,7 @@ Partial Public Class FootingCalculator
         Dim MassDL1, MassDL2, MassDL1Ex, MassDL2Ex As String
         Dim DirSlab, DirBeam As String
         Dim Matched As Boolean
-        Dim TowardsMember As Integer
+        Dim TowardsMember As String
 
         ' Only LINE and 3DFACE entities are read. The first ^ field of the VALLETRO record decides
         ' the kind, and anything else is skipped. Counters are incremented before storing, so
@@ -1204,6 +1204,7 @@ Partial Public Class FootingCalculator
                 ' With NoPts above 2, the load is directed TOWARDS the member number of the first
                 ' beam that lies along the slab's shorter edge, drawn either way, within the edge or
                 ' over it, as PMATCH tells. The shorter edge is 1-2 when LCF < HCF, otherwise 2-3.
+                ' A slab with no such beam is written without TOWARDS, as with fewer points.
                 If NoPts > 2 Then
                     If LCF < HCF Then
                         DirSlab = DCOSINE(SlabX1(i), SlabX2(i))
@@ -1214,14 +1215,14 @@ Partial Public Class FootingCalculator
                                 If Matched Then Exit For
                             End If
                         Next
-                        TowardsMember = MECin(k)
+                        TowardsMember = If(k <= m1, " TOWARDS " & MECin(k), "")
 
                         If MassDL1Ex = "" Then
-                            MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
-                            MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
+                            MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         Else
-                            MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
-                            MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
+                            MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         End If
                     Else
                         DirSlab = DCOSINE(SlabX2(i), SlabX3(i))
@@ -1232,13 +1233,13 @@ Partial Public Class FootingCalculator
                                 If Matched Then Exit For
                             End If
                         Next
-                        TowardsMember = MECin(k)
+                        TowardsMember = If(k <= m1, " TOWARDS " & MECin(k), "")
                         If MassDL1Ex = "" Then
-                            MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
-                            MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
+                            MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         Else
-                            MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
-                            MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY TOWARDS " & TowardsMember
+                            MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         End If
                     End If
                 End If

@@ -90,7 +90,8 @@ Public Class LoadAnalysisTests
     End Sub
 
     ''' <summary>A one-way slab spanning its long way (code 3) on beams drawn against its corners,
-    ''' and a row of beams with facias on two of every three.</summary>
+    ''' one without beams on its short edges, and a row of beams with facias on two of every
+    ''' three.</summary>
     <Fact>
     Public Sub BeamloadNamesTheOneWayMemberAndWrapsLongMemberLoadLines()
         Dim d As New Drawing()
@@ -103,9 +104,15 @@ Public Class LoadAnalysisTests
             d.Run("BEAM", 5 * i & ",-5", 5 * i + 5 & ",-5")
             If i Mod 3 < 2 Then d.Run("FACIA", 5 * i & ",-5", 5 * i + 5 & ",-5")
         Next
+        ' A second such slab has beams on its long edges only, so no member is named.
+        d.Run("BEAM", "13,10", "13,17")
+        d.Run("BEAM", "10,17", "10,10")
+        d.Answer("3")
+        d.Run("SLAB", "10,10", "13,10", "13,17", "10,17", "2", "O", "Y", "3")
         d.Run("BEAMLOAD", "ALL")
         Dim std = d.ReadFile("TEST.STD")
         Assert.Contains(" GY TOWARDS 1" & vbLf, std)
+        Assert.Contains(" ZRA -17 -10 GY" & vbLf, std)
         Assert.Contains("5 TO 6 8 TO 9 11 TO 12 14 TO 15 17 TO 18 20 TO 21 23 TO 24 26 TO 27 TRAP -" & vbLf & "GY -1.5 -1.5 0 5" & vbLf, std)
         Assert.All(std.Split({vbLf}, StringSplitOptions.None), Sub(l) Assert.InRange(l.Length, 0, 80))
     End Sub
@@ -186,7 +193,8 @@ Public Class LoadAnalysisTests
     End Sub
 
     ''' <summary>Selections and files longer than the 1001 or 5001 entries that the commands once
-    ''' held: 5002 lines with a record of no kind, and a STAAD member file of 5002 lines.</summary>
+    ''' held: 5002 lines with a record of no kind, a STAAD member file of 5002 lines, and 5003
+    ''' level points.</summary>
     <Fact>
     Public Sub CommandsTakeALargeSelection()
         Dim d As New Drawing()
@@ -208,11 +216,23 @@ Public Class LoadAnalysisTests
         d.Answer("0,1", "300,600")
         d.Run("BMCH", "ALL")
         d.Plugin.pfdespro.memb = "FOOT"
-        For Each name In {"DFOOT", "DCOLUMN", "DESPROC", "STAADWLIMPORT"}
+        For Each name In {"DFOOT", "DESPROC", "STAADWLIMPORT"}
             d.Run(name, "ALL")
         Next
         d.Run("STAADIMPORT", Hex(d.Entities()(0).Handle))
         Assert.Equal(5002, d.Entities().Count)
+        ' 5001 level points off any column, then a column whose two levels come after them.
+        d.Run("COLUMN", "-5,-5")
+        Using tr = db.TransactionManager.StartTransaction()
+            For i = 0 To 5002
+                Dim p As New DBPoint(If(i < 5001, New Point3d(i, 10, 0), New Point3d(-5, -5, 3 * (i - 5001))))
+                db.ModelSpace.AppendEntity(p)
+                p.XData = New ResultBuffer(New TypedValue(1001, "VALLETRO"), New TypedValue(1000, "TLD^100^10^"))
+            Next
+            tr.Commit()
+        End Using
+        d.Run("DCOLUMN", "ALL")
+        Assert.Contains("^DS3^", Drawing.Record(d.Entities().Last(), "ELTAVIO"))
     End Sub
 
 End Class
