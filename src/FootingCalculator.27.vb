@@ -164,7 +164,7 @@ Partial Public Class FootingCalculator
             FileOpen(1, "COLD.TXT", Microsoft.VisualBasic.OpenMode.Input)
             FileOpen(2, "COLDM.TXT", Microsoft.VisualBasic.OpenMode.Output)
             ' COLDM.TXT starts with the range count. Each column then has its two header lines, a
-            ' "range^size^" line and the chosen bar line for each range, and ";".
+            ' "range^size^" line and the chosen bar line, or ";", for each range, and ";".
             Print(2, Format(norcolumn, "#") & vbLf)
             Do While EOF(1) <> True
                 lab3 = LineInput(1)
@@ -173,7 +173,6 @@ Partial Public Class FootingCalculator
                 Print(2, lab4 & vbLf)
                 l1 = 1
                 brk1 = 0
-                selbar = 0
 SJ1:
                 rcb = LineInput(1)
 
@@ -189,9 +188,8 @@ SJ:
                 bar1(brk1) = NthField(lab2(brk1), 4, "^")
                 GoTo SJ1
 SK:
-                ' selbar ends at the bar with the largest bar1, the last of equal ones. When a range
-                ' collected no bars, selbar keeps its value from the column's previous range, or 0
-                ' (an empty line) before its first.
+                ' selbar ends at the bar with the largest bar1, the last of equal ones. A range that
+                ' collected no bars gets ";", as a range the column does not reach.
                 For i = 1 To brk1
                     If i = 1 Then selbar = i
                     If i > 1 Then
@@ -201,7 +199,7 @@ SK:
                     End If
                 Next
                 Print(2, Format(l1, "##") & "^" & colsizetplvl(l1) & "^" & vbLf)
-                Print(2, lab2(selbar) & vbLf)
+                Print(2, If(brk1 = 0, ";", lab2(selbar)) & vbLf)
                 If rcb <> ";" Then
                     l1 = l1 + 1
                     brk1 = 0

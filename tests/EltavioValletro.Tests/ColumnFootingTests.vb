@@ -319,12 +319,18 @@ Public Class ColumnFootingTests
         d.Run("COLUMN", "0,4")
         Joint(d, 0, 4, 0, "VALLETRO", "TLD^1^1^", "ELTAVIO", "")
         Joint(d, 0, 4, 3, "VALLETRO", "TLD^1^1^", "ELTAVIO", "")
+        ' B2 has no level in the upper range, but one above it.
+        d.Plugin.ActiveColumnForm.Elev2 = 15
+        d.Run("COLUMN", "5,4")
+        Joint(d, 5, 4, 0, "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^450^1500^8^16^^^8^175^")
+        Joint(d, 5, 4, 15, "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^450^1500^8^16^^^8^175^")
         d.Plugin.pfcoldsel.ranges = "0,9,LOWER" & vbCrLf & "9,12,UPPER"
         d.Run("COLDSEL")
         d.Run("COLUMND", "ALL", "20,0")
-        Assert.Equal({"3", "2", "A1", "COLUMN^R^300^450^0^", "1^LOWER^", "DS3^300^450^1500^8^16^^^8^175^", "2^UPPER^", "DS3^300^450^452^4^12^^^8^175^",
+        Assert.Equal({"4", "2", "A1", "COLUMN^R^300^450^0^", "1^LOWER^", "DS3^300^450^1500^8^16^^^8^175^", "2^UPPER^", "DS3^300^450^452^4^12^^^8^175^",
                       "B1", "COLUMN^R^300^450^0^", "1^LOWER^", ";", "2^UPPER^", "DS3^300^300^904^8^12^^^8^175^",
-                      "A2", "COLUMN^R^300^450^0^", "1^LOWER^", ";", ";", ";"}, Lines(d, "COLD1.TXT"))
+                      "A2", "COLUMN^R^300^450^0^", "1^LOWER^", ";", ";", ";",
+                      "B2", "COLUMN^R^300^450^0^", "1^LOWER^", "DS3^300^450^1500^8^16^^^8^175^", "2^UPPER^", ";"}, Lines(d, "COLD1.TXT"))
     End Sub
 
     <Fact>
