@@ -28,14 +28,14 @@ Partial Public Class FootingCalculator
             Dim v, cnt As Integer
             cnt = selSet.Count
 
-            ' Index 0 is unused, so up to 5000 columns and 5000 labels fit.
+            ' Index 0 is unused, and the selection count bounds the columns and labels.
             Dim selectedObj(cnt) As SelectedObject
-            Dim ptcol1(5000), ptcol2(5000) As Point3d
-            Dim ptlab1(5000) As Point3d
-            Dim collayer(5000), labellayer(5000), labelstr(5000) As String
+            Dim ptcol1(cnt), ptcol2(cnt) As Point3d
+            Dim ptlab1(cnt) As Point3d
+            Dim collayer(cnt), labellayer(cnt), labelstr(cnt) As String
             Dim buffer1(1), buffer2(1), buffer3(1) As Object
             Dim colnumberr, labelnumber As Integer
-            Dim usedcol(5000) As Integer
+            Dim usedcol(cnt) As Integer
             Dim trans As Transaction
             Dim dbobj As DBObject
             trans = db.TransactionManager.StartTransaction()
@@ -213,8 +213,8 @@ SK:
             FileClose(1)
             FileClose(2)
 
-            Dim flag1(5000) As Integer
-            Dim footlab(5000), footlab1(5000) As String
+            Dim flag1(cnt) As Integer
+            Dim footlab(cnt), footlab1(cnt) As String
             ' Blocks are held by selection count and up to 100 ranges, so lineno must not exceed
             ' cnt and norcolumn must not exceed 100.
             Dim secbeamheader(cnt, 100) As String
@@ -245,7 +245,7 @@ SI:
 
 
             'READ FOOTING IN COLDM.TXT AND CONVERT IT INTO COLD1.TXT
-            Dim foot(5000) As String
+            Dim foot(cnt) As String
             Dim brk3 As Integer
             Dim find1 As Integer
             brk3 = 0

@@ -233,6 +233,12 @@ Public Class LoadAnalysisTests
         End Using
         d.Run("DCOLUMN", "ALL")
         Assert.Contains("^DS3^", Drawing.Record(d.Entities().Last(), "ELTAVIO"))
+        For Each name In {"GRIDX.TXT", "GRIDY.TXT"}
+            File.WriteAllText(Path.Combine(d.Folder, name), "1" & vbLf & "-5.000" & vbLf)
+        Next
+        d.Run("COLDSEL")
+        d.Run("COLUMND", "ALL", "20,0")
+        Assert.Contains("DS3^", d.ReadFile("COLD1.TXT"))
     End Sub
 
 End Class
