@@ -23,7 +23,7 @@ Partial Public Class FootingCalculator
     End Function
 #Region "DBEAM"
     <CommandMethod("DBEAM")> Public Sub DBEAM()
-        BeamInput.Show()
+        BeamDesignForm.Show()
         Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim ed As Editor = doc.Editor
@@ -42,8 +42,8 @@ Partial Public Class FootingCalculator
         Dim exdb2(5000), exdb3(5000), exdb4(5000) As String
 
         j = 0
-        elevmin = BeamInput.elevmin
-        elevmax = BeamInput.elevmax
+        elevmin = BeamDesignForm.elevmin
+        elevmax = BeamDesignForm.elevmax
 
         Using trans As Transaction = db.TransactionManager.StartTransaction
 

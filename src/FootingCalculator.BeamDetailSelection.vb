@@ -34,7 +34,7 @@ Partial Public Class FootingCalculator
     <CommandMethod("BEAMD")>
     Public Sub BEAMDSEL()
 
-        BeamSelectionForm.Show()
+        BeamDetailForm.Show()
 
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
@@ -62,8 +62,8 @@ Partial Public Class FootingCalculator
 
         ' Show does not wait for the form to close, so these are the values the form holds at
         ' this moment.
-        lzv = BeamSelectionForm.lzv
-        uzv = BeamSelectionForm.uzv
+        lzv = BeamDetailForm.lzv
+        uzv = BeamDetailForm.uzv
 
         For y = 0 To iEnts - 1
 

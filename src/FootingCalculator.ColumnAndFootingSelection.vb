@@ -16,8 +16,8 @@ Partial Public Class FootingCalculator
 
     <CommandMethod("COLUMND")>
     Public Sub COLDSEL1()
-        ' The whole command is skipped with a message unless ColdselForm is True.
-        If ColdselForm = True Then
+        ' The whole command is skipped with a message unless ColdselDone is True.
+        If ColdselDone = True Then
             Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
             Dim db As Database = doc.Database
             Dim selSet As SelectionSet

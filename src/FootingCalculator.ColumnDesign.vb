@@ -15,7 +15,7 @@ Partial Public Class FootingCalculator
         Dim ss0(5000) As SelectedObject
         Dim ent As DBObject
         Dim tr As Transaction
-        DeepColumnForm.Show()
+        ColumnDesignForm.Show()
         Dim doc As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim ed As Editor = doc.Editor

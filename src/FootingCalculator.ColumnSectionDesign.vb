@@ -8,14 +8,14 @@ Partial Public Class FootingCalculator
         Dim PMIN, DIAM, TDIAM, FCK, FY1, COVER, KX, KY, W, Z, EX, EY, OMEGA, PU, PB, PBX, PBY, PBC, ALPHAX, ALPHAY, EXX, EYY, XX, YY, ZZ, MUX, MUY, A, B, IOV, EMX0, EMY0 As Single
         Dim EMIN, SLENDER As Boolean
         Dim LLINKS, LREB, FF, GG, j As Integer
-        PMIN = DeepColumnForm.pmin
-        DIAM = DeepColumnForm.diamain
-        TDIAM = DeepColumnForm.diatie
-        EMIN = DeepColumnForm.emin
-        SLENDER = DeepColumnForm.slender
-        FCK = DeepColumnForm.fck
-        FY1 = DeepColumnForm.fy1
-        COVER = DeepColumnForm.cover
+        PMIN = ColumnDesignForm.pmin
+        DIAM = ColumnDesignForm.diamain
+        TDIAM = ColumnDesignForm.diatie
+        EMIN = ColumnDesignForm.emin
+        SLENDER = ColumnDesignForm.slender
+        FCK = ColumnDesignForm.fck
+        FY1 = ColumnDesignForm.fy1
+        COVER = ColumnDesignForm.cover
         ' KX and KY below use this cover plus 10.
         COVER = COVER + 10
 

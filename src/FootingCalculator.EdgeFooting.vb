@@ -12,15 +12,15 @@ Partial Public Class FootingCalculator
         Dim ASX As Single, ASCX As Single, [AS] As Single, ASC As Single, ECCX As Single, ECCY As Single
         Dim raq As Single, rpt As Single
         Dim arr(1)
-        FTYP = NthField(DeepFootingForm.foottype, 2, "^") 'Footing type LX,Rx,BY,UY
-        WY = NthField(DeepFootingForm.foottype, 3, "^") 'column width for footing
+        FTYP = NthField(FootingDesignForm.foottype, 2, "^") 'Footing type LX,Rx,BY,UY
+        WY = NthField(FootingDesignForm.foottype, 3, "^") 'column width for footing
         INX = InStr(1, EXDJ, "MNO", CompareMethod.Text)
         If INX <> 0 Then
             INI = InStr(1, EXDJ, " ", CompareMethod.Text)
             NY1 = NthField(EXDJ, 2, "^")
         End If
         FDEPTH(DFNS)
-        SBC = DeepFootingForm.sbc
+        SBC = FootingDesignForm.sbc
         If EXDJW = "" Then W1 = 0.0
         If EXDJW <> "" Then W1 = Abs(CSng(NthField(EXDJW, 2, "^")))
         If EXDJQ = "" Then W2 = 0.0
@@ -76,7 +76,7 @@ Partial Public Class FootingCalculator
             BY = B * LX * (LY / 2 - DY / 2000) ^ 2 / 2 'Critical section Y to X
             'Determine the depth required
             INI = 0
-            CC = CSng(DeepFootingForm.cover) + 5
+            CC = CSng(FootingDesignForm.cover) + 5
 10:             D = DFNS(INI)
             F = D - CC
             raq = DX + F
@@ -190,7 +190,7 @@ Partial Public Class FootingCalculator
             BY = B * LX * (LY - DY / 2000) ^ 2 / 2
             'Determine the depth
             INI = 0
-            CC = CSng(DeepFootingForm.cover) + 5
+            CC = CSng(FootingDesignForm.cover) + 5
 50:             D = DFNS(INI)
             F = D - CC
             raq = LX * 1000
@@ -313,8 +313,8 @@ Partial Public Class FootingCalculator
         Dim FCK As Single, INX As Integer, E As Single
         Dim EPSC As Single, RB2 As Single, ICON1 As Single, ASCY As Single
         FDEPTH(DN)
-        FCK = DeepFootingForm.fck
-        FY = DeepFootingForm.fy1
+        FCK = FootingDesignForm.fck
+        FY = FootingDesignForm.fy1
 Start:      E = DY - DC
         RB = DC / E
         ' Factored moment over b·d², taking EM times 1.5. The 1.0E6 turns kN·m into N·mm when

@@ -72,7 +72,7 @@ Partial Public Class FootingCalculator
     Public Sub DFOOT()
         ' Show returns without waiting, so foottype is read as the form holds it when matching
         ' reaches it.
-        DeepFootingForm.Show()
+        FootingDesignForm.Show()
 
         'Загружаем документ и базу данных
         Dim adoc As Document = Core.Application.DocumentManager.MdiActiveDocument
@@ -207,7 +207,7 @@ Partial Public Class FootingCalculator
                 If yp(st2) = y1(st1) And y1(st1).Z <= 0 Then 'wall or column
 
                     ' Field 1 of foottype picks the footing routine.
-                    dfi = NthField(DeepFootingForm.foottype, 1, "^")
+                    dfi = NthField(FootingDesignForm.foottype, 1, "^")
                     If dfi = "ISFOOT" Then
                         Call IFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
                     End If

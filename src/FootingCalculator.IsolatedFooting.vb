@@ -11,7 +11,7 @@ Partial Public Class FootingCalculator
         Dim QDIA, TSP As Single
         Dim JJK As Integer
         DIARODS(A)
-        QDIA = DeepFootingForm.diamain
+        QDIA = FootingDesignForm.diamain
         ' A bar that is not in the table takes the next size up, and one above it the last, 25 mm.
         For JJK = 0 To 5
             If A(JJK) >= QDIA Then Exit For
@@ -40,7 +40,7 @@ Mloop:
         Dim B, TMNO, MNO, ELX, I, NRX As Integer
         Dim FDT(1) As Object
         'INSERTION OF INDIVIDUAL FOOTING UNIT
-        SBC = DeepFootingForm.sbc
+        SBC = FootingDesignForm.sbc
         B = InStr(1, EXDJ, "MNO", 1)
         If B <> 0 Then TMNO = InStr(1, EXDJ, " ", 1) : MNO = NthField(EXDJ, 2, "^")
 
@@ -80,7 +80,7 @@ Mloop:
         ' Each moment treats soil pressure from the column face to the edge as a cantilever. DX
         ' and DY are in millimetres, so dividing by 2000 gives half the column in metres.
         BDP2 = SP * TQTY * ((ELY / 2 - DY / 2000) ^ 2) / 2
-        I = 0 : CTF = DeepFootingForm.cover : CTF = CTF + 5
+        I = 0 : CTF = FootingDesignForm.cover : CTF = CTF + 5
 Aloop:
         LOCT = A(I) : TD = LOCT - CTF : ELBX = DX + TD : ELBY = DY + TD
         Call FSTEEL(BDP, ELBY, LOCT, CTF, AST1, TDR)
@@ -125,12 +125,12 @@ Cloop: ASTMAX = Math.Max(AST1, AST2)
         'INSERTION OF INDIVIDUAL FOOTING UNIT
         Dim NOFLEG As String
         ''UNPACK
-        NOFLEG = NthField(DeepFootingForm.foottype, 2, "^")
+        NOFLEG = NthField(FootingDesignForm.foottype, 2, "^")
         ' The second field of foottype names the fixed side and the third gives its length. The
         ' other side is derived from the required area.
-        If NOFLEG = "LX" Then ELX = NthField(DeepFootingForm.foottype, 3, "^")
-        If NOFLEG = "LY" Then ELY = NthField(DeepFootingForm.foottype, 3, "^")
-        SBC = DeepFootingForm.sbc
+        If NOFLEG = "LX" Then ELX = NthField(FootingDesignForm.foottype, 3, "^")
+        If NOFLEG = "LY" Then ELY = NthField(FootingDesignForm.foottype, 3, "^")
+        SBC = FootingDesignForm.sbc
         B = InStr(1, EXDJ, "MNO", 1)
         If B <> 0 Then TMNO = InStr(1, EXDJ, " ", 1) : MNO = NthField(EXDJ, 2, "^")
 
@@ -164,7 +164,7 @@ Cloop: ASTMAX = Math.Max(AST1, AST2)
         BDP = SP * ELY * ((ELX / 2 - DX / 2000) ^ 2) / 2   ''NOMENCLATURE OF DRAWING BDP x-x DIR Y-DIR  fixed on 12/02/05
         BDP2 = SP * ELX * ((ELY / 2 - DY / 2000) ^ 2) / 2
         I = 0
-        CTF = DeepFootingForm.cover : CTF = CTF + 5
+        CTF = FootingDesignForm.cover : CTF = CTF + 5
 Aloop:
         LOCT = A(I) : TD = LOCT - CTF : ELBX = DX + TD : ELBY = DY + TD
         Call FSTEEL(BDP, ELBY, LOCT, CTF, AST1, TDR)

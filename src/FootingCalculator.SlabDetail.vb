@@ -5,7 +5,7 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Imports Autodesk.AutoCAD.Geometry
 Partial Public Class FootingCalculator
 <CommandMethod("SLABD")> Public Sub SLABD()
-        SlabSelectionForm.Show()
+        SlabDetailForm.Show()
         ' Main SLABD routine. The settings are read from the slab selection form, the selected
         ' 3D faces whose "VALLETRO" extended data marks them as slabs are filtered by elevation,
         ' and the reinforcement bars are generated for each of them.
@@ -35,11 +35,11 @@ Partial Public Class FootingCalculator
 
         ' Now read in the settings and options from the slab selection form fields
 
-        lrname = SlabSelectionForm.lrname
+        lrname = SlabDetailForm.lrname
         ' lzv is the lower elevation limit and uzv the upper one. Both are read once, before the
         ' loop.
-        lzv = SlabSelectionForm.lzv
-        uzv = SlabSelectionForm.uzv
+        lzv = SlabDetailForm.lzv
+        uzv = SlabDetailForm.uzv
         SetLayer(lrname)
 
         ' Loop to search the selected members (sel_memb) for faces in the proper elevation range

@@ -7,27 +7,27 @@ Imports Autodesk.AutoCAD.Runtime
 
 Partial Public Class FootingCalculator
 
-    Public ColdselForm As Boolean = False
-    Public ActiveColumnForm As New CadmaxForms.COLINPUT
-    Public ActiveBeamForm As New CadmaxForms.BEAMINPUT
+    Public ColdselDone As Boolean = False
+    Public ColumnForm As New CadmaxForms.COLINPUT
+    Public BeamForm As New CadmaxForms.BEAMINPUT
     Public pfslabinput As New CadmaxForms.SLABINPUT
     Public pfwall As New CadmaxForms.WALLINPUT
     Public pffacia As New CadmaxForms.FACIAINPUT
-    Public BeamInput As New CadmaxForms.DBEAMINPUT
-    Public DeepColumnForm As New CadmaxForms.DCOLUMNINPUT
-    Public DeepFootingForm As New CadmaxForms.DFOOTINPUT
+    Public BeamDesignForm As New CadmaxForms.DBEAMINPUT
+    Public ColumnDesignForm As New CadmaxForms.DCOLUMNINPUT
+    Public FootingDesignForm As New CadmaxForms.DFOOTINPUT
     Public pfcoldsel As New CadmaxForms.COLDSELINPUT
-    Public BeamSelectionForm As New CadmaxForms.BEAMDSELINPUT
-    Public SlabSelectionForm As New CadmaxForms.SLABDINPUT
+    Public BeamDetailForm As New CadmaxForms.BEAMDSELINPUT
+    Public SlabDetailForm As New CadmaxForms.SLABDINPUT
     Public pfdespro As New CadmaxForms.DESPROCINPUT
     Public pfstaird As New CadmaxForms.STAIRDINPUT
-    Public XDataStore As New CadmaxForms.XDATA
+    Public XDataForm As New CadmaxForms.XDATA
 
     <CommandMethod("COLDSEL")>
     Public Sub COLDSEL()
         pfcoldsel.Show()
         ' Show is modeless, so this flag is set while the form is still open.
-        ColdselForm = True
+        ColdselDone = True
 
     End Sub
 

@@ -1,7 +1,7 @@
 ' Extended data form (XDATA) used by FootingCalculator.
 Namespace CadmaxForms
 
-    ''' <summary>Form kept by FootingCalculator as XDataStore; src reads no values from it.</summary>
+    ''' <summary>Form kept by FootingCalculator as XDataForm; src reads no values from it.</summary>
     <ComponentModel.Description("Extended data")>
     Public Class XDATA
         Inherits InputForm

@@ -13,7 +13,7 @@ Public Class BeamDesignTests
         For Each ends In {({"0,0", "5,0"}), ({"5,0", "5,4"}), ({"5,4", "0,4"}), ({"0,4", "0,0"})}
             d.Run("BEAM", ends)
         Next
-        d.Plugin.ActiveBeamForm.EPS = False
+        d.Plugin.BeamForm.EPS = False
         d.Run("BEAM", "5,0", "6.5,0")
         d.Answer("1")
         d.Run("SLAB", "0,0", "5,0", "5,4", "0,4", "1", "T", "Y", "3")
@@ -43,13 +43,13 @@ Public Class BeamDesignTests
     <Fact>
     Public Sub DbeamDesignsTheBeamsInItsElevationRange()
         Dim d = Frame()
-        d.Plugin.BeamInput.elevmax = 2
+        d.Plugin.BeamDesignForm.elevmax = 2
         d.Run("DBEAM", "ALL")
         Assert.Null(Drawing.Record(Beam(d, 0, 0, 5, 0), "CADMAX3"))
         ' BEAMD passes over the beams that are not designed.
         d.Run("BEAMD", "ALL", "20,0")
         Assert.DoesNotContain(d.Entities(), Function(e) e.Layer = "BEAMD")
-        d.Plugin.BeamInput.elevmax = 3
+        d.Plugin.BeamDesignForm.elevmax = 3
         d.Run("DBEAM", "ALL")
         Dim span = Beam(d, 0, 0, 5, 0)
         Assert.StartsWith("MX^", Drawing.Record(span, "CADMAX2"))
@@ -111,7 +111,7 @@ Public Class BeamDesignTests
         d.Plugin.STEEL1(300, 0.035 * 230 * 407, 230, 450, ex, ex2)
         Assert.Equal("300^77^223^", ex)
         ' 16 mm stirrups of two legs would be closer than 100 mm, so they get four, at 175 mm.
-        d.Plugin.BeamInput.DIASTR = 16
+        d.Plugin.BeamDesignForm.DIASTR = 16
         d.Plugin.STEEL1(700, 1000, 230, 450, ex, ex2)
         Assert.Equal("16^4^175^", ex2)
     End Sub
@@ -121,10 +121,10 @@ Public Class BeamDesignTests
         ' 14 mm takes 16 mm (three bars for 500 mm2) and 32 mm the largest, 25 mm (two bars).
         Dim d As New Drawing()
         Dim ex As String = ""
-        d.Plugin.BeamInput.DIAMAIN = 14
+        d.Plugin.BeamDesignForm.DIAMAIN = 14
         d.Plugin.STEEL2(1000, 500, ex)
         Assert.Equal("3^16^0^0^", ex)
-        d.Plugin.BeamInput.DIAMAIN = 32
+        d.Plugin.BeamDesignForm.DIAMAIN = 32
         d.Plugin.STEEL2(1000, 500, ex)
         Assert.Equal("2^25^0^0^", ex)
     End Sub

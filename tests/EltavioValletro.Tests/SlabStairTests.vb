@@ -39,7 +39,7 @@ Public Class SlabStairTests
         d.Answer("1", "0.15,0.6,25")
         d.Run("SLAB", "0,4", "5,4", "5,5.5", "0,5.5", "3", "C", "Y", "3")
         StairSlab(d, 0, 3, 1.5)
-        d.Plugin.SlabSelectionForm.lzv = 2.5
+        d.Plugin.SlabDetailForm.lzv = 2.5
         Dim slabs = d.Entities()
         d.Run("SLABD", "ALL")
         Dim labels = Texts(d, "SLABREINF")
