@@ -776,7 +776,7 @@ Partial Public Class FootingCalculator
         '+++++++++++++++++++++++++++++++++++++++++++++++++++++++++++++
 
         Dim mdistfact(5000) As String
-        ' Each factor is the member stiffness divided by SumKfLoads for its angle at the node. A
+        ' Each factor is the member stiffness divided by SumKfStiffness for its angle at the node. A
         ' zero sum gives a factor of 0 rather than a division by zero. Column records carry two
         ' angle-stiffness pairs, so each gives two factors after one DFD or DFU code.
         For k = 1 To m
@@ -791,7 +791,7 @@ Partial Public Class FootingCalculator
                 ' ssf is moved past this record before the call, so the next search starts after
                 ' it.
                 ssf = parts(0)
-                kfmsum = SumKfLoads(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
                 'calculate k/∑k
                 If kfmsum = 0 Then
                     distfactor1 = 0
@@ -813,7 +813,7 @@ Partial Public Class FootingCalculator
                 parts = NEXTSTR(mbeamstart(k), parts(0), "^")
                 fixity_k = CSng(parts(1))
 
-                kfmsum = SumKfLoads(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 'k/∑k
                 If kfmsum = 0 Then
@@ -830,7 +830,7 @@ Partial Public Class FootingCalculator
                 memberangle = CSng(parts(1))
                 parts = NEXTSTR(mbeamstart(k), parts(0), "^")
                 fixity_k = CSng(parts(1))
-                kfmsum = SumKfLoads(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
@@ -855,7 +855,7 @@ Partial Public Class FootingCalculator
                 parts = NEXTSTR(mbeamstart(k), parts(0), "^")
                 fixity_k = CSng(parts(1))
 
-                kfmsum = SumKfLoads(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
@@ -871,7 +871,7 @@ Partial Public Class FootingCalculator
                 memberangle = CSng(parts(1))
                 parts = NEXTSTR(mbeamstart(k), parts(0), "^")
                 fixity_k = CSng(parts(1))
-                kfmsum = SumKfLoads(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0

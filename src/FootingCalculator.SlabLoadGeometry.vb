@@ -12,15 +12,15 @@ Imports Autodesk.AutoCAD.PlottingServices
 Partial Public Class FootingCalculator
 
     ''' <summary>
-    ''' Adds each KFB, KFD and KFU entry's load projected onto direction ANX, with angles in
-    ''' degrees. A KFB entry holds one angle^load pair, while KFD and KFU entries hold two. The tag
+    ''' Adds each KFB, KFD and KFU entry's stiffness projected onto direction ANX, with angles in
+    ''' degrees. A KFB entry holds one angle^stiffness pair, while KFD and KFU entries hold two. The tag
     ''' search ignores case.
     ''' </summary>
-    Public Function SumKfLoads(ByVal ANX As Single, ByVal KFSI As String) As Single
+    Public Function SumKfStiffness(ByVal ANX As Single, ByVal KFSI As String) As Single
         Dim i As Integer
         Dim LN, KFS1 As Single
         Dim XS(1) As Object
-        SumKfLoads = 0.0#
+        SumKfStiffness = 0.0#
         ' Fields start four characters after the tag's first character. The first element NEXTSTR
         ' returns is the position to resume from.
         i = InStr(1, KFSI, "KFB", vbTextCompare)
@@ -29,9 +29,9 @@ Partial Public Class FootingCalculator
             LN = XS(1)
             XS = NEXTSTR(KFSI, XS(0), "^")
             KFS1 = XS(1)
-            ' Each term is rounded to a whole number before it is added, so three loads of 0.4 sum
-            ' to 0, not 1. For example, a load of 10 at 60 degrees from ANX adds 5.
-            SumKfLoads += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
+            ' Each term is rounded to a whole number before it is added, so three stiffnesses of 0.4
+            ' sum to 0, not 1. For example, a stiffness of 10 at 60 degrees from ANX adds 5.
+            SumKfStiffness += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
             i = XS(0)
             i = InStr(i, KFSI, "KFB", vbTextCompare)
         Loop
@@ -41,12 +41,12 @@ Partial Public Class FootingCalculator
             LN = XS(1)
             XS = NEXTSTR(KFSI, XS(0), "^")
             KFS1 = XS(1)
-            SumKfLoads += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
+            SumKfStiffness += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
             XS = NEXTSTR(KFSI, XS(0), "^")
             LN = XS(1)
             XS = NEXTSTR(KFSI, XS(0), "^")
             KFS1 = XS(1)
-            SumKfLoads += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
+            SumKfStiffness += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
             i = XS(0)
             i = InStr(i, KFSI, "KFD", vbTextCompare)
         Loop
@@ -56,16 +56,16 @@ Partial Public Class FootingCalculator
             LN = XS(1)
             XS = NEXTSTR(KFSI, XS(0), "^")
             KFS1 = XS(1)
-            SumKfLoads += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
+            SumKfStiffness += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
             XS = NEXTSTR(KFSI, XS(0), "^")
             LN = XS(1)
             XS = NEXTSTR(KFSI, XS(0), "^")
             KFS1 = XS(1)
-            SumKfLoads += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
+            SumKfStiffness += CSng(Format(KFS1 * Math.Abs(Math.Cos(DegreesToRadians(LN - ANX))), "#0"))
             i = XS(0)
             i = InStr(i, KFSI, "KFU", vbTextCompare)
         Loop
-        SumKfLoads = Format(SumKfLoads, "#0")
+        SumKfStiffness = Format(SumKfStiffness, "#0")
     End Function
 
     ''' <summary>
