@@ -71,8 +71,8 @@ Partial Public Class FootingCalculator
                         ' can be replaced. Only matching lines are upgraded.
                         acdbobj.UpgradeOpen()
                         Dim resbb As New ResultBuffer
-                        resbb.Add(New TypedValue(1001, "VALLETRO"))
-                        resbb.Add(New TypedValue(1000, DCH1))
+                        resbb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, DCH1))
                         acdbobj.XData = resbb
                     End If
                 End If
@@ -162,8 +162,8 @@ Partial Public Class FootingCalculator
         acTrans1 = db1.TransactionManager.StartTransaction()
         LINEREF = acTrans1.GetObject(acline.ObjectId, OpenMode.ForWrite)
 
-        resbb.Add(New TypedValue(1001, "VALLETRO"))
-        resbb.Add(New TypedValue(1000, newORs))
+        resbb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, newORs))
         LINEREF.XData = resbb
         acTrans1.Commit()
 
@@ -232,8 +232,8 @@ Partial Public Class FootingCalculator
         Dim resbb As New ResultBuffer
         acTrans1 = db1.TransactionManager.StartTransaction()
         LINEREF = acTrans1.GetObject(acline.ObjectId, OpenMode.ForWrite)
-        resbb.Add(New TypedValue(1001, "VALLETRO"))
-        resbb.Add(New TypedValue(1000, newORs1))
+        resbb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, newORs1))
         LINEREF.XData = resbb
         acTrans1.Commit()
     End Sub

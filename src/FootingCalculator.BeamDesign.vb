@@ -121,8 +121,8 @@ Partial Public Class FootingCalculator
                                 ' BEAM^width^depth^ head is followed by the original record from
                                 ' field 4 on.
                                 If exdb4(ii) <> "" Then
-                                    xData.Add(New TypedValue(1001, "VALLETRO"))
-                                    xData.Add(New TypedValue(1000, (exdb4(ii) + NthFieldRemainder(ret2(1), 4, "^"))))
+                                    xData.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                                    xData.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, (exdb4(ii) + NthFieldRemainder(ret2(1), 4, "^"))))
                                     Obj.XData = xData
                                 End If
 
@@ -130,12 +130,12 @@ Partial Public Class FootingCalculator
                                 ' them is assigned.
                                 RegApp("CADMAX2")
                                 RegApp("CADMAX3")
-                                xData.Add(New TypedValue(1001, "CADMAX2"))
-                                xData.Add(New TypedValue(1000, exdb2(ii)))
+                                xData.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAX2"))
+                                xData.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, exdb2(ii)))
                                 ' Each XData assignment writes the whole buffer built so far.
                                 Obj.XData = xData
-                                xData.Add(New TypedValue(1001, "CADMAX3"))
-                                xData.Add(New TypedValue(1000, exdb3(ii)))
+                                xData.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAX3"))
+                                xData.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, exdb3(ii)))
                                 Obj.XData = xData
 
                             End If

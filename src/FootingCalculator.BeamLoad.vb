@@ -1287,8 +1287,8 @@ Partial Public Class FootingCalculator
                                 ' (yellow) shows which beams were updated.
                                 AcSsObj.UpgradeOpen()
                                 Dim recb As New ResultBuffer()
-                                recb.Add(New TypedValue(1001, "VALLETRO"))
-                                recb.Add(New TypedValue(1000, MERec(i)))
+                                recb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                                recb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, MERec(i)))
                                 AcSsObj.XData = recb
                                 Ln.ColorIndex = 2
                             End If

@@ -318,8 +318,8 @@ Partial Public Class FootingCalculator
         ent = acTrans.GetObject(dbpt.ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
         ' The VALLETRO name must already be in the drawing's RegAppTable for the XData to be
         ' accepted.
-        rb.Add(New TypedValue(1001, "VALLETRO"))
-        rb.Add(New TypedValue(1000, [EXT]))
+        rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+        rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, [EXT]))
         ent.XData = rb
     End Sub
 

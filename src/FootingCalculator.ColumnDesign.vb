@@ -681,8 +681,8 @@ Partial Public Class FootingCalculator
                                 ' registered application table, so the name is registered before
                                 ' the assignment.
                                 RegApp("ELTAVIO")
-                                rbpoint1.Add(New TypedValue(1001, "ELTAVIO"))
-                                rbpoint1.Add(New TypedValue(1000, strtot(n)))
+                                rbpoint1.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "ELTAVIO"))
+                                rbpoint1.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, strtot(n)))
                                 ' Assigning XData with a buffer led by one 1001 name replaces only
                                 ' that application's data on the entity. Data under VALLETRO and
                                 ' the other names stays.
@@ -720,8 +720,8 @@ Partial Public Class FootingCalculator
                                         ent.UpgradeOpen()
                                         rbpline1 = New ResultBuffer
                                         RegApp("VALLETRO")
-                                        rbpline1.Add(New TypedValue(1001, "VALLETRO"))
-                                        rbpline1.Add(New TypedValue(1000, rbpoint(1)))
+                                        rbpline1.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                                        rbpline1.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rbpoint(1)))
                                         ent.XData = rbpline1
                                     End If
                                 End If
@@ -733,8 +733,8 @@ Partial Public Class FootingCalculator
                                         ent.UpgradeOpen()
                                         rbpline1 = New ResultBuffer
                                         RegApp("VALLETRO")
-                                        rbpline1.Add(New TypedValue(1001, "VALLETRO"))
-                                        rbpline1.Add(New TypedValue(1000, rbpoint(1)))
+                                        rbpline1.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                                        rbpline1.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rbpoint(1)))
                                         ent.XData = rbpline1
                                     End If
                                 End If

@@ -283,8 +283,8 @@ Partial Public Class FootingCalculator
             Dim xobj As DBObject = myT.GetObject(PolLine.ObjectId, OpenMode.ForWrite)
             ' The full footing text is stored under VALLETRO, so it can be read back like the
             ' column and point tags.
-            aresbufflpp.Add(New TypedValue(1001, "VALLETRO"))
-            aresbufflpp.Add(New TypedValue(1000, rdt))
+            aresbufflpp.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+            aresbufflpp.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rdt))
             xobj.XData = aresbufflpp
 
         Next st1

@@ -1175,8 +1175,8 @@ Partial Public Class FootingCalculator
                             ' The application name must be in the registered application table
                             ' before XData can refer to it.
                             RegApp("ELTAVIO")
-                            rb.Add(New TypedValue(1001, "ELTAVIO"))
-                            rb.Add(New TypedValue(1000, mbeamdata(k)))
+                            rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "ELTAVIO"))
+                            rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, mbeamdata(k)))
                             ' This assignment replaces this application's data on the line.
                             acObj.XData = rb
                             Exit For

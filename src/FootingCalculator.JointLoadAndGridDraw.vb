@@ -200,8 +200,8 @@ Partial Public Class FootingCalculator
                         If beampt(mm) = xbeam And beampt2(mm) = ybeam Then
                             objMS.UpgradeOpen()
                             Dim BEAMET As ResultBuffer = New ResultBuffer()
-                            BEAMET.Add(New TypedValue(1001, "VALLETRO"))
-                            BEAMET.Add(New TypedValue(1000, CStr(beam(mm))))
+                            BEAMET.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                            BEAMET.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, CStr(beam(mm))))
                             ' The whole XData buffer is set to this one VALLETRO string. The app
                             ' name must be registered in the drawing for the assignment to
                             ' succeed.

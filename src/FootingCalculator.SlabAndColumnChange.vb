@@ -150,8 +150,8 @@ Partial Public Class FootingCalculator
                     ' results.
                     typ = typ & ";" & MSG
                     Dim xDscrptr1 As New ResultBuffer()
-                    xDscrptr1.Add(New TypedValue(1001, "VALLETRO"))
-                    xDscrptr1.Add(New TypedValue(1000, typ))
+                    xDscrptr1.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                    xDscrptr1.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, typ))
                     AN.XData = xDscrptr1
                 End If
             End If
@@ -305,8 +305,8 @@ Partial Public Class FootingCalculator
         Dim xDscrptr As New ResultBuffer()
         acTrans = acCurDb1.TransactionManager.StartTransaction()
         Dim acObj As DBObject = acTrans.GetObject(f1.ObjectId, OpenMode.ForWrite)
-        xDscrptr.Add(New TypedValue(1001, "VALLETRO"))
-        xDscrptr.Add(New TypedValue(1000, C))
+        xDscrptr.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+        xDscrptr.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, C))
         acObj.XData = xDscrptr
         acTrans.Commit()
     End Sub
@@ -366,8 +366,8 @@ Partial Public Class FootingCalculator
                     If NthField(rbWrite(1), 2, "^") = "C" Then H2 = H1 & NthFieldRemainder(rbWrite(1), 4, "^")
                     AN.UpgradeOpen()
                     Dim xDscrptr1 As New ResultBuffer()
-                    xDscrptr1.Add(New TypedValue(1001, "VALLETRO"))
-                    xDscrptr1.Add(New TypedValue(1000, H2))
+                    xDscrptr1.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                    xDscrptr1.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, H2))
                     AN.XData = xDscrptr1
                 End If
             End If

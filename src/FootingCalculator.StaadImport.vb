@@ -96,8 +96,8 @@ Partial Public Class FootingCalculator
                         Dim xdata As New ResultBuffer
                         ' A 1001 group must name an application registered in the drawing.
                         RegApp("ELTAVIO")
-                        xdata.Add(New TypedValue(1001, "ELTAVIO")) ' Registered application name
-                        xdata.Add(New TypedValue(1000, SubCommand(NTH_NO)))
+                        xdata.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "ELTAVIO")) ' Registered application name
+                        xdata.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, SubCommand(NTH_NO)))
                         entity.XData = xdata
                         Exit For
                     End If

@@ -126,8 +126,8 @@ Partial Public Class FootingCalculator
                                 k = InStr(1, S9A, ";EL", CompareMethod.Text)
                                 If k = 0 Then
                                     Dim reb As New ResultBuffer()
-                                    reb.Add(New TypedValue(1001, "VALLETRO"))
-                                    reb.Add(New TypedValue(1000, va(1) & ";EL^"))
+                                    reb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                                    reb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, va(1) & ";EL^"))
                                     o.XData = reb
                                 End If
                                 ' Assigning XData with the CADMAXQ name replaces only that
@@ -136,8 +136,8 @@ Partial Public Class FootingCalculator
                                 ' The application name must be registered before XData carrying it
                                 ' is assigned.
                                 RegApp("CADMAXQ")
-                                rbAreaName2.Add(New TypedValue(1001, "CADMAXQ"))
-                                rbAreaName2.Add(New TypedValue(1000, rec(n)))
+                                rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAXQ"))
+                                rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rec(n)))
                                 o.XData = rbAreaName2
                                 Exit For
                             End If
@@ -166,14 +166,14 @@ Partial Public Class FootingCalculator
                             k = InStr(1, S9A, ";EL", CompareMethod.Text)
                             If k = 0 Then
                                 Dim reb As New ResultBuffer()
-                                reb.Add(New TypedValue(1001, "VALLETRO"))
-                                reb.Add(New TypedValue(1000, va(1) & ";EL^"))
+                                reb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                                reb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, va(1) & ";EL^"))
                                 o.XData = reb
                             End If
                             Dim rbAreaName2 As New ResultBuffer
                             RegApp("CADMAXQ")
-                            rbAreaName2.Add(New TypedValue(1001, "CADMAXQ"))
-                            rbAreaName2.Add(New TypedValue(1000, recn(nd)))
+                            rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAXQ"))
+                            rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, recn(nd)))
                             o.XData = rbAreaName2
                             Exit For
                         End If

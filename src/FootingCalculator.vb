@@ -96,8 +96,8 @@ Partial Public Class FootingCalculator
         Using Tr As Transaction = db.TransactionManager.StartTransaction
             pObj = Tr.GetObject(face.ObjectId, OpenMode.ForWrite)
             ' Add the Regapp name for the Xdata, default is 1001
-            Rb.Add(New TypedValue(1001, "VALLETRO"))
-            Rb.Add(New TypedValue(1000, sXData))
+            Rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+            Rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, sXData))
             pObj.XData = Rb
             Tr.Commit()
         End Using
@@ -152,8 +152,8 @@ Partial Public Class FootingCalculator
         Dim Rb As ResultBuffer = New ResultBuffer
         pObj = tran.GetObject(face.ObjectId, OpenMode.ForWrite)
         ' Add the Regapp name for the Xdata, default is 1001
-        Rb.Add(New TypedValue(1001, "VALLETRO"))
-        Rb.Add(New TypedValue(1000, sXData))
+        Rb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+        Rb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, sXData))
         pObj.XData = Rb
         tran.Commit()
     End Sub
@@ -231,8 +231,8 @@ Partial Public Class FootingCalculator
                             ' Create an empty ResultBuffer
                             Dim Rbx As ResultBuffer = New ResultBuffer
                             ' Add the Regapp name for the Xdata, default is 1001
-                            Rbx.Add(New TypedValue(1001, "VALLETRO"))
-                            Rbx.Add(New TypedValue(1000, pd))
+                            Rbx.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                            Rbx.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, pd))
                             ' This buffer replaces the face's VALLETRO data with the single rebuilt
                             ' string.
                             pObj.XData = Rbx
@@ -277,8 +277,8 @@ Partial Public Class FootingCalculator
                     If strt = "" Then Exit For
                     pObj.UpgradeOpen()
                     Rbx = New ResultBuffer
-                    Rbx.Add(New TypedValue(1001, "VALLETRO"))
-                    Rbx.Add(New TypedValue(1000, strt))
+                    Rbx.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+                    Rbx.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, strt))
                     pObj.XData = Rbx
             End Select
         Next
