@@ -16,7 +16,7 @@ Partial Public Class FootingCalculator
     Public Sub BEAMLOAD()
         Dim c, NodeCount, SR6 As Integer
         Dim Fc1 As String
-        Dim LoadArea, LWall As Single
+        Dim LiveLoad, DeadLoad As Single
         Dim fd As String
         Dim acDoc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = acDoc.Database
@@ -53,39 +53,39 @@ Partial Public Class FootingCalculator
         Dim i As Integer = 0
         Dim k, b11, lvl As Integer
         Dim DataStringSr As String
-        Dim Ans9, b1 As Integer
-        Dim dum6 As Integer
+        Dim b1 As Integer
+        Dim NoOfLevels As Integer
         Dim height1() As Single
-        Dim dum20 As Single
+        Dim SwapHt As Single
         Dim LineStr, PrevLineStr As String
         Dim MEC(), MER(), Tmcol() As Integer
         Dim SR1, NoOfMembers, SR5, SR2, SR7 As Integer
         Dim Tmstring() As String
-        Dim MERecXD, MERecYD As Single
+        Dim ColumnYD, ColumnZD As Single
         Dim LLFactor, BeamWidth, BeamDepth As Single
         Dim MECin() As Integer
-        Dim BeamLetter As Integer
+        Dim HalveFlag As Integer
         Dim MemLineStr, PrevMemLineStr As String
         Dim FL, F2 As Integer
         Dim DataStringSlab() As String
         Dim Dist1, Dist2, Dist3, Dist4, Dist5, FaciaWidth, FaciaLen1, FaciaLen2, FaciaLoad1, FaciaLoad2 As Single
         Dim DataStr4() As String
         Dim DatastringE, DataStringEx2 As String
-        Dim WallLength, WallHt, WallLen, WallThk, Wt, Tmpt, Tmpt2, WallLoad, Wallarea As Single
-        Dim LCF, HCF, WCF, LF, FloadL, WWall, WallThick, BC, CD, DC As Single
+        Dim WallLength, WallHt1, WallHt2, WallThk, Wt, LoadStartDist, LoadEndDist, WallLoadStart, WallLoadEnd As Single
+        Dim LCF, HCF, WCF, LF, FloorFinish, PartitionLoad, SlabThick, BC, CD, DC As Single
         Dim Load1, Load2, Load3, Load4, WL3, WL4 As Single
         Dim SlabArea() As Single
         Dim LLIncr As Single
         Dim Edge12, Edge23, Edge34, Edge41, SlabType, SlabSec, LoadInfo As String
         Dim TF(), TFEx(), KeptTF, KeptTFEx As String
         Dim EdgeLoad, TrapLoad As String
-        Dim NoPts As Integer
+        Dim BoundaryCode As Integer
         Dim TotArea(), DeadWt(), LiveWt(), FloorWt() As Single
         Dim LevelZ, MemLen, TrapLen, W1, W2 As Single
         Dim TrapStr As String
         Dim FieldNo As Integer
         Dim DLS(), DLSEx() As String
-        Dim MassDL1, MassDL2, MassDL1Ex, MassDL2Ex As String
+        Dim FloorLoadDL, FloorLoadLL, OneWayLoadDL, OneWayLoadLL As String
         Dim DirSlab, DirBeam As String
         Dim Matched As Boolean
         Dim TowardsMember As String
@@ -184,9 +184,8 @@ Partial Public Class FootingCalculator
             NodeCount = NodeCount + 1
             ptNode(NodeCount) = ptcmx(i)
         Next
-        Ans9 = NodeCount
         ' Example: with 4 columns the support line is "1 TO 4 PINNED".
-        DataStringSr = "1 TO " & Ans9 & " PINNED"
+        DataStringSr = "1 TO " & NodeCount & " PINNED"
 
         ' Each beam end takes the next number and gives it back if an equal point already exists,
         ' so every node after the bases appears once.
@@ -270,16 +269,16 @@ Partial Public Class FootingCalculator
                 End If
             End If
         Next
-        ' dum6 keeps the level count because lvl is reused as a loop counter further on.
-        dum6 = lvl
-        ' This ascending exchange sort leaves the top level in height1(dum6), which the floor
+        ' NoOfLevels keeps the level count because lvl is reused as a loop counter further on.
+        NoOfLevels = lvl
+        ' This ascending exchange sort leaves the top level in height1(NoOfLevels), which the floor
         ' weights and the wind height rely on.
         For i = 1 To lvl
             For k = i + 1 To lvl
                 If height1(i) > height1(k) Then
-                    dum20 = height1(i)
+                    SwapHt = height1(i)
                     height1(i) = height1(k)
-                    height1(k) = dum20
+                    height1(k) = SwapHt
                 End If
             Next
         Next
@@ -357,13 +356,13 @@ Partial Public Class FootingCalculator
                 ' millimetres; with "C", field 3 alone is used. Example: R with 300 and 450 gives
                 ' " PRIS YD 0.3 ZD 0.45;".
                 If NthField(Tmrec(i), 2, "^") = "R" Then
-                    MERecXD = CSng(NthField(Tmrec(i), 3, "^")) / 1000
-                    MERecYD = CSng(NthField(Tmrec(i), 4, "^")) / 1000
-                    Tmstring(SR1) = " PRIS YD " & MERecXD & " ZD " & MERecYD & ";"
+                    ColumnYD = CSng(NthField(Tmrec(i), 3, "^")) / 1000
+                    ColumnZD = CSng(NthField(Tmrec(i), 4, "^")) / 1000
+                    Tmstring(SR1) = " PRIS YD " & ColumnYD & " ZD " & ColumnZD & ";"
                 End If
                 If NthField(Tmrec(i), 2, "^") = "C" Then
-                    MERecXD = CSng(NthField(Tmrec(i), 3, "^")) / 1000
-                    Tmstring(SR1) = " PRIS YD " & MERecXD & ";"
+                    ColumnYD = CSng(NthField(Tmrec(i), 3, "^")) / 1000
+                    Tmstring(SR1) = " PRIS YD " & ColumnYD & ";"
                 End If
             Next
         Next
@@ -386,11 +385,11 @@ Partial Public Class FootingCalculator
             ' YD and width as ZD. Example: 230 by 450 gives " PRIS YD 0.45 ZD 0.23;".
             BeamWidth = CSng(NthField(MERec(i), 2, "^")) / 1000
             BeamDepth = CSng(NthField(MERec(i), 3, "^")) / 1000
-            BeamLetter = CInt(NthField(MERec(i), 6, "^"))
-            If BeamLetter = 1 Then
+            HalveFlag = CInt(NthField(MERec(i), 6, "^"))
+            If HalveFlag = 1 Then
                 LLFactor = 0.5
             End If
-            If BeamLetter = 0 Then
+            If HalveFlag = 0 Then
                 LLFactor = 1
             End If
             Tmstring(SR1) = " PRIS YD " & BeamDepth & " ZD " & BeamWidth & ";"
@@ -502,13 +501,13 @@ Partial Public Class FootingCalculator
         DataStr4 = New String(1000) {}
         For i = 1 To m4
             WallLength = Dist3d(WallX1(i), WallX2(i))
-            WallHt = Dist3d(WallX1(i), WallX4(i))
-            WallLen = Dist3d(WallX2(i), WallX3(i))
+            WallHt1 = Dist3d(WallX1(i), WallX4(i))
+            WallHt2 = Dist3d(WallX2(i), WallX3(i))
             WallThk = CSng(NthField(DataStringEx(i), 2, "^"))
 
             ' The record given to WALLOAD is thickness, 0, the 1-4 edge length, the 1-2 edge
             ' length and the 2-3 edge length.
-            DatastringE = WallThk & "^0^" & Format(WallHt, "#.00") & "^" & Format(WallLength, "#.00") & "^" & Format(WallLen, "#.00") & "^"
+            DatastringE = WallThk & "^0^" & Format(WallHt1, "#.00") & "^" & Format(WallLength, "#.00") & "^" & Format(WallHt2, "#.00") & "^"
             For k = 1 To m1
                 ' WALLOAD is tried with the wall base in both directions so the beam's drawing
                 ' direction does not matter, the second time with the two heights in that order too;
@@ -516,33 +515,33 @@ Partial Public Class FootingCalculator
                 DataStringEx2 = WALLOAD(ptbmx(k), ptbpx(k), WallX1(i), WallX2(i), DatastringE)
                 If DataStringEx2 <> "0" Then
                     Wt = CSng(NthField(DataStringEx2, 2, "^"))
-                    Tmpt = CSng(NthField(DataStringEx2, 3, "^"))
+                    LoadStartDist = CSng(NthField(DataStringEx2, 3, "^"))
                     ' Example: 0.23 in field 2 and 3 in field 4 give 0.23 × 3 × 20 = 13.8, written
                     ' as "-13.8" by the "#0.0#" format.
-                    WallLoad = Wt * CSng(NthField(DataStringEx2, 4, "^")) * 20
-                    Tmpt2 = CSng(NthField(DataStringEx2, 5, "^"))
-                    Wallarea = Wt * CSng(NthField(DataStringEx2, 6, "^")) * 20
+                    WallLoadStart = Wt * CSng(NthField(DataStringEx2, 4, "^")) * 20
+                    LoadEndDist = CSng(NthField(DataStringEx2, 5, "^"))
+                    WallLoadEnd = Wt * CSng(NthField(DataStringEx2, 6, "^")) * 20
 
-                    If WallLoad > 0 Then DataStr4(k) = "TRAP GY " & "-" & Format(WallLoad, "#0.0#")
-                    If WallLoad = 0 Then DataStr4(k) = "TRAP GY " & Format(WallLoad, "#0.0#")
-                    If Wallarea = 0 Then DataStr4(k) = DataStr4(k) & " " & Format(Wallarea, "#0.0#")
-                    If Wallarea > 0 Then DataStr4(k) = DataStr4(k) & " " & "-" & Format(Wallarea, "#0.0#")
-                    DataStr4(k) = DataStr4(k) & " " & Tmpt & " " & Tmpt2
+                    If WallLoadStart > 0 Then DataStr4(k) = "TRAP GY " & "-" & Format(WallLoadStart, "#0.0#")
+                    If WallLoadStart = 0 Then DataStr4(k) = "TRAP GY " & Format(WallLoadStart, "#0.0#")
+                    If WallLoadEnd = 0 Then DataStr4(k) = DataStr4(k) & " " & Format(WallLoadEnd, "#0.0#")
+                    If WallLoadEnd > 0 Then DataStr4(k) = DataStr4(k) & " " & "-" & Format(WallLoadEnd, "#0.0#")
+                    DataStr4(k) = DataStr4(k) & " " & LoadStartDist & " " & LoadEndDist
                     MERec(k) = MERec(k) & DataStringEx2
                 End If
-                DataStringEx2 = WALLOAD(ptbmx(k), ptbpx(k), WallX2(i), WallX1(i), WallThk & "^0^" & Format(WallLen, "#.00") & "^" & Format(WallLength, "#.00") & "^" & Format(WallHt, "#.00") & "^")
+                DataStringEx2 = WALLOAD(ptbmx(k), ptbpx(k), WallX2(i), WallX1(i), WallThk & "^0^" & Format(WallHt2, "#.00") & "^" & Format(WallLength, "#.00") & "^" & Format(WallHt1, "#.00") & "^")
                 If DataStringEx2 <> "0" Then
                     Wt = CSng(NthField(DataStringEx2, 2, "^"))
-                    Tmpt = CSng(NthField(DataStringEx2, 3, "^"))
-                    WallLoad = Wt * CSng(NthField(DataStringEx2, 4, "^")) * 20
-                    Tmpt2 = CSng(NthField(DataStringEx2, 5, "^"))
-                    Wallarea = Wt * CSng(NthField(DataStringEx2, 6, "^")) * 20
+                    LoadStartDist = CSng(NthField(DataStringEx2, 3, "^"))
+                    WallLoadStart = Wt * CSng(NthField(DataStringEx2, 4, "^")) * 20
+                    LoadEndDist = CSng(NthField(DataStringEx2, 5, "^"))
+                    WallLoadEnd = Wt * CSng(NthField(DataStringEx2, 6, "^")) * 20
 
-                    If WallLoad > 0 Then DataStr4(k) = "TRAP GY " & "-" & Format(WallLoad, "#0.0#")
-                    If WallLoad = 0 Then DataStr4(k) = "TRAP GY " & Format(WallLoad, "#0.0#")
-                    If Wallarea = 0 Then DataStr4(k) = DataStr4(k) & " " & Format(Wallarea, "#0.0#")
-                    If Wallarea > 0 Then DataStr4(k) = DataStr4(k) & " " & "-" & Format(Wallarea, "#0.0#")
-                    DataStr4(k) = DataStr4(k) & " " & Tmpt & " " & Tmpt2
+                    If WallLoadStart > 0 Then DataStr4(k) = "TRAP GY " & "-" & Format(WallLoadStart, "#0.0#")
+                    If WallLoadStart = 0 Then DataStr4(k) = "TRAP GY " & Format(WallLoadStart, "#0.0#")
+                    If WallLoadEnd = 0 Then DataStr4(k) = DataStr4(k) & " " & Format(WallLoadEnd, "#0.0#")
+                    If WallLoadEnd > 0 Then DataStr4(k) = DataStr4(k) & " " & "-" & Format(WallLoadEnd, "#0.0#")
+                    DataStr4(k) = DataStr4(k) & " " & LoadStartDist & " " & LoadEndDist
                     MERec(k) = MERec(k) & DataStringEx2
                 End If
             Next
@@ -567,7 +566,7 @@ Partial Public Class FootingCalculator
             SlabArea(i) = LCF * HCF
             SlabArea(i) = CSng(Format(SlabArea(i), "#0.00"))
             ' Edges default to "0", meaning no load. A slab whose type is not T, O or C, or a C
-            ' slab with NoPts outside 1 to 4, loads no beam.
+            ' slab with BoundaryCode outside 1 to 4, loads no beam.
             Edge12 = "0"
             Edge23 = "0"
             Edge34 = "0"
@@ -575,19 +574,19 @@ Partial Public Class FootingCalculator
 
             If NthField(DataStringSr1(i), 3, "^") = "T" Then
                 SlabType = "T"
-                LoadArea = CSng(NthField(DataStringSr1(i), 4, "^"))
-                FloadL = CSng(NthField(DataStringSr1(i), 5, "^"))
-                WWall = CSng(NthField(DataStringSr1(i), 6, "^"))
-                NoPts = CInt(NthField(DataStringSr1(i), 7, "^"))
+                LiveLoad = CSng(NthField(DataStringSr1(i), 4, "^"))
+                FloorFinish = CSng(NthField(DataStringSr1(i), 5, "^"))
+                PartitionLoad = CSng(NthField(DataStringSr1(i), 6, "^"))
+                BoundaryCode = CInt(NthField(DataStringSr1(i), 7, "^"))
                 SlabSec = NthField(DataStringSr1(i), 2, ";")
-                WallThick = CSng(NthField(SlabSec, 1, "^"))
+                SlabThick = CSng(NthField(SlabSec, 1, "^"))
                 ' Field 1 after the ';' is thickness in millimetres. Example: 150 mm with 1.0 and
                 ' 1.5 in fields 5 and 6 gives 0.15 × 25 + 1.0 + 1.5 = 6.25.
-                LWall = WallThick / 1000 * 25 + FloadL + WWall
-                If LoadArea > 3 Then
+                DeadLoad = SlabThick / 1000 * 25 + FloorFinish + PartitionLoad
+                If LiveLoad > 3 Then
                     LLIncr = 0.5
                 End If
-                LoadInfo = Format(LWall, "#0.00") & "^" & Format(LoadArea, "#0.00") & "^" & Format(WallThick, "####") & "^"
+                LoadInfo = Format(DeadLoad, "#0.00") & "^" & Format(LiveLoad, "#0.00") & "^" & Format(SlabThick, "####") & "^"
 
                 ' In this two-way split the short edges get code 3, peaking at half the short
                 ' span. The long edges get code 4, with breakpoints at half the short span from
@@ -607,40 +606,40 @@ Partial Public Class FootingCalculator
             End If
             If NthField(DataStringSr1(i), 3, "^") = "O" Then
                 SlabType = "O"
-                LoadArea = CSng(NthField(DataStringSr1(i), 4, "^"))
-                FloadL = CSng(NthField(DataStringSr1(i), 5, "^"))
-                WWall = CSng(NthField(DataStringSr1(i), 6, "^"))
-                NoPts = CInt(NthField(DataStringSr1(i), 7, "^"))
+                LiveLoad = CSng(NthField(DataStringSr1(i), 4, "^"))
+                FloorFinish = CSng(NthField(DataStringSr1(i), 5, "^"))
+                PartitionLoad = CSng(NthField(DataStringSr1(i), 6, "^"))
+                BoundaryCode = CInt(NthField(DataStringSr1(i), 7, "^"))
                 SlabSec = NthField(DataStringSr1(i), 2, ";")
-                WallThick = CSng(NthField(SlabSec, 1, "^"))
-                LWall = WallThick / 1000 * 25 + FloadL + WWall
-                If LoadArea > 3 Then
+                SlabThick = CSng(NthField(SlabSec, 1, "^"))
+                DeadLoad = SlabThick / 1000 * 25 + FloorFinish + PartitionLoad
+                If LiveLoad > 3 Then
                     LLIncr = 0.5
                 End If
-                LoadInfo = Format(LWall, "#0.00") & "^" & Format(LoadArea, "#0.00") & "^" & Format(WallThick, "####") & "^"
+                LoadInfo = Format(DeadLoad, "#0.00") & "^" & Format(LiveLoad, "#0.00") & "^" & Format(SlabThick, "####") & "^"
 
                 ' One-way slabs load only one pair of opposite edges, each with half the span
-                ' between them. With NoPts up to 2 the longer pair is loaded; above 2 the shorter
-                ' pair is. Example: LCF 3, HCF 7 and NoPts 1 give Edge23 "2^0^1.50^7.00^1.50^".
-                If LCF <= HCF And NoPts <= 2 Then
+                ' between them. With BoundaryCode up to 2 the longer pair is loaded; above 2 the shorter
+                ' pair is. Example: LCF 3, HCF 7 and BoundaryCode 1 give Edge23 "2^0^1.50^7.00^1.50^".
+                If LCF <= HCF And BoundaryCode <= 2 Then
                     Edge12 = "0"
                     Edge23 = "2^0^" & Format((LCF / 2), "#0.00") & "^" & Format(HCF, "#0.00") & "^" & Format((LCF / 2), "#0.00") & "^"
                     Edge34 = "0"
                     Edge41 = "2^0^" & Format((LCF / 2), "#0.00") & "^" & Format(LF, "#0.00") & "^" & Format((LCF / 2), "#0.00") & "^"
                 End If
-                If LCF > HCF And NoPts <= 2 Then
+                If LCF > HCF And BoundaryCode <= 2 Then
                     Edge12 = "2^0^" & Format((HCF / 2), "#0.00") & "^" & Format(LCF, "#0.00") & "^" & Format((HCF / 2), "#0.00") & "^"
                     Edge23 = "0"
                     Edge34 = "2^0^" & Format((HCF / 2), "#0.00") & "^" & Format(WCF, "#0.00") & "^" & Format((HCF / 2), "#0.00") & "^"
                     Edge41 = "0"
                 End If
-                If LCF <= HCF And NoPts > 2 Then
+                If LCF <= HCF And BoundaryCode > 2 Then
                     Edge12 = "2^0^" & Format((HCF / 2), "#0.00") & "^" & Format(LCF, "#0.00") & "^" & Format((HCF / 2), "#0.00") & "^"
                     Edge23 = "0"
                     Edge34 = "2^0^" & Format((HCF / 2), "#0.00") & "^" & Format(WCF, "#0.00") & "^" & Format((HCF / 2), "#0.00") & "^"
                     Edge41 = "0"
                 End If
-                If LCF > HCF And NoPts > 2 Then
+                If LCF > HCF And BoundaryCode > 2 Then
                     Edge12 = "0"
                     Edge23 = "2^0^" & Format((LCF / 2), "#0.00") & "^" & Format(HCF, "#0.00") & "^" & Format((LCF / 2), "#0.00") & "^"
                     Edge34 = "0"
@@ -649,46 +648,46 @@ Partial Public Class FootingCalculator
             End If
             If NthField(DataStringSr1(i), 3, "^") = "C" Then
                 SlabType = "C"
-                LoadArea = CSng(NthField(DataStringSr1(i), 4, "^"))
-                FloadL = CSng(NthField(DataStringSr1(i), 5, "^"))
-                WWall = CSng(NthField(DataStringSr1(i), 6, "^"))
-                NoPts = CInt(NthField(DataStringSr1(i), 7, "^"))
+                LiveLoad = CSng(NthField(DataStringSr1(i), 4, "^"))
+                FloorFinish = CSng(NthField(DataStringSr1(i), 5, "^"))
+                PartitionLoad = CSng(NthField(DataStringSr1(i), 6, "^"))
+                BoundaryCode = CInt(NthField(DataStringSr1(i), 7, "^"))
                 BC = CSng(NthField(DataStringSr1(i), 8, "^"))
                 CD = CSng(NthField(DataStringSr1(i), 9, "^"))
                 DC = CSng(NthField(DataStringSr1(i), 10, "^"))
                 SlabSec = NthField(DataStringSr1(i), 2, ";")
-                WallThick = CSng(NthField(SlabSec, 1, "^"))
-                LWall = WallThick / 1000 * 25 + FloadL + WWall
-                ' NoPts 1 to 4 picks the single loaded edge: 1-2, 2-3, 3-4 or 4-1. BC × CD × DC
+                SlabThick = CSng(NthField(SlabSec, 1, "^"))
+                DeadLoad = SlabThick / 1000 * 25 + FloorFinish + PartitionLoad
+                ' BoundaryCode 1 to 4 picks the single loaded edge: 1-2, 2-3, 3-4 or 4-1. BC × CD × DC
                 ' divided by the span named in each branch is added to the line load. Example: 1 ×
                 ' 0.9 × 20 over a 3 m span adds 6.
-                If NoPts = 1 Then
-                    LWall = LWall + BC * CD * DC / HCF
-                    LoadInfo = Format(LWall, "#0.00") & "^" & Format(LoadArea, "#0.00") & "^" & Format(WallThick, "####") & "^"
+                If BoundaryCode = 1 Then
+                    DeadLoad = DeadLoad + BC * CD * DC / HCF
+                    LoadInfo = Format(DeadLoad, "#0.00") & "^" & Format(LiveLoad, "#0.00") & "^" & Format(SlabThick, "####") & "^"
                     Edge12 = "2^0^" & Format(HCF, "#0.00") & "^" & Format(LCF, "#0.00") & "^" & Format(HCF, "#0.00") & "^"
                     Edge23 = "0"
                     Edge34 = "0"
                     Edge41 = "0"
                 End If
-                If NoPts = 2 Then
-                    LWall = LWall + BC * CD * DC / LCF
-                    LoadInfo = Format(LWall, "#0.00") & "^" & Format(LoadArea, "#0.00") & "^" & Format(WallThick, "####") & "^"
+                If BoundaryCode = 2 Then
+                    DeadLoad = DeadLoad + BC * CD * DC / LCF
+                    LoadInfo = Format(DeadLoad, "#0.00") & "^" & Format(LiveLoad, "#0.00") & "^" & Format(SlabThick, "####") & "^"
                     Edge12 = "0"
                     Edge23 = "2^0^" & Format(LCF, "#0.00") & "^" & Format(HCF, "#0.00") & "^" & Format(LCF, "#0.00") & "^"
                     Edge34 = "0"
                     Edge41 = "0"
                 End If
-                If NoPts = 3 Then
-                    LWall = LWall + BC * CD * DC / HCF
-                    LoadInfo = Format(LWall, "#0.00") & "^" & Format(LoadArea, "#0.00") & "^" & Format(WallThick, "#0.00") & "^"
+                If BoundaryCode = 3 Then
+                    DeadLoad = DeadLoad + BC * CD * DC / HCF
+                    LoadInfo = Format(DeadLoad, "#0.00") & "^" & Format(LiveLoad, "#0.00") & "^" & Format(SlabThick, "#0.00") & "^"
                     Edge12 = "0"
                     Edge23 = "0"
                     Edge34 = "2^0^" & Format(HCF, "#0.00") & "^" & Format(WCF, "#0.00") & "^" & Format(HCF, "#.00") & "^"
                     Edge41 = "0"
                 End If
-                If NoPts = 4 Then
-                    LWall = LWall + BC * CD * DC / LCF
-                    LoadInfo = Format(LWall, "#0.00") & "^" & Format(LoadArea, "#0.00") & "^" & Format(WallThick, "####") & "^"
+                If BoundaryCode = 4 Then
+                    DeadLoad = DeadLoad + BC * CD * DC / LCF
+                    LoadInfo = Format(DeadLoad, "#0.00") & "^" & Format(LiveLoad, "#0.00") & "^" & Format(SlabThick, "####") & "^"
                     Edge12 = "0"
                     Edge23 = "0"
                     Edge34 = "0"
@@ -710,7 +709,7 @@ Partial Public Class FootingCalculator
                         ' SLABLOAD's result, ^-field 1 is read as the dead TRAP text and field 2
                         ' as the live text, several TRAPs separated by "/".
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             ' For a cantilever slab the dead and live TRAPs are summed into one
@@ -733,13 +732,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -749,7 +748,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX2(i), SlabX1(i), Edge12)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -768,13 +767,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -787,7 +786,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX2(i), SlabX3(i), Edge23)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -806,13 +805,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -822,7 +821,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX3(i), SlabX2(i), Edge23)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -841,13 +840,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -860,7 +859,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX3(i), SlabX4(i), Edge34)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -879,13 +878,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -895,7 +894,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX4(i), SlabX3(i), Edge34)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -914,13 +913,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -933,7 +932,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX4(i), SlabX1(i), Edge41)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -952,13 +951,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -968,7 +967,7 @@ Partial Public Class FootingCalculator
                     EdgeLoad = SLBLOAD(ptbmx(k), ptbpx(k), SlabX1(i), SlabX4(i), Edge41)
                     If EdgeLoad <> "0" Then
                         If CInt(NthField(EdgeLoad, 2, "^")) = 2 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             If SlabType = "C" Then
@@ -987,13 +986,13 @@ Partial Public Class FootingCalculator
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 3 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
                         End If
                         If CInt(NthField(EdgeLoad, 2, "^")) = 4 Then
-                            TrapLoad = SLABLOAD(EdgeLoad, LWall, LoadArea)
+                            TrapLoad = SLABLOAD(EdgeLoad, DeadLoad, LiveLoad)
                             TF(k) = NthField(TrapLoad, 1, "^")
                             TFEx(k) = NthField(TrapLoad, 2, "^")
                             MERec(k) = MERec(k) & EdgeLoad & LoadInfo
@@ -1011,7 +1010,7 @@ Partial Public Class FootingCalculator
         FloorWt = New Single(20) {}
         ' Levels are processed top down. Only slabs with all four corners at the level add area,
         ' cantilever slabs excluded, and a level with no area gets no floor weight.
-        For lvl = dum6 To 1 Step -1
+        For lvl = NoOfLevels To 1 Step -1
             LevelZ = height1(lvl)
             TotArea(lvl) = 0
             DeadWt(lvl) = 0
@@ -1079,8 +1078,8 @@ Partial Public Class FootingCalculator
                 Next
                 ' The top level carries dead weight only; lower levels add LiveWt × LLIncr.
                 ' Example: dead 800, live 400 and LLIncr 0.25 give 900.
-                If lvl = dum6 Then FloorWt(lvl) = DeadWt(lvl)
-                If lvl < dum6 Then FloorWt(lvl) = DeadWt(lvl) + LiveWt(lvl) * LLIncr
+                If lvl = NoOfLevels Then FloorWt(lvl) = DeadWt(lvl)
+                If lvl < NoOfLevels Then FloorWt(lvl) = DeadWt(lvl) + LiveWt(lvl) * LLIncr
             End If
         Next
 
@@ -1088,7 +1087,7 @@ Partial Public Class FootingCalculator
         Print(2, "DEFINE 1893 LOAD" & vbLf)
         Print(2, "ZONE 0.10 RF 5 I 1 SS 1 ST 1 DT 1.5 DF 0.05" & vbLf)
         Print(2, "FLOOR WEIGHT" & vbLf)
-        For lvl = dum6 To 1 Step -1
+        For lvl = NoOfLevels To 1 Step -1
             ' FloorWt stays 0 where TotArea was 0, so this check also keeps the division below
             ' from dividing by zero. Example: 900 over an area of 60 prints FLOAD 15.00.
             If FloorWt(lvl) > 0 Then
@@ -1144,8 +1143,8 @@ Partial Public Class FootingCalculator
             Print(2, SlbSE(i) & vbLf)
         Next
 
-        MassDL1 = ""
-        MassDL2 = ""
+        FloorLoadDL = ""
+        FloorLoadLL = ""
         For i = 1 To m3
             LCF = Dist3d(SlabX1(i), SlabX2(i))
             HCF = Dist3d(SlabX2(i), SlabX3(i))
@@ -1153,30 +1152,30 @@ Partial Public Class FootingCalculator
             LF = Dist3d(SlabX4(i), SlabX1(i))
             If NthField(DataStringSr1(i), 3, "^") = "T" Then
                 SlabType = "T"
-                LoadArea = CSng(NthField(DataStringSr1(i), 4, "^"))
-                FloadL = CSng(NthField(DataStringSr1(i), 5, "^"))
-                WWall = CSng(NthField(DataStringSr1(i), 6, "^"))
-                NoPts = CInt(NthField(DataStringSr1(i), 7, "^"))
+                LiveLoad = CSng(NthField(DataStringSr1(i), 4, "^"))
+                FloorFinish = CSng(NthField(DataStringSr1(i), 5, "^"))
+                PartitionLoad = CSng(NthField(DataStringSr1(i), 6, "^"))
+                BoundaryCode = CInt(NthField(DataStringSr1(i), 7, "^"))
                 SlabSec = NthField(DataStringSr1(i), 2, ";")
-                WallThick = CSng(NthField(SlabSec, 1, "^"))
-                LWall = WallThick / 1000 * 25 + FloadL + WWall
+                SlabThick = CSng(NthField(SlabSec, 1, "^"))
+                DeadLoad = SlabThick / 1000 * 25 + FloorFinish + PartitionLoad
                 ' The heading is written once, before the first range line.
-                If MassDL1 = "" Then
+                If FloorLoadDL = "" Then
                     ' FLOOR LOAD ranges use the same axis mapping as the joints. The Y range comes
                     ' from the Z of vertices 1 and 2, the X range from their X, and the Z range
                     ' from −Y of vertices 3 and 1. That Z range runs low to high only when vertex
-                    ' 3 has the greater AutoCAD Y. Dead uses LWall, and live uses field 4.
-                    MassDL1 = "FLOOR LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
-                    MassDL2 = "FLOOR LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                    ' 3 has the greater AutoCAD Y. Dead uses DeadLoad, and live uses field 4.
+                    FloorLoadDL = "FLOOR LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                    FloorLoadLL = "FLOOR LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
                 Else
-                    MassDL1 = MassDL1 & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
-                    MassDL2 = MassDL2 & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                    FloorLoadDL = FloorLoadDL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                    FloorLoadLL = FloorLoadLL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " FLOAD -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
                 End If
             End If
         Next
 
-        MassDL1Ex = ""
-        MassDL2Ex = ""
+        OneWayLoadDL = ""
+        OneWayLoadLL = ""
         For i = 1 To m3
             LCF = Dist3d(SlabX1(i), SlabX2(i))
             HCF = Dist3d(SlabX2(i), SlabX3(i))
@@ -1184,28 +1183,28 @@ Partial Public Class FootingCalculator
             LF = Dist3d(SlabX4(i), SlabX1(i))
             If NthField(DataStringSr1(i), 3, "^") = "O" Then
                 SlabType = "O"
-                LoadArea = CSng(NthField(DataStringSr1(i), 4, "^"))
-                FloadL = CSng(NthField(DataStringSr1(i), 5, "^"))
-                WWall = CSng(NthField(DataStringSr1(i), 6, "^"))
-                NoPts = CInt(NthField(DataStringSr1(i), 7, "^"))
+                LiveLoad = CSng(NthField(DataStringSr1(i), 4, "^"))
+                FloorFinish = CSng(NthField(DataStringSr1(i), 5, "^"))
+                PartitionLoad = CSng(NthField(DataStringSr1(i), 6, "^"))
+                BoundaryCode = CInt(NthField(DataStringSr1(i), 7, "^"))
                 SlabSec = NthField(DataStringSr1(i), 2, ";")
-                WallThick = CSng(NthField(SlabSec, 1, "^"))
-                LWall = WallThick / 1000 * 25 + FloadL + WWall
+                SlabThick = CSng(NthField(SlabSec, 1, "^"))
+                DeadLoad = SlabThick / 1000 * 25 + FloorFinish + PartitionLoad
 
-                If NoPts <= 2 Then
-                    If MassDL1Ex = "" Then
-                        MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
-                        MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                If BoundaryCode <= 2 Then
+                    If OneWayLoadDL = "" Then
+                        OneWayLoadDL = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                        OneWayLoadLL = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
                     Else
-                        MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
-                        MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                        OneWayLoadDL = OneWayLoadDL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
+                        OneWayLoadLL = OneWayLoadLL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY"
                     End If
                 End If
-                ' With NoPts above 2, the load is directed TOWARDS the member number of the first
+                ' With BoundaryCode above 2, the load is directed TOWARDS the member number of the first
                 ' beam that lies along the slab's shorter edge, drawn either way, within the edge or
                 ' over it, as PMATCH tells. The shorter edge is 1-2 when LCF < HCF, otherwise 2-3.
                 ' A slab with no such beam is written without TOWARDS, as with fewer points.
-                If NoPts > 2 Then
+                If BoundaryCode > 2 Then
                     If LCF < HCF Then
                         DirSlab = DCOSINE(SlabX1(i), SlabX2(i))
                         For k = 1 To m1
@@ -1217,12 +1216,12 @@ Partial Public Class FootingCalculator
                         Next
                         TowardsMember = If(k <= m1, " TOWARDS " & MECin(k), "")
 
-                        If MassDL1Ex = "" Then
-                            MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
-                            MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                        If OneWayLoadDL = "" Then
+                            OneWayLoadDL = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            OneWayLoadLL = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         Else
-                            MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
-                            MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            OneWayLoadDL = OneWayLoadDL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            OneWayLoadLL = OneWayLoadLL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         End If
                     Else
                         DirSlab = DCOSINE(SlabX2(i), SlabX3(i))
@@ -1234,12 +1233,12 @@ Partial Public Class FootingCalculator
                             End If
                         Next
                         TowardsMember = If(k <= m1, " TOWARDS " & MECin(k), "")
-                        If MassDL1Ex = "" Then
-                            MassDL1Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
-                            MassDL2Ex = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                        If OneWayLoadDL = "" Then
+                            OneWayLoadDL = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            OneWayLoadLL = "ONEWAY LOAD" & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         Else
-                            MassDL1Ex = MassDL1Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LWall & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
-                            MassDL2Ex = MassDL2Ex & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LoadArea & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            OneWayLoadDL = OneWayLoadDL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & DeadLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
+                            OneWayLoadLL = OneWayLoadLL & vbLf & "YRANGE " & SlabX1(i).Z & " " & SlabX2(i).Z & " ONE -" & LiveLoad & " XRA " & SlabX1(i).X & " " & SlabX2(i).X & " ZRA " & -SlabX3(i).Y & " " & -SlabX1(i).Y & " GY" & TowardsMember
                         End If
                     End If
                 End If
@@ -1248,15 +1247,15 @@ Partial Public Class FootingCalculator
 
         ' The floor and one-way blocks are printed inside load 1, after its member loads. Their
         ' live counterparts go under load 2.
-        If MassDL1 <> "" Then Print(2, MassDL1 & vbLf)
-        If MassDL1Ex <> "" Then Print(2, MassDL1Ex & vbLf)
+        If FloorLoadDL <> "" Then Print(2, FloorLoadDL & vbLf)
+        If OneWayLoadDL <> "" Then Print(2, OneWayLoadDL & vbLf)
 
         Print(2, "LOAD 2 LOADTYPE Live" & " " & "REDUCIBLE" & " " & "TITLE LL" & vbLf)
-        If MassDL2 <> "" Then Print(2, MassDL2 & vbLf)
-        If MassDL2Ex <> "" Then Print(2, MassDL2Ex & vbLf)
-        ' Wind acts from 1.5 up to the top level, height1(dum6).
-        Print(2, "LOAD 5 LOADTYPE Wind" & " " & " " & "TITLE WINDX" & vbLf & "WIND LOAD X 1 TYPE 1 YR 1.5" & " " & height1(dum6) & vbLf)
-        Print(2, "LOAD 6 LOADTYPE Wind" & " " & " " & "TITLE WINDY" & vbLf & "WIND LOAD Z 1 TYPE 1 YR 1.5" & " " & height1(dum6) & vbLf)
+        If FloorLoadLL <> "" Then Print(2, FloorLoadLL & vbLf)
+        If OneWayLoadLL <> "" Then Print(2, OneWayLoadLL & vbLf)
+        ' Wind acts from 1.5 up to the top level, height1(NoOfLevels).
+        Print(2, "LOAD 5 LOADTYPE Wind" & " " & " " & "TITLE WINDX" & vbLf & "WIND LOAD X 1 TYPE 1 YR 1.5" & " " & height1(NoOfLevels) & vbLf)
+        Print(2, "LOAD 6 LOADTYPE Wind" & " " & " " & "TITLE WINDY" & vbLf & "WIND LOAD Z 1 TYPE 1 YR 1.5" & " " & height1(NoOfLevels) & vbLf)
         Print(2, "LOAD COMB 7 DL+LL" & vbLf & "1 1.0 2 1.0" & vbLf & "PERFORM ANALYSIS" & vbLf & "FINISH" & vbLf)
         ' The analysis file is closed before the beams are updated, so it is complete whatever
         ' happens during the write-back.
