@@ -29,8 +29,8 @@ Partial Public Class FootingCalculator
         Dim vvv(1), va(1) As Object
         Dim s As String
         Dim rec(5000) As String, recn(5000) As String
-        Dim el(5000) As Single, csec(5000) As Single, Asec(5000) As Single, moi(5000) As Single, x(5000) As Single, midpt(5000) As Single
-        Dim el1(5000) As Single, x1(5000) As Single, y1(5000) As Single
+        Dim xx1(5000) As Single, yy1(5000) As Single, zz1(5000) As Single, xx2(5000) As Single, yy2(5000) As Single, zz2(5000) As Single
+        Dim gx(5000) As Single, gy(5000) As Single, gz(5000) As Single
         n = 0
         FileOpen(1, "STAADEQ_MEMB.TXT", Microsoft.VisualBasic.OpenMode.Input)
         While Not EOF(1)
@@ -39,13 +39,13 @@ Partial Public Class FootingCalculator
             rec(n) = LineInput(1)
         End While
         Dim splitArr() As Single
-        Dim aaa As String, dxfName As String
-        Dim dd As Single, df As Single, s1 As Single, s2 As Single, s3 As Single, s4 As Single
-        Dim dd1 As Single, df1 As Single, s5 As Single
+        Dim nodekey As String, dxfName As String
+        Dim lnx1 As Single, lny1 As Single, lnz1 As Single, lnx2 As Single, lny2 As Single, lnz2 As Single
+        Dim ptx As Single, pty As Single, ptz As Single
         Dim acTrans As Transaction
         FileClose(1)
         nn = n
-        ReDim el(nn), csec(nn), Asec(nn), moi(nn), x(nn), midpt(nn)
+        ReDim xx1(nn), yy1(nn), zz1(nn), xx2(nn), yy2(nn), zz2(nn)
         ReDim splitArr(5)
         For n = 1 To nn
             ' Each member line must contain "/". The text before it holds comma-separated fields,
@@ -55,12 +55,12 @@ Partial Public Class FootingCalculator
             rec(n) = Mid(rec(n), k + 1)
             ' Fields 2 to 7 are compared later with the line's start X, Y, Z and end X, Y, Z, in
             ' that order.
-            el(n) = NthField(s, 2, ",")
-            csec(n) = NthField(s, 3, ",")
-            Asec(n) = NthField(s, 4, ",")
-            moi(n) = NthField(s, 5, ",")
-            x(n) = NthField(s, 6, ",")
-            midpt(n) = NthField(s, 7, ",")
+            xx1(n) = NthField(s, 2, ",")
+            yy1(n) = NthField(s, 3, ",")
+            zz1(n) = NthField(s, 4, ",")
+            xx2(n) = NthField(s, 5, ",")
+            yy2(n) = NthField(s, 6, ",")
+            zz2(n) = NthField(s, 7, ",")
         Next n
         FileOpen(1, "STAADEQ_NODE.TXT", Microsoft.VisualBasic.OpenMode.Input)
         n = 0
@@ -71,16 +71,16 @@ Partial Public Class FootingCalculator
         End While
         FileClose(1)
         j = n
-        ReDim el1(j), x1(j), y1(j)
+        ReDim gx(j), gy(j), gz(j)
         For n = 1 To j
             k = InStr(1, recn(n), "/", CompareMethod.Text)
             ' Node lines without "/" are skipped, and their slots keep coordinates of 0.
             If k Then
-                aaa = Mid(recn(n), 1, k - 1)
+                nodekey = Mid(recn(n), 1, k - 1)
                 recn(n) = Mid(recn(n), k + 1)
-                el1(n) = NthField(aaa, 2, ",")
-                x1(n) = NthField(aaa, 3, ",")
-                y1(n) = NthField(aaa, 4, ",")
+                gx(n) = NthField(nodekey, 2, ",")
+                gy(n) = NthField(nodekey, 3, ",")
+                gz(n) = NthField(nodekey, 4, ",")
             End If
         Next n
         acTrans = db.TransactionManager.StartTransaction()
@@ -95,12 +95,12 @@ Partial Public Class FootingCalculator
                     pnt2 = ln.EndPoint
                     ' Rounds to three decimals through a string, e.g. 12.34567 becomes "12.346",
                     ' which converts back to 12.346.
-                    dd = Format(pnt1.X, "#0.000")
-                    df = Format(pnt1.Y, "#0.000")
-                    s1 = Format(pnt1.Z, "#0.000")
-                    s2 = Format(pnt2.X, "#0.000")
-                    s3 = Format(pnt2.Y, "#0.000")
-                    s4 = Format(pnt2.Z, "#0.000")
+                    lnx1 = Format(pnt1.X, "#0.000")
+                    lny1 = Format(pnt1.Y, "#0.000")
+                    lnz1 = Format(pnt1.Z, "#0.000")
+                    lnx2 = Format(pnt2.X, "#0.000")
+                    lny2 = Format(pnt2.Y, "#0.000")
+                    lnz2 = Format(pnt2.Z, "#0.000")
                     GETEXTDATA(o, vvv, va, "VALLETRO")
                     ' Only lines whose VALLETRO data starts with the field BEAM are matched.
                     If NthField(va(1), 1, "^") = "BEAM" Then
@@ -109,12 +109,12 @@ Partial Public Class FootingCalculator
                         ' record. The first matching record in file order wins.
                         For n = 1 To nn
                             Dim b1, b2, b3, b4, b5, b6 As Boolean
-                            b1 = ApproximatelyEqual(el(n), dd)
-                            b2 = ApproximatelyEqual(csec(n), df)
-                            b3 = ApproximatelyEqual(Asec(n), s1)
-                            b4 = ApproximatelyEqual(moi(n), s2)
-                            b5 = ApproximatelyEqual(x(n), s3)
-                            b6 = ApproximatelyEqual(midpt(n), s4)
+                            b1 = ApproximatelyEqual(xx1(n), lnx1)
+                            b2 = ApproximatelyEqual(yy1(n), lny1)
+                            b3 = ApproximatelyEqual(zz1(n), lnz1)
+                            b4 = ApproximatelyEqual(xx2(n), lnx2)
+                            b5 = ApproximatelyEqual(yy2(n), lny2)
+                            b6 = ApproximatelyEqual(zz2(n), lnz2)
 
                             If b1 And b2 And b3 And b4 And b5 And b6 Then
                                 ' The object was opened for read and must be upgraded before its
@@ -132,13 +132,13 @@ Partial Public Class FootingCalculator
                                 End If
                                 ' Assigning XData with the CADMAXQ name replaces only that
                                 ' application's group, so the VALLETRO group written above stays.
-                                Dim rbAreaName2 As New ResultBuffer
+                                Dim rbCadmaxq As New ResultBuffer
                                 ' The application name must be registered before XData carrying it
                                 ' is assigned.
                                 RegApp("CADMAXQ")
-                                rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAXQ"))
-                                rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rec(n)))
-                                o.XData = rbAreaName2
+                                rbCadmaxq.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAXQ"))
+                                rbCadmaxq.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rec(n)))
+                                o.XData = rbCadmaxq
                                 Exit For
                             End If
                         Next n
@@ -148,17 +148,17 @@ Partial Public Class FootingCalculator
                     Dim pt As DBPoint = CType(o, DBPoint)
                     Dim pnt As Point3d = pt.Position
                     ' With this format 0.5 becomes ".500", which still converts back to 0.5.
-                    dd1 = Format(pnt.X, "#.000")
-                    df1 = Format(pnt.Y, "#.000")
-                    s5 = Format(pnt.Z, "#.000")
+                    ptx = Format(pnt.X, "#.000")
+                    pty = Format(pnt.Y, "#.000")
+                    ptz = Format(pnt.Z, "#.000")
                     GETEXTDATA(o, vvv, va, "VALLETRO")
                     ' Every selected point is checked, with no BEAM filter, against fields 2 to 4
                     ' of each node record.
                     For nd As Integer = 1 To j
                         Dim c1, c2, c3 As Boolean
-                        c1 = ApproximatelyEqual(el1(nd), dd1)
-                        c2 = ApproximatelyEqual(x1(nd), df1)
-                        c3 = ApproximatelyEqual(y1(nd), s5)
+                        c1 = ApproximatelyEqual(gx(nd), ptx)
+                        c2 = ApproximatelyEqual(gy(nd), pty)
+                        c3 = ApproximatelyEqual(gz(nd), ptz)
 
                         If c1 And c2 And c3 Then
                             o.UpgradeOpen()
@@ -170,11 +170,11 @@ Partial Public Class FootingCalculator
                                 reb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, va(1) & ";EL^"))
                                 o.XData = reb
                             End If
-                            Dim rbAreaName2 As New ResultBuffer
+                            Dim rbCadmaxq As New ResultBuffer
                             RegApp("CADMAXQ")
-                            rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAXQ"))
-                            rbAreaName2.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, recn(nd)))
-                            o.XData = rbAreaName2
+                            rbCadmaxq.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "CADMAXQ"))
+                            rbCadmaxq.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, recn(nd)))
+                            o.XData = rbCadmaxq
                             Exit For
                         End If
                     Next nd

@@ -5,11 +5,11 @@ Imports Autodesk.AutoCAD.DatabaseServices
 Partial Public Class FootingCalculator
     <CommandMethod("STAADEQOUTPUT")> _
     Public Sub STAADEQOUTPUT()
-        Dim MyMembX(5000) As Single
-        Dim MyMembY(5000) As Single
-        Dim MyMembZ(5000) As Single
+        Dim MyNodeX(5000) As Single
+        Dim MyNodeY(5000) As Single
+        Dim MyNodeZ(5000) As Single
         Dim MyDist As Single
-        Dim MyMembCol(5000) As String
+        Dim MyNodeRec(5000) As String
         Dim MyEqCol(5000) As String
         Dim MyNodI(5000) As Integer
         Dim MyNodJ(5000) As Integer
@@ -20,7 +20,7 @@ Partial Public Class FootingCalculator
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim flname, stdfname, mestdfname, nodestdfname, eqcsv As String
-        Dim comp_pos, p2 As Integer
+        Dim comp_pos, passno As Integer
         flname = doc.Name
         comp_pos = InStrRev(flname, ".", -1, CompareMethod.Text)
         ' Left keeps the last dot, so "model.dwg" becomes "model.STD". Anything after the last
@@ -29,18 +29,18 @@ Partial Public Class FootingCalculator
         mestdfname = ""
         nodestdfname = ""
         eqcsv = ""
-        p2 = 1
+        passno = 1
         Dim tempag, tempag1 As String
         ' Pass 1 writes the X files and pass 2 the Y files. The model file is parsed again on each
         ' pass.
         Try
-        Do While p2 <= 2
-            If p2 = 1 Then
+        Do While passno <= 2
+            If passno = 1 Then
                 mestdfname = "STAADEQX_MEMB.TXT"
                 nodestdfname = "STAADEQX_NODE.TXT"
                 eqcsv = "STAADEQX.CSV"
             End If
-            If p2 = 2 Then
+            If passno = 2 Then
                 mestdfname = "STAADEQY_MEMB.TXT"
                 nodestdfname = "STAADEQY_NODE.TXT"
                 eqcsv = "STAADEQY.CSV"
@@ -64,20 +64,20 @@ Partial Public Class FootingCalculator
                 If commpos = 0 Then
                     ' Node numbers index arrays sized 0 to 5000.
                     nodctr = NthField(tempag, 1, " ")
-                    MyMembX(nodctr) = NthField(tempag, 2, " ")
-                    MyMembZ(nodctr) = NthField(tempag, 3, " ")
+                    MyNodeX(nodctr) = NthField(tempag, 2, " ")
+                    MyNodeZ(nodctr) = NthField(tempag, 3, " ")
                     ' The model's third value is stored as Z and the fourth, negated, as Y. So "12
                     ' 3.0 4.5 6.0" gives X 3.0, Z 4.5 and Y -6.0.
-                    MyMembY(nodctr) = CSng(NthField(tempag, 4, " ")) * (-1)
+                    MyNodeY(nodctr) = CSng(NthField(tempag, 4, " ")) * (-1)
                 Else
                     equpos = 1
                     tempag1 = NthField(tempag, equpos, ";")
                     Do Until tempag1 = ""
                         If Mid(tempag1, 1, 1) = Chr(32) Then tempag1 = Mid(tempag1, 2)
                         nodctr = NthField(tempag1, 1, " ")
-                        MyMembX(nodctr) = NthField(tempag1, 2, " ")
-                        MyMembZ(nodctr) = NthField(tempag1, 3, " ")
-                        MyMembY(nodctr) = CSng(NthField(tempag1, 4, " ")) * (-1)
+                        MyNodeX(nodctr) = NthField(tempag1, 2, " ")
+                        MyNodeZ(nodctr) = NthField(tempag1, 3, " ")
+                        MyNodeY(nodctr) = CSng(NthField(tempag1, 4, " ")) * (-1)
                         equpos = equpos + 1
                         tempag1 = NthField(tempag, equpos, ";")
                     Loop
@@ -87,11 +87,11 @@ Partial Public Class FootingCalculator
             ' MaxNm is the number on the last coordinate entry read, which need not be the
             ' largest, and later node output covers only 1 to MaxNm.
             MaxNm = nodctr
-            ' MyMembCol survives from the X pass into the Y pass, and node records are built by
+            ' MyNodeRec survives from the X pass into the Y pass, and node records are built by
             ' appending. Clearing here keeps X forces out of the Y node file. Only entries 1 to
             ' MaxNm are cleared.
             For ctr = 1 To MaxNm
-                MyMembCol(ctr) = ""
+                MyNodeRec(ctr) = ""
             Next ctr
             If tempag = "MEMBER INCIDENCES" Then tempag = LineInput(1)
             MaxMem = 0
@@ -140,10 +140,10 @@ Partial Public Class FootingCalculator
                 nodj = NthField(tempag1, 3, ",")
                 ' Members whose two ends share X and Y are treated as vertical and go into node
                 ' records instead of member records.
-                If ApproximatelyEqual(MyMembX(nodi), MyMembX(nodj)) = True And ApproximatelyEqual(MyMembY(nodi), MyMembY(nodj)) = True Then
-                    MyDist = DIST(MyMembX(nodi), MyMembY(nodi), MyMembZ(nodi), MyMembX(nodj), MyMembY(nodj), MyMembZ(nodj))
-                    If MyMembCol(nodi) Is Nothing Or MyMembCol(nodi) = "" Then MyMembCol(nodi) = nodi.ToString & "," & Format(MyMembX(nodi), "#0.0##") & "," & Format(MyMembY(nodi), "#0.0##") & "," & Format(MyMembZ(nodi), "#0.0##")
-                    If MyMembCol(nodj) Is Nothing Or MyMembCol(nodj) = "" Then MyMembCol(nodj) = nodj.ToString & "," & Format(MyMembX(nodj), "#0.0##") & "," & Format(MyMembY(nodj), "#0.0##") & "," & Format(MyMembZ(nodj), "#0.0##")
+                If ApproximatelyEqual(MyNodeX(nodi), MyNodeX(nodj)) = True And ApproximatelyEqual(MyNodeY(nodi), MyNodeY(nodj)) = True Then
+                    MyDist = DIST(MyNodeX(nodi), MyNodeY(nodi), MyNodeZ(nodi), MyNodeX(nodj), MyNodeY(nodj), MyNodeZ(nodj))
+                    If MyNodeRec(nodi) Is Nothing Or MyNodeRec(nodi) = "" Then MyNodeRec(nodi) = nodi.ToString & "," & Format(MyNodeX(nodi), "#0.0##") & "," & Format(MyNodeY(nodi), "#0.0##") & "," & Format(MyNodeZ(nodi), "#0.0##")
+                    If MyNodeRec(nodj) Is Nothing Or MyNodeRec(nodj) = "" Then MyNodeRec(nodj) = nodj.ToString & "," & Format(MyNodeX(nodj), "#0.0##") & "," & Format(MyNodeY(nodj), "#0.0##") & "," & Format(MyNodeZ(nodj), "#0.0##")
                     MyDatI(0) = NthField(tempag, 4, ",")
                     MyDatI(1) = NthField(tempag, 5, ",")
                     MyDatI(2) = NthField(tempag, 6, ",")
@@ -160,23 +160,23 @@ Partial Public Class FootingCalculator
                     ' node that ends one vertical member and starts the next yields
                     ' "/TLD^P^DMD^0^M^90^M^DMU^0^M^90^M^". The combination step reads DMU at "^"
                     ' field 8 and its moments at fields 10 and 12 because of this layout.
-                    commpos = InStr(1, MyMembCol(nodi), "TLD^", CompareMethod.Text)
+                    commpos = InStr(1, MyNodeRec(nodi), "TLD^", CompareMethod.Text)
                     If commpos = 0 Then
-                        MyMembCol(nodi) = MyMembCol(nodi) & "/" & "TLD^" & Format(MyDatI(0), "#0.00") & "^" & "DMU" & "^0^" & Format(MyDatI(5), "#0.00") & "^" & "90" & "^" & Format(MyDatI(4), "#0.00") & "^"
+                        MyNodeRec(nodi) = MyNodeRec(nodi) & "/" & "TLD^" & Format(MyDatI(0), "#0.00") & "^" & "DMU" & "^0^" & Format(MyDatI(5), "#0.00") & "^" & "90" & "^" & Format(MyDatI(4), "#0.00") & "^"
                     Else
-                        MyMembCol(nodi) = MyMembCol(nodi) & "DMU^0^" & Format(MyDatI(5), "#0.00") & "^" & "90" & "^" & Format(MyDatI(4), "#0.00") & "^"
+                        MyNodeRec(nodi) = MyNodeRec(nodi) & "DMU^0^" & Format(MyDatI(5), "#0.00") & "^" & "90" & "^" & Format(MyDatI(4), "#0.00") & "^"
                     End If
                     ' The far end opens a new "/TLD" segment marked DMD. If the upper column was
                     ' read first, the node's segment starts with its DMU block, which then follows
                     ' the DMD block as in the layout above.
-                    commpos = InStr(1, MyMembCol(nodj), "DMU^", CompareMethod.Text)
+                    commpos = InStr(1, MyNodeRec(nodj), "DMU^", CompareMethod.Text)
                     If commpos = 0 Then
-                        MyMembCol(nodj) = MyMembCol(nodj) & "/" & "TLD^" & Format(MyDatJ(0), "#0.00") & "^" & "DMD" & "^0^" & Format(MyDatJ(5), "#0.00") & "^" & "90" & "^" & Format(MyDatJ(4), "#0.00") & "^"
+                        MyNodeRec(nodj) = MyNodeRec(nodj) & "/" & "TLD^" & Format(MyDatJ(0), "#0.00") & "^" & "DMD" & "^0^" & Format(MyDatJ(5), "#0.00") & "^" & "90" & "^" & Format(MyDatJ(4), "#0.00") & "^"
                     Else
-                        MyMembCol(nodj) = Left(MyMembCol(nodj), InStr(1, MyMembCol(nodj), "/")) & "TLD^" & Format(MyDatJ(0), "#0.00") & "^" & "DMD" & "^0^" & Format(MyDatJ(5), "#0.00") & "^" & "90" & "^" & Format(MyDatJ(4), "#0.00") & "^" & Mid(MyMembCol(nodj), commpos)
+                        MyNodeRec(nodj) = Left(MyNodeRec(nodj), InStr(1, MyNodeRec(nodj), "/")) & "TLD^" & Format(MyDatJ(0), "#0.00") & "^" & "DMD" & "^0^" & Format(MyDatJ(5), "#0.00") & "^" & "90" & "^" & Format(MyDatJ(4), "#0.00") & "^" & Mid(MyNodeRec(nodj), commpos)
                     End If
                 End If
-                If MyMembX(nodi) <> MyMembX(nodj) Or MyMembY(nodi) <> MyMembY(nodj) Then
+                If MyNodeX(nodi) <> MyNodeX(nodj) Or MyNodeY(nodi) <> MyNodeY(nodj) Then
                     MyDatI(0) = NthField(tempag, 4, ",")
                     MyDatI(1) = NthField(tempag, 5, ",")
                     MyDatI(2) = NthField(tempag, 6, ",")
@@ -197,21 +197,21 @@ Partial Public Class FootingCalculator
                     ' The record is numbered by the loop position ctr, not by CSV field 1. It
                     ' gives "n,xi,yi,zi,xj,yj,zj/FMD^Mi^Mj^SFD^Vi^Vj^", where M is CSV field 9 and
                     ' V is field 5.
-                    MyEqCol(ctr) = ctr.ToString & "," & Format(MyMembX(nodi), "#0.0##") & "," & Format(MyMembY(nodi), "#0.0##") & "," & Format(MyMembZ(nodi), "#0.0##") & "," & Format(MyMembX(nodj), "#0.0##") & "," & Format(MyMembY(nodj), "#0.0##") & "," & Format(MyMembZ(nodj), "#0.0##") & "/" & MyEqCol(ctr)
+                    MyEqCol(ctr) = ctr.ToString & "," & Format(MyNodeX(nodi), "#0.0##") & "," & Format(MyNodeY(nodi), "#0.0##") & "," & Format(MyNodeZ(nodi), "#0.0##") & "," & Format(MyNodeX(nodj), "#0.0##") & "," & Format(MyNodeY(nodj), "#0.0##") & "," & Format(MyNodeZ(nodj), "#0.0##") & "/" & MyEqCol(ctr)
                     Print(2, MyEqCol(ctr) & vbLf)
                 End If
 
             Next ctr
             For ctr = 1 To MaxNm
                 ' Nodes on no vertical member keep an empty record and are not written.
-                If MyMembCol(ctr) <> Nothing Or MyMembCol(ctr) <> "" Then
-                    Print(3, MyMembCol(ctr) & vbLf)
+                If MyNodeRec(ctr) <> Nothing Or MyNodeRec(ctr) <> "" Then
+                    Print(3, MyNodeRec(ctr) & vbLf)
                 End If
             Next ctr
             FileClose(1)
             FileClose(2)
             FileClose(3)
-            p2 = p2 + 1
+            passno = passno + 1
         Loop
 
 
@@ -222,8 +222,8 @@ Partial Public Class FootingCalculator
         nodestdfnameY = "STAADEQY_NODE.TXT"
         mestdfname1 = "STAADEQ_MEMB.TXT"
         nodestdfname1 = "STAADEQ_NODE.TXT"
-        Dim mfi, mfj, myminf, mymaxf As Single
-        Dim xflex, yflex, myflex, xat As String
+        Dim xval, yval, combstart, combend As Single
+        Dim xkey, ykey, xpart, ypart As String
         FileOpen(5, mestdfname1, Microsoft.VisualBasic.OpenMode.Output)
         FileOpen(1, mestdfnameX, Microsoft.VisualBasic.OpenMode.Input)
         FileOpen(3, mestdfnameY, Microsoft.VisualBasic.OpenMode.Input)
@@ -239,50 +239,50 @@ Partial Public Class FootingCalculator
             ' Lines without "/" are not written at all.
             If Not commpos = 0 Then
 
-                xflex = Mid(tempag, 1, commpos - 1)
+                xkey = Mid(tempag, 1, commpos - 1)
                 equpos = InStr(1, tempag1, "/")
-                yflex = Mid(tempag1, 1, equpos - 1)
+                ykey = Mid(tempag1, 1, equpos - 1)
                 ' Lines are paired by the text before "/". If it differs, the X line is written
                 ' unchanged.
-                If xflex = yflex Then
-                    myflex = Mid(tempag, commpos + 1)
-                    xat = Mid(tempag1, equpos + 1)
-                    mfi = NthField(myflex, 2, "^")
-                    mfj = NthField(xat, 2, "^")
+                If xkey = ykey Then
+                    xpart = Mid(tempag, commpos + 1)
+                    ypart = Mid(tempag1, equpos + 1)
+                    xval = NthField(xpart, 2, "^")
+                    yval = NthField(ypart, 2, "^")
                     ' This is the 100 % plus 30 % rule on magnitudes: the larger absolute value
                     ' plus 0.3 times the smaller. X 50 and Y -20 give 50 + 6 = 56, and X 10 and Y
                     ' 40 give 40 + 3 = 43. Signs are not kept.
-                    If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                        myminf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    If Math.Abs(xval) >= Math.Abs(yval) Then
+                        combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
-                        myminf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                        combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
-                    ' myminf holds the start-end value and mymaxf the far-end value. Fields 2 and
+                    ' combstart holds the start-end value and combend the far-end value. Fields 2 and
                     ' 3 are FMD values, and fields 5 and 6 below are SFD values.
-                    mfi = NthField(myflex, 3, "^")
-                    mfj = NthField(xat, 3, "^")
-                    If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                        mymaxf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    xval = NthField(xpart, 3, "^")
+                    yval = NthField(ypart, 3, "^")
+                    If Math.Abs(xval) >= Math.Abs(yval) Then
+                        combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
-                        mymaxf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                        combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
-                    amvi = "FMQ^" & Format(myminf, "#0.00") & "^" & Format(mymaxf, "#0.00") & "^"
-                    mfi = NthField(myflex, 5, "^")
-                    mfj = NthField(xat, 5, "^")
-                    If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                        myminf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    amvi = "FMQ^" & Format(combstart, "#0.00") & "^" & Format(combend, "#0.00") & "^"
+                    xval = NthField(xpart, 5, "^")
+                    yval = NthField(ypart, 5, "^")
+                    If Math.Abs(xval) >= Math.Abs(yval) Then
+                        combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
-                        myminf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                        combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
-                    mfi = NthField(myflex, 6, "^")
-                    mfj = NthField(xat, 6, "^")
-                    If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                        mymaxf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    xval = NthField(xpart, 6, "^")
+                    yval = NthField(ypart, 6, "^")
+                    If Math.Abs(xval) >= Math.Abs(yval) Then
+                        combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
-                        mymaxf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                        combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
-                    amfj = "SFQ^" & Format(myminf, "#0.00") & "^" & Format(mymaxf, "#0.00") & "^"
-                    tempag = xflex & "/" & amvi & amfj
+                    amfj = "SFQ^" & Format(combstart, "#0.00") & "^" & Format(combend, "#0.00") & "^"
+                    tempag = xkey & "/" & amvi & amfj
                 End If
                 Print(5, tempag & vbLf)
 
@@ -304,79 +304,79 @@ Partial Public Class FootingCalculator
 
             If Not commpos = 0 Then
 
-                xflex = Mid(tempag, 1, commpos - 1)
+                xkey = Mid(tempag, 1, commpos - 1)
                 equpos = InStr(1, tempag1, "/")
-                yflex = Mid(tempag1, 1, equpos - 1)
-                If xflex = yflex Then
-                    myflex = Mid(tempag, commpos + 1)
-                    xat = Mid(tempag1, equpos + 1)
-                    mfi = NthField(myflex, 2, "^")
-                    mfj = NthField(xat, 2, "^")
-                    If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                        mymaxf = Math.Abs(mfi)
+                ykey = Mid(tempag1, 1, equpos - 1)
+                If xkey = ykey Then
+                    xpart = Mid(tempag, commpos + 1)
+                    ypart = Mid(tempag1, equpos + 1)
+                    xval = NthField(xpart, 2, "^")
+                    yval = NthField(ypart, 2, "^")
+                    If Math.Abs(xval) >= Math.Abs(yval) Then
+                        combend = Math.Abs(xval)
                     Else
-                        mymaxf = Math.Abs(mfj)
+                        combend = Math.Abs(yval)
                     End If
                     ' Axial force takes only the larger magnitude, with no 30 % term.
-                    amvi = "AXQ" & "^" & Format(mymaxf, "#0.00") & "^"
+                    amvi = "AXQ" & "^" & Format(combend, "#0.00") & "^"
                     Vfi = ""
                     Vfj = ""
                     ' DMD at field 3 means the node ends a vertical member and gives FMD. DMU
                     ' there gives FMU, both from fields 5 and 7.
-                    If NthField(myflex, 3, "^") = "DMD" Then
-                        mfi = NthField(myflex, 5, "^")
-                        mfj = NthField(xat, 5, "^")
-                        If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                            myminf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    If NthField(xpart, 3, "^") = "DMD" Then
+                        xval = NthField(xpart, 5, "^")
+                        yval = NthField(ypart, 5, "^")
+                        If Math.Abs(xval) >= Math.Abs(yval) Then
+                            combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
-                            myminf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                            combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        mfi = NthField(myflex, 7, "^")
-                        mfj = NthField(xat, 7, "^")
-                        If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                            mymaxf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                        xval = NthField(xpart, 7, "^")
+                        yval = NthField(ypart, 7, "^")
+                        If Math.Abs(xval) >= Math.Abs(yval) Then
+                            combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
-                            mymaxf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                            combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        Vfi = "FMD" & "^" & "0" & "^" & Format(myminf, "#0.00") & "^" & "90" & "^" & Format(mymaxf, "#0.00") & "^"
+                        Vfi = "FMD" & "^" & "0" & "^" & Format(combstart, "#0.00") & "^" & "90" & "^" & Format(combend, "#0.00") & "^"
                     End If
-                    If NthField(myflex, 3, "^") = "DMU" Then
-                        mfi = NthField(myflex, 5, "^")
-                        mfj = NthField(xat, 5, "^")
-                        If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                            myminf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    If NthField(xpart, 3, "^") = "DMU" Then
+                        xval = NthField(xpart, 5, "^")
+                        yval = NthField(ypart, 5, "^")
+                        If Math.Abs(xval) >= Math.Abs(yval) Then
+                            combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
-                            myminf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                            combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        mfi = NthField(myflex, 7, "^")
-                        mfj = NthField(xat, 7, "^")
-                        If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                            mymaxf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                        xval = NthField(xpart, 7, "^")
+                        yval = NthField(ypart, 7, "^")
+                        If Math.Abs(xval) >= Math.Abs(yval) Then
+                            combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
-                            mymaxf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                            combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        Vfj = "FMU" & "^" & "0" & "^" & Format(myminf, "#0.00") & "^" & "90" & "^" & Format(mymaxf, "#0.00") & "^"
+                        Vfj = "FMU" & "^" & "0" & "^" & Format(combstart, "#0.00") & "^" & "90" & "^" & Format(combend, "#0.00") & "^"
                     End If
                     ' Field 8 holds DMU only when the node both ends one vertical member and
                     ' starts another.
-                    If NthField(myflex, 8, "^") = "DMU" Then
-                        mfi = NthField(myflex, 10, "^")
-                        mfj = NthField(xat, 10, "^")
-                        If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                            myminf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                    If NthField(xpart, 8, "^") = "DMU" Then
+                        xval = NthField(xpart, 10, "^")
+                        yval = NthField(ypart, 10, "^")
+                        If Math.Abs(xval) >= Math.Abs(yval) Then
+                            combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
-                            myminf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                            combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        mfi = NthField(myflex, 12, "^")
-                        mfj = NthField(xat, 12, "^")
-                        If Math.Abs(mfi) >= Math.Abs(mfj) Then
-                            mymaxf = Math.Abs(mfi) + (0.3 * Math.Abs(mfj))
+                        xval = NthField(xpart, 12, "^")
+                        yval = NthField(ypart, 12, "^")
+                        If Math.Abs(xval) >= Math.Abs(yval) Then
+                            combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
-                            mymaxf = Math.Abs(mfj) + (0.3 * Math.Abs(mfi))
+                            combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        Vfj = "FMU" & "^" & "0" & "^" & Format(myminf, "#0.00") & "^" & "90" & "^" & Format(mymaxf, "#0.00") & "^"
+                        Vfj = "FMU" & "^" & "0" & "^" & Format(combstart, "#0.00") & "^" & "90" & "^" & Format(combend, "#0.00") & "^"
                     End If
-                    tempag = xflex & "/" & amvi & Vfi & Vfj
+                    tempag = xkey & "/" & amvi & Vfi & Vfj
                 End If
                 Print(6, tempag & vbLf)
 
