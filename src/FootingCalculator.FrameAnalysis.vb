@@ -50,19 +50,19 @@ Partial Public Class FootingCalculator
         n = 0   'n is counter for no. of selected beams
         o = 0   'o is counter for no. of selected columns
 
-        Dim colseglen, fixity_k, fixity_kv, memberangle As Single
-        Dim mombeamsw, momcolumnsw, mombeamss, momcolumnss, shbeamsw, shcolumnsw, shbeamss, shcolumnss As Single
-        Dim sbeamln, cbeamln, beamangle, kmbo, beamdepth, beamwidth, coldepth, colwidth As Single
+        Dim colseglen, stiffk, stiffkv, memberangle As Single
+        Dim femstart1, femend1, femstart2, femend2, shstart1, shend1, shstart2, shend2 As Single
+        Dim sbeamln, cbeamln, lengthratio, kmbo, beambreadth, beamheight, coldepth, colwidth As Single
         Dim effwidth, secmoment, centroid, kflvalue, b1, ixx, iyy As Single
         Dim evalue, ssf, ix, npoints, nslabs, ncombined, found, jj, tmpnode, prevslab As Integer
         Dim ZF1, zf4, zf5, zf6 As String
         Dim intensity, pa, wa, pb, wb, loadfactor, loadfactor2, slope, span As Single
         Dim term1, term2, term3, term4, mleft, vleft, nexta, nextwa, nextb, nextwb, mright, vright As Single
-        Dim slabthick, flangewidth, flangedepth, ppload, ppload2 As Single
+        Dim flangewidth, flangedepth, ppload, ppload2 As Single
         Dim kfmsum, distfactor1, distfactor2, lend, rend, distfactor As Single
         Dim kmo, iter As Integer
-        Dim sum2, kfmsum1, kfmsum2 As Single
-        Dim startnode, endnode, lowernode, uppernode, numofbm As Integer
+        Dim unbalmoment, distmoment1, distmoment2 As Single
+        Dim startnode, endnode, lowernode, uppernode, bothendsfixed As Integer
         Dim tempstring1, tempstring2, tempstring3 As String
         Dim maxvd, maxvl, maxvi, maxv As Single
         Dim sumload1, sumload2, load1, load2 As Single
@@ -123,11 +123,11 @@ Partial Public Class FootingCalculator
             ' This is the ratio of true length to plan length. A beam rising 3 over 4 in plan
             ' gives 5/4 = 1.25. Load positions are divided by it to lie on the plan span, and load
             ' intensities are multiplied by it.
-            beamangle = sbeamln / cbeamln
+            lengthratio = sbeamln / cbeamln
 
             'Member dimensions (m)
-            beamdepth = CSng(NthField(mbeamsect(k), 2, "^")) / 1000.0
-            beamwidth = CSng(NthField(mbeamsect(k), 3, "^")) / 1000.0
+            beambreadth = CSng(NthField(mbeamsect(k), 2, "^")) / 1000.0
+            beamheight = CSng(NthField(mbeamsect(k), 3, "^")) / 1000.0
             evalue = NthField(mbeamsect(k), 6, "^")
 
             ' Field 6 of the beam tag: 1 halves every load on this beam, and 0 applies it in full.
@@ -135,19 +135,19 @@ Partial Public Class FootingCalculator
             If evalue = 0 Then kmbo = 1
 
             'Self weight of beam
-            mombeamsw = beamdepth * beamwidth * 25 * beamangle * kmbo * cbeamln ^ 2 / 12
+            femstart1 = beambreadth * beamheight * 25 * lengthratio * kmbo * cbeamln ^ 2 / 12
             ' The self-weight fixed-end moment w·L²/12 is equal at both ends. A 0.5 by 0.3 section
             ' at ratio 1 and kmbo 1 gives w = 3.75 per metre. Over 6 m that is a moment of 11.25,
             ' and a shear of w·L/2 = 11.25.
-            momcolumnsw = mombeamsw
-            shbeamsw = beamdepth * beamwidth * 25 * beamangle * kmbo * cbeamln / 2
-            shcolumnsw = shbeamsw
-            ' The second load set (the ss values) receives only the second slab load and the
+            femend1 = femstart1
+            shstart1 = beambreadth * beamheight * 25 * lengthratio * kmbo * cbeamln / 2
+            shend1 = shstart1
+            ' The second load set (the ...2 values) receives only the second slab load and the
             ' second point load. Self weight, wall and floor loads go into the first set only.
-            mombeamss = 0
-            momcolumnss = 0
-            shbeamss = 0
-            shcolumnss = 0
+            femstart2 = 0
+            femend2 = 0
+            shstart2 = 0
+            shend2 = 0
 
             ' The second ";" section of the beam tag holds the load records, each a three-letter
             ' code followed by "^"-separated values.
@@ -165,15 +165,15 @@ Partial Public Class FootingCalculator
                 parts = NEXTSTR(ZF1, ssf + 4, "^")
                 intensity = CSng(parts(1))
                 parts = NEXTSTR(ZF1, parts(0), "^")
-                pa = CSng(parts(1)) / beamangle
+                pa = CSng(parts(1)) / lengthratio
                 parts = NEXTSTR(ZF1, parts(0), "^")
                 wa = CSng(parts(1))
                 parts = NEXTSTR(ZF1, parts(0), "^")
-                pb = CSng(parts(1)) / beamangle
+                pb = CSng(parts(1)) / lengthratio
                 parts = NEXTSTR(ZF1, parts(0), "^")
                 wb = CSng(parts(1))
 
-                loadfactor = 20 * intensity * kmbo * beamangle
+                loadfactor = 20 * intensity * kmbo * lengthratio
                 slope = (wb - wa) / (pb - pa)
                 span = cbeamln
 
@@ -225,10 +225,10 @@ Partial Public Class FootingCalculator
 
                 ' The integrals are in ordinate units, and loadfactor turns them into moments and
                 ' shears. The load acting at x is therefore the ordinate times loadfactor.
-                mombeamsw = mombeamsw + mleft * loadfactor / span ^ 2
-                momcolumnsw = momcolumnsw + mright * loadfactor / span ^ 2
-                shbeamsw = shbeamsw + vleft * loadfactor / span
-                shcolumnsw = shcolumnsw + vright * loadfactor / span
+                femstart1 = femstart1 + mleft * loadfactor / span ^ 2
+                femend1 = femend1 + mright * loadfactor / span ^ 2
+                shstart1 = shstart1 + vleft * loadfactor / span
+                shend1 = shend1 + vright * loadfactor / span
 
                 ' Searching again from just after the last field read keeps the same record from
                 ' being found twice.
@@ -242,15 +242,15 @@ Partial Public Class FootingCalculator
                 parts = NEXTSTR(ZF1, ssf + 4, "^")
                 intensity = CSng(parts(1))
                 parts = NEXTSTR(ZF1, parts(0), "^")
-                pa = CSng(parts(1)) / beamangle
+                pa = CSng(parts(1)) / lengthratio
                 parts = NEXTSTR(ZF1, parts(0), "^")
                 wa = CSng(parts(1))
                 parts = NEXTSTR(ZF1, parts(0), "^")
-                pb = CSng(parts(1)) / beamangle
+                pb = CSng(parts(1)) / lengthratio
                 parts = NEXTSTR(ZF1, parts(0), "^")
                 wb = CSng(parts(1))
 
-                loadfactor = 25 * intensity * kmbo * beamangle
+                loadfactor = 25 * intensity * kmbo * lengthratio
                 slope = (wb - wa) / (pb - pa)
                 span = cbeamln
 
@@ -290,10 +290,10 @@ Partial Public Class FootingCalculator
                 mright = term1 - term2
                 vright = term3 - term4
 
-                mombeamsw = mombeamsw + mleft * loadfactor / span ^ 2
-                momcolumnsw = momcolumnsw + mright * loadfactor / span ^ 2
-                shbeamsw = shbeamsw + vleft * loadfactor / span
-                shcolumnsw = shcolumnsw + vright * loadfactor / span
+                femstart1 = femstart1 + mleft * loadfactor / span ^ 2
+                femend1 = femend1 + mright * loadfactor / span ^ 2
+                shstart1 = shstart1 + vleft * loadfactor / span
+                shend1 = shend1 + vright * loadfactor / span
 
                 ssf = parts(0)
                 ssf = InStr(ssf, ZF1, "FLD", CompareMethod.Text)
@@ -330,23 +330,22 @@ Partial Public Class FootingCalculator
                 Next
                 parts = NEXTSTR(ZF1, parts(0), "^")
                 ' The first load feeds the first load set and the second feeds the ss set.
-                loadfactor = CSng(parts(1)) * kmbo * beamangle
+                loadfactor = CSng(parts(1)) * kmbo * lengthratio
                 parts = NEXTSTR(ZF1, parts(0), "^")
-                loadfactor2 = CSng(parts(1)) * kmbo * beamangle
+                loadfactor2 = CSng(parts(1)) * kmbo * lengthratio
 
                 ' maxvu is never reset between beams, so it holds the largest second-case slab
                 ' load across the whole selection.
                 If loadfactor2 > maxvu Then maxvu = loadfactor2
 
                 parts = NEXTSTR(ZF1, parts(0), "^")
-                slabthick = CSng(parts(1))
-                slabthickness(ix) = slabthick
+                slabthickness(ix) = CSng(parts(1))
 
                 'For each zone between first & last point
                 For l = 1 To (npoints - 1)
-                    pa = slabx(l) / beamangle
+                    pa = slabx(l) / lengthratio
                     wa = slabd(l)
-                    pb = slabx(l + 1) / beamangle
+                    pb = slabx(l + 1) / lengthratio
                     wb = slabd(l + 1)
 
                     ' A zone whose two points share a position has no width and would make the
@@ -395,14 +394,14 @@ Partial Public Class FootingCalculator
                     mright = term1 - term2
                     vright = term3 - term4
 
-                    mombeamsw = mombeamsw + mleft * loadfactor / span ^ 2
-                    momcolumnsw = momcolumnsw + mright * loadfactor / span ^ 2
-                    mombeamss = mombeamss + mleft * loadfactor2 / span ^ 2
-                    momcolumnss = momcolumnss + mright * loadfactor2 / span ^ 2
-                    shbeamsw = shbeamsw + vleft * loadfactor / span
-                    shcolumnsw = shcolumnsw + vright * loadfactor / span
-                    shbeamss = shbeamss + vleft * loadfactor2 / span
-                    shcolumnss = shcolumnss + vright * loadfactor2 / span
+                    femstart1 = femstart1 + mleft * loadfactor / span ^ 2
+                    femend1 = femend1 + mright * loadfactor / span ^ 2
+                    femstart2 = femstart2 + mleft * loadfactor2 / span ^ 2
+                    femend2 = femend2 + mright * loadfactor2 / span ^ 2
+                    shstart1 = shstart1 + vleft * loadfactor / span
+                    shend1 = shend1 + vright * loadfactor / span
+                    shstart2 = shstart2 + vleft * loadfactor2 / span
+                    shend2 = shend2 + vright * loadfactor2 / span
                 Next
 
                 ssf = parts(0)
@@ -451,36 +450,35 @@ Partial Public Class FootingCalculator
                 Next
             End If
 
-            ' The single-flange width is limited to 0.7·L/12 + beamdepth + 3·thickness, with the
-            ' thickness in mm. For a 6 m beam with beamdepth 0.5 and a 150 mm slab: 0.35 + 0.5 +
+            ' The single-flange width is limited to 0.7·L/12 + beambreadth + 3·thickness, with the
+            ' thickness in mm. For a 6 m beam with beambreadth 0.5 and a 150 mm slab: 0.35 + 0.5 +
             ' 0.45 = 1.3 m.
             If ncombined = 1 Then
-                effwidth = 0.7 * sbeamln / 12 + beamdepth + 3.0 * flangedepth / 1000
+                effwidth = 0.7 * sbeamln / 12 + beambreadth + 3.0 * flangedepth / 1000
                 If effwidth < flangewidth Then flangewidth = effwidth
             End If
-            ' With two flanges the limit is 0.7·L/6 + beamdepth + 6·thickness. The same beam gives
+            ' With two flanges the limit is 0.7·L/6 + beambreadth + 6·thickness. The same beam gives
             ' 0.7 + 0.5 + 0.9 = 2.1 m.
             If ncombined = 2 Then
-                effwidth = 0.7 * sbeamln / 6 + beamdepth + 6.0 * flangedepth / 1000
+                effwidth = 0.7 * sbeamln / 6 + beambreadth + 6.0 * flangedepth / 1000
                 If effwidth < flangewidth Then flangewidth = effwidth
             End If
-            ' The section sums are in centimetres: metres times 100, millimetres divided by 10. In
-            ' these formulas beamdepth is the breadth and beamwidth the height, so a 0.3 by 0.6
-            ' section gives 30·60³/12 = 540000 cm⁴.
+            ' The section sums are in centimetres: metres times 100, millimetres divided by 10. A
+            ' 0.3 by 0.6 section gives 30·60³/12 = 540000 cm⁴.
             If ncombined = 0 Then
-                secmoment = beamdepth * 100 * (beamwidth * 100) ^ 3 / 12
+                secmoment = beambreadth * 100 * (beamheight * 100) ^ 3 / 12
             End If
             ' The centroid is measured from the flange top: the web centroid sits at half the
             ' height and the flange centroid at half its thickness. The flange is counted only
-            ' over its overhang, flangewidth − beamdepth. The second moment then adds each part's
+            ' over its overhang, flangewidth − beambreadth. The second moment then adds each part's
             ' own term and its parallel-axis term about this centroid.
             If ncombined > 0 Then
-                centroid = (beamdepth * 100 * beamwidth * 100 * (beamwidth * 100) / 2 + (flangewidth - beamdepth) * 100 * flangedepth / 10 * flangedepth / 20) /
-                           (beamdepth * 100 * beamwidth * 100 + (flangewidth - beamdepth) * 100 * flangedepth / 10)
-                secmoment = beamdepth * 100 * (beamwidth * 100) ^ 3 / 12 +
-                            beamdepth * 100 * beamwidth * 100 * (beamwidth * 100 / 2 - centroid) ^ 2 +
-                            (flangewidth - beamdepth) * 100 * (flangedepth / 10) ^ 3 / 12 +
-                            (flangewidth - beamdepth) * 100 * (flangedepth / 10) * (flangedepth / 20 - centroid) ^ 2
+                centroid = (beambreadth * 100 * beamheight * 100 * (beamheight * 100) / 2 + (flangewidth - beambreadth) * 100 * flangedepth / 10 * flangedepth / 20) /
+                           (beambreadth * 100 * beamheight * 100 + (flangewidth - beambreadth) * 100 * flangedepth / 10)
+                secmoment = beambreadth * 100 * (beamheight * 100) ^ 3 / 12 +
+                            beambreadth * 100 * beamheight * 100 * (beamheight * 100 / 2 - centroid) ^ 2 +
+                            (flangewidth - beambreadth) * 100 * (flangedepth / 10) ^ 3 / 12 +
+                            (flangewidth - beambreadth) * 100 * (flangedepth / 10) * (flangedepth / 20 - centroid) ^ 2
             End If
 
             ' This is the stiffness I/L with L in centimetres. 540000 cm⁴ over a 6 m beam gives
@@ -501,7 +499,7 @@ Partial Public Class FootingCalculator
                 ' second-case load. The position goes onto the plan span and the loads take kmbo,
                 ' as for the other loads.
                 parts = NEXTSTR(ZF1, ssf + 4, "^")
-                pa = CSng(parts(1)) / beamangle
+                pa = CSng(parts(1)) / lengthratio
 
                 parts = NEXTSTR(ZF1, parts(0), "^")
                 ppload = CSng(parts(1)) * kmbo
@@ -514,14 +512,14 @@ Partial Public Class FootingCalculator
                 ' The fixed-end moments are P·a·b²/L² and P·a²·b/L², and the reactions are P·b/L
                 ' and P·a/L. For P = 10 at 2 m on a 6 m span, the moments are 8.89 and 4.44 and
                 ' the shears 6.67 and 3.33.
-                mombeamsw = mombeamsw + ppload * pa * pb ^ 2 / span ^ 2
-                momcolumnsw = momcolumnsw + ppload * pb * pa ^ 2 / span ^ 2
-                mombeamss = mombeamss + ppload2 * pa * pb ^ 2 / span ^ 2
-                momcolumnss = momcolumnss + ppload2 * pb * pa ^ 2 / span ^ 2
-                shbeamsw = shbeamsw + ppload * pb / span
-                shcolumnsw = shcolumnsw + ppload * pa / span
-                shbeamss = shbeamss + ppload2 * pb / span
-                shcolumnss = shcolumnss + ppload2 * pa / span
+                femstart1 = femstart1 + ppload * pa * pb ^ 2 / span ^ 2
+                femend1 = femend1 + ppload * pb * pa ^ 2 / span ^ 2
+                femstart2 = femstart2 + ppload2 * pa * pb ^ 2 / span ^ 2
+                femend2 = femend2 + ppload2 * pb * pa ^ 2 / span ^ 2
+                shstart1 = shstart1 + ppload * pb / span
+                shend1 = shend1 + ppload * pa / span
+                shstart2 = shstart2 + ppload2 * pb / span
+                shend2 = shend2 + ppload2 * pa / span
 
                 ssf = parts(0)
                 ssf = InStr(ssf, ZF1, "PPL", CompareMethod.Text)
@@ -536,32 +534,32 @@ Partial Public Class FootingCalculator
             ' span, the far end gets 40 and both shears. Fields 4 and 5 of the beam tag flag the
             ' ends, and 0 means released. If both are 0, only this start-released branch runs.
             If is1(k) = 0 Then         'start end released
-                momcolumnsw = shbeamsw * cbeamln
-                momcolumnss = shbeamss * cbeamln
-                shcolumnsw = shbeamsw + shcolumnsw
-                shcolumnss = shbeamss + shcolumnss
-                mombeamsw = 0
-                mombeamss = 0
-                shbeamsw = 0
-                shbeamss = 0
+                femend1 = shstart1 * cbeamln
+                femend2 = shstart2 * cbeamln
+                shend1 = shstart1 + shend1
+                shend2 = shstart2 + shend2
+                femstart1 = 0
+                femstart2 = 0
+                shstart1 = 0
+                shstart2 = 0
             ElseIf is2(k) = 0 Then     'far end released
-                mombeamsw = shcolumnsw * cbeamln
-                mombeamss = shcolumnss * cbeamln
-                shbeamsw = shcolumnsw + shbeamsw
-                shbeamss = shcolumnss + shbeamss
-                momcolumnsw = 0
-                momcolumnss = 0
-                shcolumnsw = 0
-                shcolumnss = 0
+                femstart1 = shend1 * cbeamln
+                femstart2 = shend2 * cbeamln
+                shstart1 = shend1 + shstart1
+                shstart2 = shend2 + shstart2
+                femend1 = 0
+                femend2 = 0
+                shend1 = 0
+                shend2 = 0
             End If
 
             ' Moment distribution reads these four values in this order: case 1 start, case 1 end,
             ' case 2 start, case 2 end.
-            zf5 = "FEM^" + Format(mombeamsw, "#0.00") + "^" + Format(momcolumnsw, "#0.00") + "^" +
-                  Format(mombeamss, "#0.00") + "^" + Format(momcolumnss, "#0.00") + "^"
+            zf5 = "FEM^" + Format(femstart1, "#0.00") + "^" + Format(femend1, "#0.00") + "^" +
+                  Format(femstart2, "#0.00") + "^" + Format(femend2, "#0.00") + "^"
 
-            zf6 = "SFS^" + Format(shbeamsw, "#0.00") + "^" + Format(shcolumnsw, "#0.00") + "^" +
-                  Format(shbeamss, "#0.00") + "^" + Format(shcolumnss, "#0.00") + "^"
+            zf6 = "SFS^" + Format(shstart1, "#0.00") + "^" + Format(shend1, "#0.00") + "^" +
+                  Format(shstart2, "#0.00") + "^" + Format(shend2, "#0.00") + "^"
 
             'Fixed end moments acting at either end of each member
             mbeamdata(k) = zf4 + zf5 + zf6
@@ -569,7 +567,7 @@ Partial Public Class FootingCalculator
 
         '===================================================================================
 
-        Dim mbeamstart(5000), mbeamend(5000) As String
+        Dim nodestiffness(5000), nodemoments(5000) As String
 
         'identify all member nodes. Create a list of all nodes (mnodes(l)) in table
         l = 0
@@ -650,8 +648,8 @@ Partial Public Class FootingCalculator
         'initialize values
         For k = 1 To m
             ' The per-node strings are appended to below, so they must start empty.
-            mbeamstart(k) = ""
-            mbeamend(k) = ""
+            nodestiffness(k) = ""
+            nodemoments(k) = ""
             noderesults(k) = ""
         Next
 
@@ -682,9 +680,9 @@ Partial Public Class FootingCalculator
                     If is1(k) = 1 And is2(k) = 1 Then
                         b1 = CSng(NthField(mbeamdata(k), 2, "^"))
                     End If
-                    ' mbeamstart holds each node's stiffness records for both ends of a beam,
-                    ' while member end moments go into mbeamend.
-                    mbeamstart(l) = mbeamstart(l) + "KFB^" + Format(a1(k), "#0") + "^" +
+                    ' nodestiffness holds each node's stiffness records for both ends of a beam,
+                    ' while member end moments go into nodemoments.
+                    nodestiffness(l) = nodestiffness(l) + "KFB^" + Format(a1(k), "#0") + "^" +
                         Format(b1, "#0") + "^"
                 End If
 
@@ -696,7 +694,7 @@ Partial Public Class FootingCalculator
                     If is1(k) = 1 And is2(k) = 1 Then
                         b1 = CSng(NthField(mbeamdata(k), 2, "^"))
                     End If
-                    mbeamstart(l) = mbeamstart(l) + "KFB^" + Format(bangle1(k), "#0") + "^" +
+                    nodestiffness(l) = nodestiffness(l) + "KFB^" + Format(bangle1(k), "#0") + "^" +
                         Format(b1, "#0") + "^"
                 End If
             Next
@@ -762,12 +760,12 @@ Partial Public Class FootingCalculator
             ' axes. An ixx of 540000 over 3 m gives 1800.
             For l = 2 To ix
                 colseglen = Dist3d(mnodes(colnodes(l)), mnodes(colnodes(l - 1)))
-                fixity_k = ixx / (colseglen * 100)
-                fixity_kv = iyy / (colseglen * 100)
-                mbeamstart(colnodes(l - 1)) = mbeamstart(colnodes(l - 1)) + "KFU^" + Format(a2(k), "#0") + "^" + Format(fixity_k, "#0") + "^" +
-                    Format(bangle2(k), "#0") + "^" + Format(fixity_kv, "#0") + "^"
-                mbeamstart(colnodes(l)) = mbeamstart(colnodes(l)) + "KFD^" + Format(a2(k), "#0") + "^" + Format(fixity_k, "#0") + "^" +
-                    Format(bangle2(k), "#0") + "^" + Format(fixity_kv, "#0") + "^"
+                stiffk = ixx / (colseglen * 100)
+                stiffkv = iyy / (colseglen * 100)
+                nodestiffness(colnodes(l - 1)) = nodestiffness(colnodes(l - 1)) + "KFU^" + Format(a2(k), "#0") + "^" + Format(stiffk, "#0") + "^" +
+                    Format(bangle2(k), "#0") + "^" + Format(stiffkv, "#0") + "^"
+                nodestiffness(colnodes(l)) = nodestiffness(colnodes(l)) + "KFD^" + Format(a2(k), "#0") + "^" + Format(stiffk, "#0") + "^" +
+                    Format(bangle2(k), "#0") + "^" + Format(stiffkv, "#0") + "^"
             Next
         Next
 
@@ -782,109 +780,109 @@ Partial Public Class FootingCalculator
         For k = 1 To m
             mdistfact(k) = ""
 
-            ssf = InStr(1, mbeamstart(k), "KFB", CompareMethod.Text)
+            ssf = InStr(1, nodestiffness(k), "KFB", CompareMethod.Text)
             Do While ssf <> 0
-                parts = NEXTSTR(mbeamstart(k), ssf + 4, "^")
+                parts = NEXTSTR(nodestiffness(k), ssf + 4, "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
-                fixity_k = CSng(parts(1))
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                stiffk = CSng(parts(1))
                 ' ssf is moved past this record before the call, so the next search starts after
                 ' it.
                 ssf = parts(0)
-                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
                 'calculate k/∑k
                 If kfmsum = 0 Then
                     distfactor1 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor1 = fixity_k / kfmsum
+                    distfactor1 = stiffk / kfmsum
                 End If
                 mdistfact(k) = mdistfact(k) + "DFB^" + Format(memberangle, "#0") + "^" +
                     Format(distfactor1, "#0.000") + "^"
                 'find next stage
-                ssf = InStr(ssf, mbeamstart(k), "KFB", CompareMethod.Text)
+                ssf = InStr(ssf, nodestiffness(k), "KFB", CompareMethod.Text)
             Loop
 
-            ssf = InStr(1, mbeamstart(k), "KFD", CompareMethod.Text)
+            ssf = InStr(1, nodestiffness(k), "KFD", CompareMethod.Text)
             Do While ssf <> 0
 
-                parts = NEXTSTR(mbeamstart(k), ssf + 4, "^")
+                parts = NEXTSTR(nodestiffness(k), ssf + 4, "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
-                fixity_k = CSng(parts(1))
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                stiffk = CSng(parts(1))
 
-                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
 
                 'k/∑k
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = fixity_k / kfmsum
+                    distfactor2 = stiffk / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + "DFD^" + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
-                fixity_k = CSng(parts(1))
-                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                stiffk = CSng(parts(1))
+                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = fixity_k / kfmsum
+                    distfactor2 = stiffk / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
                 ssf = parts(0)
-                ssf = InStr(ssf, mbeamstart(k), "KFD", CompareMethod.Text)
+                ssf = InStr(ssf, nodestiffness(k), "KFD", CompareMethod.Text)
 
             Loop
 
-            ssf = InStr(1, mbeamstart(k), "KFU", CompareMethod.Text)
+            ssf = InStr(1, nodestiffness(k), "KFU", CompareMethod.Text)
             Do While ssf <> 0
 
-                parts = NEXTSTR(mbeamstart(k), ssf + 4, "^")
+                parts = NEXTSTR(nodestiffness(k), ssf + 4, "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
-                fixity_k = CSng(parts(1))
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                stiffk = CSng(parts(1))
 
-                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
+                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = fixity_k / kfmsum
+                    distfactor2 = stiffk / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + "DFU^" + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
-                fixity_k = CSng(parts(1))
-                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
+                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                stiffk = CSng(parts(1))
+                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = fixity_k / kfmsum
+                    distfactor2 = stiffk / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
                 ssf = parts(0)
-                ssf = InStr(ssf, mbeamstart(k), "KFU", CompareMethod.Text)
+                ssf = InStr(ssf, nodestiffness(k), "KFU", CompareMethod.Text)
 
             Loop
         Next
@@ -898,7 +896,7 @@ Partial Public Class FootingCalculator
         ' rebuilt from empty for each case.
         Do
             For l = 1 To m
-                mbeamend(l) = ""
+                nodemoments(l) = ""
             Next
 
             'Fixed end moments at each node
@@ -926,19 +924,19 @@ Partial Public Class FootingCalculator
 
                 For l = 1 To m
                     If mnodes(l) = x1(k) Then
-                        mbeamend(l) = mbeamend(l) + "CFB^" + Format(a1(k), "#0") + "^" + Format(lend, "#0.00") + "^"
+                        nodemoments(l) = nodemoments(l) + "CFB^" + Format(a1(k), "#0") + "^" + Format(lend, "#0.00") + "^"
                     End If
                     If mnodes(l) = y1(k) Then
-                        mbeamend(l) = mbeamend(l) + "CFB^" + Format(bangle1(k), "#0") + "^" + Format(rend, "#0.00") + "^"
+                        nodemoments(l) = nodemoments(l) + "CFB^" + Format(bangle1(k), "#0") + "^" + Format(rend, "#0.00") + "^"
                     End If
                 Next
             Next
 
-            Dim tempstring6(5000) As String
+            Dim distmoments(5000) As String
             iter = 0
             Do
                 For k = 1 To m
-                    tempstring6(k) = ""
+                    distmoments(k) = ""
 
                     ssf = InStr(1, mdistfact(k), "DFB", CompareMethod.Text)
                     Do While ssf <> 0
@@ -950,13 +948,13 @@ Partial Public Class FootingCalculator
 
                         ' The distributed moment is −factor × SumCosineContributions for that
                         ' angle at the node. FORADD then adds it to the node's end moments.
-                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
+                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
 
                         'DMB
-                        kfmsum1 = distfactor * sum2 * -1
+                        distmoment1 = distfactor * unbalmoment * -1
 
-                        tempstring6(k) = tempstring6(k) + "DMB^" + Format(memberangle, "#0") + "^" +
-                            Format(kfmsum1, "#0.00") + "^"
+                        distmoments(k) = distmoments(k) + "DMB^" + Format(memberangle, "#0") + "^" +
+                            Format(distmoment1, "#0.00") + "^"
 
                         'find next statement
                         ssf = InStr(ssf, mdistfact(k), "DFB", CompareMethod.Text)
@@ -969,12 +967,12 @@ Partial Public Class FootingCalculator
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         distfactor = CSng(parts(1))
 
-                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
-                        kfmsum2 = distfactor * sum2 * -1
+                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
+                        distmoment2 = distfactor * unbalmoment * -1
 
-                        tempstring6(k) = tempstring6(k) + "DMD^" +
+                        distmoments(k) = distmoments(k) + "DMD^" +
                             Format(memberangle, "#0") + "^" +
-                            Format(kfmsum2, "#0.00") + "^"
+                            Format(distmoment2, "#0.00") + "^"
 
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         memberangle = CSng(parts(1))
@@ -982,11 +980,11 @@ Partial Public Class FootingCalculator
                         distfactor = CSng(parts(1))
                         ssf = parts(0)
 
-                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
-                        kfmsum2 = distfactor * sum2 * -1
+                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
+                        distmoment2 = distfactor * unbalmoment * -1
 
-                        tempstring6(k) = tempstring6(k) + Format(memberangle, "#0") + "^" +
-                            Format(kfmsum2, "#0.00") + "^"
+                        distmoments(k) = distmoments(k) + Format(memberangle, "#0") + "^" +
+                            Format(distmoment2, "#0.00") + "^"
                         'find next statement
                         ssf = InStr(ssf, mdistfact(k), "DFD", CompareMethod.Text)
                     Loop
@@ -998,11 +996,11 @@ Partial Public Class FootingCalculator
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         distfactor = CSng(parts(1))
 
-                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
-                        kfmsum2 = distfactor * sum2 * -1
+                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
+                        distmoment2 = distfactor * unbalmoment * -1
 
-                        tempstring6(k) = tempstring6(k) + "DMU^" + Format(memberangle, "##0") + "^" +
-                            Format(kfmsum2, "#0.00") + "^"
+                        distmoments(k) = distmoments(k) + "DMU^" + Format(memberangle, "##0") + "^" +
+                            Format(distmoment2, "#0.00") + "^"
 
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         memberangle = CSng(parts(1))
@@ -1010,16 +1008,16 @@ Partial Public Class FootingCalculator
                         distfactor = CSng(parts(1))
                         ssf = parts(0)
 
-                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
-                        kfmsum2 = distfactor * sum2 * -1
+                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
+                        distmoment2 = distfactor * unbalmoment * -1
 
-                        tempstring6(k) = tempstring6(k) + Format(memberangle, "#0") + "^" +
-                            Format(kfmsum2, "#0.00") + "^"
+                        distmoments(k) = distmoments(k) + Format(memberangle, "#0") + "^" +
+                            Format(distmoment2, "#0.00") + "^"
                         ssf = InStr(ssf, mdistfact(k), "DFU", CompareMethod.Text)
                     Loop
 
                     '++ Transfer distributed moments to the end forces ++
-                    FORADD(tempstring6(k), mbeamend(k))
+                    FORADD(distmoments(k), nodemoments(k))
                 Next
 
                 iter = iter + 1
@@ -1029,7 +1027,7 @@ Partial Public Class FootingCalculator
 
                 'Carry over along the beams
                 For k = 1 To nbeams
-                    ' The carry-over uses this pass's distributed moments (tempstring6) at both
+                    ' The carry-over uses this pass's distributed moments (distmoments) at both
                     ' end nodes of the beam.
                     For l = 1 To m
                         If x1(k) = mnodes(l) Then
@@ -1039,7 +1037,7 @@ Partial Public Class FootingCalculator
                             endnode = l
                         End If
                     Next
-                    CARADD1(a1(k), bangle1(k), tempstring6(startnode), tempstring6(endnode), mbeamend(startnode), mbeamend(endnode))
+                    CARADD1(a1(k), bangle1(k), distmoments(startnode), distmoments(endnode), nodemoments(startnode), nodemoments(endnode))
                 Next
 
                 'Carry over along the columns
@@ -1068,7 +1066,7 @@ Partial Public Class FootingCalculator
                         For l = 2 To ix
                             lowernode = colnodes(l - 1)
                             uppernode = colnodes(l)
-                            CARADD2(a2(k), bangle2(k), tempstring6(lowernode), tempstring6(uppernode), mbeamend(lowernode), mbeamend(uppernode))
+                            CARADD2(a2(k), bangle2(k), distmoments(lowernode), distmoments(uppernode), nodemoments(lowernode), nodemoments(uppernode))
                         Next
                     Next
                 End If
@@ -1089,11 +1087,11 @@ Partial Public Class FootingCalculator
                 ' length.
                 cbeamln = Dist3d(x1(k), y1(k))
                 If is1(k) = 0 Or is2(k) = 0 Then
-                    numofbm = 0
+                    bothendsfixed = 0
                 Else
-                    numofbm = 1
+                    bothendsfixed = 1
                 End If
-                CARADD3(a1(k), bangle1(k), mbeamdata(k), mbeamend(startnode), mbeamend(endnode), kmo, cbeamln, numofbm, 1)
+                CARADD3(a1(k), bangle1(k), mbeamdata(k), nodemoments(startnode), nodemoments(endnode), kmo, cbeamln, bothendsfixed, 1)
             Next
 
             tempstring1 = ""
@@ -1104,7 +1102,7 @@ Partial Public Class FootingCalculator
                 For l = 1 To m
                     tempstring1 = ""
                     ' Node results of both load cases are appended in order, case 1 first.
-                    FORADD5(mbeamend(l), tempstring1, kmo)
+                    FORADD5(nodemoments(l), tempstring1, kmo)
                     noderesults(l) = noderesults(l) + tempstring1
                 Next
             End If
