@@ -71,8 +71,8 @@ Partial Public Class FootingCalculator
         Dim pt As Point3d
         Dim beampt(1000) As Point3d
         Dim beampt2(1000) As Point3d
-        Dim xbeam As Point3d
-        Dim ybeam As Point3d
+        Dim beamstart As Point3d
+        Dim beamend As Point3d
         Dim beam(1000) As String
         Dim pt3s(length) As String
         Dim i As Integer
@@ -88,8 +88,6 @@ Partial Public Class FootingCalculator
         Dim pl2 As Single
         Dim dst As Single
         Dim pst As Point3d
-
-        Dim k2 As String
 
         ii = 0
         k = 0
@@ -113,8 +111,7 @@ Partial Public Class FootingCalculator
                 ptx(k) = Format(pst.X, "#0.000")
                 pty(k) = Format(pst.Y, "#0.000")
                 ptz(k) = Format(pst.Z, "#0.000")
-                k2 = "VALLETRO"
-                GETEXTDATA(objMS, dataType, dataVal, k2)
+                GETEXTDATA(objMS, dataType, dataVal, "VALLETRO")
                 pt3s(k) = dataVal(1)
                 ' Joints are erased after their data is read. Nothing is kept unless the
                 ' transaction commits.
@@ -140,21 +137,20 @@ Partial Public Class FootingCalculator
                 objId = selObjArr(i).ObjectId
                 objMS = tr.GetObject(objId, OpenMode.ForRead)
                 line = objMS
-                xbeam = line.StartPoint
-                ybeam = line.EndPoint
+                beamstart = line.StartPoint
+                beamend = line.EndPoint
                 ' Endpoints are rounded to three decimals so that the write pass below can find
                 ' the same beam by exact equality. Both passes must round the same way.
-                xbeam = New Point3d(Format(xbeam.X, "#0.000"), Format(xbeam.Y, "#0.000"), Format(xbeam.Z, "#0.000"))
-                ybeam = New Point3d(Format(ybeam.X, "#0.000"), Format(ybeam.Y, "#0.000"), Format(ybeam.Z, "#0.000"))
-                k2 = "VALLETRO"
-                GETEXTDATA(objMS, dataType, dataVal, k2)
+                beamstart = New Point3d(Format(beamstart.X, "#0.000"), Format(beamstart.Y, "#0.000"), Format(beamstart.Z, "#0.000"))
+                beamend = New Point3d(Format(beamend.X, "#0.000"), Format(beamend.Y, "#0.000"), Format(beamend.Z, "#0.000"))
+                GETEXTDATA(objMS, dataType, dataVal, "VALLETRO")
                 ' InStr gives the match position, and any nonzero position counts as true. The
                 ' match ignores case.
                 If InStr(1, dataVal(1), "BEAM", vbTextCompare) Then
                     ii = ii + 1
                     beam(ii) = dataVal(1)
-                    beampt(ii) = xbeam
-                    beampt2(ii) = ybeam
+                    beampt(ii) = beamstart
+                    beampt2(ii) = beamend
                 End If
             End If
 
@@ -186,22 +182,21 @@ Partial Public Class FootingCalculator
                 objId = selObjArr(i).ObjectId
                 objMS = tr.GetObject(objId, OpenMode.ForRead)
                 line = objMS
-                xbeam = line.StartPoint
-                ybeam = line.EndPoint
-                xbeam = New Point3d(Format(xbeam.X, "#0.000"), Format(xbeam.Y, "#0.000"), Format(xbeam.Z, "#0.000"))
-                ybeam = New Point3d(Format(ybeam.X, "#0.000"), Format(ybeam.Y, "#0.000"), Format(ybeam.Z, "#0.000"))
-                k2 = "VALLETRO"
-                GETEXTDATA(objMS, dataType, dataVal, k2)
+                beamstart = line.StartPoint
+                beamend = line.EndPoint
+                beamstart = New Point3d(Format(beamstart.X, "#0.000"), Format(beamstart.Y, "#0.000"), Format(beamstart.Z, "#0.000"))
+                beamend = New Point3d(Format(beamend.X, "#0.000"), Format(beamend.Y, "#0.000"), Format(beamend.Z, "#0.000"))
+                GETEXTDATA(objMS, dataType, dataVal, "VALLETRO")
                 If InStr(1, dataVal(1), "BEAM", vbTextCompare) Then
                     For mm = 1 To n
                         ' A beam matches only when both endpoints are equal in the same start/end
                         ' order. A line whose endpoints repeat an earlier beam receives that
                         ' earlier beam's string.
-                        If beampt(mm) = xbeam And beampt2(mm) = ybeam Then
+                        If beampt(mm) = beamstart And beampt2(mm) = beamend Then
                             objMS.UpgradeOpen()
                             Dim BEAMET As ResultBuffer = New ResultBuffer()
                             BEAMET.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
-                            BEAMET.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, CStr(beam(mm))))
+                            BEAMET.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, beam(mm)))
                             ' The whole XData buffer is set to this one VALLETRO string. The app
                             ' name must be registered in the drawing for the assignment to
                             ' succeed.
@@ -225,7 +220,7 @@ Partial Public Class FootingCalculator
         Dim ch, i As Integer
         Dim s, s1 As String
         Dim ss As String = ""
-        Dim para, paras As Single
+        Dim gridxpos, gridypos As Single
 
         Dim doc As Document = Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
@@ -260,11 +255,11 @@ Partial Public Class FootingCalculator
         Do Until EOF(1)
             s = LineInput(1)
             ' Every later line holds one coordinate, converted to Single.
-            para = s
+            gridxpos = s
             ' Each X line spans from corner a's Y to corner b's Y, with a 0.3-radius circle and a
             ' label at each end.
-            p1 = New Point3d(para, a.Y, a.Z)
-            p2 = New Point3d(para, b.Y, b.Z)
+            p1 = New Point3d(gridxpos, a.Y, a.Z)
+            p2 = New Point3d(gridxpos, b.Y, b.Z)
             DrawCircle(p1, 0.3, 7, btr, tr)
             If ch = 1 Then ss = Chr(i + 65)
             If ch = 2 Then ss = CStr(i + 1)
@@ -280,9 +275,9 @@ Partial Public Class FootingCalculator
         i = 0
         Do Until EOF(1)
             s1 = LineInput(1)
-            paras = s1
-            p1 = New Point3d(a.X, paras, a.Z)
-            p2 = New Point3d(b.X, paras, b.Z)
+            gridypos = s1
+            p1 = New Point3d(a.X, gridypos, a.Z)
+            p2 = New Point3d(b.X, gridypos, b.Z)
             DrawCircle(p1, 0.3, 7, btr, tr)
             If ch = 1 Then ss = CStr(i + 1)
             If ch = 2 Then ss = Chr(i + 65)
