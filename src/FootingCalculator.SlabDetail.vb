@@ -27,9 +27,9 @@ Partial Public Class FootingCalculator
         Dim rdata(1) As Object
         Dim draw_data(1) As Object
         Dim c_data(1) As Object
-        Dim lrname As String, sdesc1 As String, sdesc2 As String, itest As String, bardesc2 As String
+        Dim lrname As String, sdesc1 As String, sdesc2 As String, bardesc1 As String, bardesc2 As String
         Dim lzv As Single, uzv As Single, theta_real As Single, theta As Single, length_real As Single, length As Single
-        Dim nslab As Integer, nmemb As Integer, nbars As Integer, bartp As Integer, lbsharp As Integer
+        Dim nslab As Integer, nmemb As Integer, slabno As Integer, bartp As Integer, lbsharp As Integer
         Dim lbar1 As Integer, lspac1 As Integer, lbar2 As Integer, lspac2 As Integer
         Dim p1 As Point3d, p2 As Point3d, p3 As Point3d, p4 As Point3d, p5 As Point3d, p6 As Point3d, p7 As Point3d, p8 As Point3d
 
@@ -79,10 +79,10 @@ Partial Public Class FootingCalculator
                 ' Format rounds each coordinate to three decimals and the string converts back to
                 ' Double, so 12.34567 becomes 12.346. The elevation test and all later geometry
                 ' use these rounded points.
-                p5 = New Point3d(Format(CDbl(p5.X), "#0.000"), Format(CDbl(p5.Y), "#0.000"), Format(CDbl(p5.Z), "#0.000"))
-                p6 = New Point3d(Format(CDbl(p6.X), "#0.000"), Format(CDbl(p6.Y), "#0.000"), Format(CDbl(p6.Z), "#0.000"))
-                p7 = New Point3d(Format(CDbl(p7.X), "#0.000"), Format(CDbl(p7.Y), "#0.000"), Format(CDbl(p7.Z), "#0.000"))
-                p8 = New Point3d(Format(CDbl(p8.X), "#0.000"), Format(CDbl(p8.Y), "#0.000"), Format(CDbl(p8.Z), "#0.000"))
+                p5 = New Point3d(Format(p5.X, "#0.000"), Format(p5.Y, "#0.000"), Format(p5.Z, "#0.000"))
+                p6 = New Point3d(Format(p6.X, "#0.000"), Format(p6.Y, "#0.000"), Format(p6.Z, "#0.000"))
+                p7 = New Point3d(Format(p7.X, "#0.000"), Format(p7.Y, "#0.000"), Format(p7.Z, "#0.000"))
+                p8 = New Point3d(Format(p8.X, "#0.000"), Format(p8.Y, "#0.000"), Format(p8.Z, "#0.000"))
                 ' Read the extended data corresponding to the member and check for "SLAB" type member
                 Call GETEXTDATA(acmemb, rdata, draw_data, "VALLETRO")
                 ' InStr returns the 1-based position of the match, or 0 if there is none, and any
@@ -103,14 +103,14 @@ Partial Public Class FootingCalculator
 
                         sdesc1 = NthField(memb(nmemb), 3, "^")
 
-                        ' Extended data layout: split on "^", field 2 is the bar count, field 3 is
+                        ' Extended data layout: split on "^", field 2 is the slab number, field 3 is
                         ' the slab type and field 7 is bartp. The second ";" section holds lbsharp
                         ' and then size and spacing for two bars.
                         If (sdesc1 = "O") Then
 
                             ' Type O slabs
 
-                            nbars = CInt(NthField(memb(nmemb), 2, "^"))
+                            slabno = CInt(NthField(memb(nmemb), 2, "^"))
                             bartp = CInt(NthField(memb(nmemb), 7, "^"))
                             sdesc2 = NthField(memb(nmemb), 2, ";")
                             lbsharp = CInt(NthField(sdesc2, 1, "^"))
@@ -120,7 +120,7 @@ Partial Public Class FootingCalculator
                             lspac2 = CInt(NthField(sdesc2, 5, "^"))         ' Second bar spacing
                             ' Example: size 4 at spacing 12 gives "#4@12". Type C appends "(top)",
                             ' giving "#4@12(top)".
-                            itest = "#" & lbar1 & "@" & lspac1           ' First bar description
+                            bardesc1 = "#" & lbar1 & "@" & lspac1           ' First bar description
                             bardesc2 = "#" & lbar2 & "@" & lspac2        ' Second bar description
 
                             ' Calculate the mid points of the face edges
@@ -141,7 +141,7 @@ Partial Public Class FootingCalculator
 
                             If ((length_real <= length) And (bartp <= 2)) Then
 
-                                crank(p4, p2, itest, length_real / 4.0, acBlkTblRecm, tr)
+                                crank(p4, p2, bardesc1, length_real / 4.0, acBlkTblRecm, tr)
 
                                 strgt(p1, p3, bardesc2, acBlkTblRecm, tr)
 
@@ -150,10 +150,10 @@ Partial Public Class FootingCalculator
                                 ' theta_real and then theta. Otherwise they are anchored at p1
                                 ' with theta and theta_real turned by 180 degrees.
                                 If (RadiansToDegrees(theta_real)) < 180.0 Then
-                                    slbtx(p4, theta_real, theta, nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta_real, theta, slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If (RadiansToDegrees(theta_real)) >= 180.0 Then
-                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
@@ -162,15 +162,15 @@ Partial Public Class FootingCalculator
 
                             If (length_real > length) And (bartp <= 2) Then
 
-                                crank(p1, p3, itest, length / 4, acBlkTblRecm, tr)
+                                crank(p1, p3, bardesc1, length / 4, acBlkTblRecm, tr)
 
                                 strgt(p4, p2, bardesc2, acBlkTblRecm, tr)
 
                                 If RadiansToDegrees(theta_real) < 180.0 Then
-                                    slbtx(p4, theta_real, theta, nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta_real, theta, slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta_real) >= 180.0 Then
-                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
@@ -179,15 +179,15 @@ Partial Public Class FootingCalculator
 
                             If (length_real <= length) And (bartp > 2) Then
 
-                                crank(p1, p3, itest, length_real / 4.0, acBlkTblRecm, tr)
+                                crank(p1, p3, bardesc1, length_real / 4.0, acBlkTblRecm, tr)
 
                                 strgt(p4, p2, bardesc2, acBlkTblRecm, tr)
 
                                 If RadiansToDegrees(theta_real) < 180.0 Then
-                                    slbtx(p4, theta_real, theta, nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta_real, theta, slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta_real) >= 180.0 Then
-                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
@@ -196,15 +196,15 @@ Partial Public Class FootingCalculator
 
                             If (length_real > length) And (bartp > 2) Then
 
-                                crank(p4, p2, itest, length / 4, acBlkTblRecm, tr)
+                                crank(p4, p2, bardesc1, length / 4, acBlkTblRecm, tr)
 
                                 strgt(p1, p3, bardesc2, acBlkTblRecm, tr)
 
                                 If RadiansToDegrees(theta_real) < 180.0 Then
-                                    slbtx(p4, theta_real, theta, nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta_real, theta, slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta_real) >= 180.0 Then
-                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
@@ -215,7 +215,7 @@ Partial Public Class FootingCalculator
 
                             ' Type T slabs
 
-                            nbars = CInt(NthField(memb(nmemb), 2, "^"))
+                            slabno = CInt(NthField(memb(nmemb), 2, "^"))
                             bartp = CInt(NthField(memb(nmemb), 7, "^"))
                             sdesc2 = NthField(memb(nmemb), 2, ";")
                             lbsharp = CInt(NthField(sdesc2, 1, "^"))
@@ -223,7 +223,7 @@ Partial Public Class FootingCalculator
                             lspac1 = CInt(NthField(sdesc2, 3, "^"))           ' First bar spacing
                             lbar2 = CInt(NthField(sdesc2, 4, "^"))            ' Second bar size
                             lspac2 = CInt(NthField(sdesc2, 5, "^"))           ' Second bar spacing
-                            itest = "#" & lbar1 & "@" & lspac1             ' First bar description
+                            bardesc1 = "#" & lbar1 & "@" & lspac1             ' First bar description
                             bardesc2 = "#" & lbar2 & "@" & lspac2          ' Second bar description
 
                             ' Calculate the mid points of the face edges
@@ -247,7 +247,7 @@ Partial Public Class FootingCalculator
                                 ' Case 1a: length <= 2 * length_real
 
                                 If (length / length_real <= 2.0) Then
-                                    crank(p4, p2, itest, length_real / 4.0, acBlkTblRecm, tr)
+                                    crank(p4, p2, bardesc1, length_real / 4.0, acBlkTblRecm, tr)
 
                                     crank(p1, p3, bardesc2, length / 4.0, acBlkTblRecm, tr)
                                 End If
@@ -255,17 +255,17 @@ Partial Public Class FootingCalculator
                                 ' Case 1b : length > 2 * length_real
 
                                 If (length / length_real) > 2.0 Then
-                                    crank(p4, p2, itest, length_real / 4.0, acBlkTblRecm, tr)
+                                    crank(p4, p2, bardesc1, length_real / 4.0, acBlkTblRecm, tr)
 
                                     strgt(p1, p3, bardesc2, acBlkTblRecm, tr)
 
                                 End If
 
                                 If (RadiansToDegrees(theta_real)) < 180.0 Then
-                                    slbtx(p4, theta_real, theta, nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta_real, theta, slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If (RadiansToDegrees(theta_real)) >= 180.0 Then
-                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
@@ -277,7 +277,7 @@ Partial Public Class FootingCalculator
                                 ' Case 2a: length_real <= 2 * length
 
                                 If (length_real / length) <= 2.0 Then
-                                    crank(p1, p3, itest, length / 4.0, acBlkTblRecm, tr)
+                                    crank(p1, p3, bardesc1, length / 4.0, acBlkTblRecm, tr)
 
                                     crank(p4, p2, bardesc2, length_real / 4.0, acBlkTblRecm, tr)
 
@@ -287,16 +287,16 @@ Partial Public Class FootingCalculator
 
                                 If (length_real / length) > 2.0 Then
 
-                                    crank(p1, p3, itest, length / 4.0, acBlkTblRecm, tr)
+                                    crank(p1, p3, bardesc1, length / 4.0, acBlkTblRecm, tr)
                                     strgt(p4, p2, bardesc2, acBlkTblRecm, tr)
 
                                 End If
 
                                 If RadiansToDegrees(theta_real) < 180.0 Then
-                                    slbtx(p4, theta_real, theta, nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta_real, theta, slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta_real) >= 180.0 Then
-                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta_real + DegreesToRadians(180), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If
@@ -309,7 +309,7 @@ Partial Public Class FootingCalculator
 
                             ' A type C slab whose bartp is outside 1 to 4 reads its fields but
                             ' draws nothing.
-                            nbars = CInt(NthField(memb(nmemb), 2, "^"))
+                            slabno = CInt(NthField(memb(nmemb), 2, "^"))
                             bartp = CInt(NthField(memb(nmemb), 7, "^"))
                             sdesc2 = NthField(memb(nmemb), 2, ";")
                             lbsharp = CInt(NthField(sdesc2, 1, "^"))
@@ -317,7 +317,7 @@ Partial Public Class FootingCalculator
                             lspac1 = CInt(NthField(sdesc2, 3, "^"))           ' First bar spacing
                             lbar2 = CInt(NthField(sdesc2, 4, "^"))            ' Second bar size
                             lspac2 = CInt(NthField(sdesc2, 5, "^"))           ' Second bar spacing
-                            itest = "#" & lbar1 & "@" & lspac1 & "(top)"   ' First bar description
+                            bardesc1 = "#" & lbar1 & "@" & lspac1 & "(top)"   ' First bar description
                             bardesc2 = "#" & lbar2 & "@" & lspac2 & "(top)" ' Second bar description
 
                             ' Calculate the mid points of the face edges
@@ -337,7 +337,7 @@ Partial Public Class FootingCalculator
                                 theta_real = GETANG(p1, p3)
                                 p1 = polar3d(p1, RadiansToDegrees(theta_real) + 180.0, 0.1)
 
-                                strgt(p1, p3, itest, acBlkTblRecm, tr)
+                                strgt(p1, p3, bardesc1, acBlkTblRecm, tr)
 
                                 strgt(p4, p2, bardesc2, acBlkTblRecm, tr)
 
@@ -346,10 +346,10 @@ Partial Public Class FootingCalculator
                                 ' degrees. From 180 degrees upward both angles are turned half a
                                 ' turn and the anchor moves to the other end of the line.
                                 If (RadiansToDegrees(theta)) < 180.0 Then
-                                    slbtx(p4, theta, theta + DegreesToRadians(90), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta, theta + DegreesToRadians(90), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If (RadiansToDegrees(theta)) >= 180.0 Then
-                                    slbtx(p2, theta + DegreesToRadians(180), theta + DegreesToRadians(270), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p2, theta + DegreesToRadians(180), theta + DegreesToRadians(270), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                             End If
 
@@ -358,17 +358,17 @@ Partial Public Class FootingCalculator
                                 theta_real = GETANG(p2, p4)
                                 p2 = polar3d(p2, RadiansToDegrees(theta_real) + 180.0, 0.1)
 
-                                strgt(p2, p4, itest, acBlkTblRecm, tr)
+                                strgt(p2, p4, bardesc1, acBlkTblRecm, tr)
 
                                 strgt(p1, p3, bardesc2, acBlkTblRecm, tr)
 
                                 theta = GETANG(p1, p3)
                                 If (RadiansToDegrees(theta)) < 180.0 Then
-                                    slbtx(p1, theta, theta + DegreesToRadians(90), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta + DegreesToRadians(90), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                                 If RadiansToDegrees(theta) >= 180.0 Then
-                                    slbtx(p3, theta + DegreesToRadians(180), theta + DegreesToRadians(270), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p3, theta + DegreesToRadians(180), theta + DegreesToRadians(270), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                             End If
 
@@ -379,15 +379,15 @@ Partial Public Class FootingCalculator
                                 theta_real = GETANG(p3, p1)
                                 p3 = polar3d(p3, RadiansToDegrees(theta_real) + 180.0, 0.1)
 
-                                strgt(p3, p1, itest, acBlkTblRecm, tr)
+                                strgt(p3, p1, bardesc1, acBlkTblRecm, tr)
 
                                 strgt(p4, p2, bardesc2, acBlkTblRecm, tr)
                                 theta = GETANG(p4, p2)
                                 If (RadiansToDegrees(theta)) < 180.0 Then
-                                    slbtx(p4, theta, theta + DegreesToRadians(90), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p4, theta, theta + DegreesToRadians(90), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta) >= 180.0 Then
-                                    slbtx(p2, theta + DegreesToRadians(180), theta + DegreesToRadians(270), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p2, theta + DegreesToRadians(180), theta + DegreesToRadians(270), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                             End If
 
@@ -397,15 +397,15 @@ Partial Public Class FootingCalculator
                                 theta_real = GETANG(p4, p2)
                                 p4 = polar3d(p4, RadiansToDegrees(theta_real) + 180.0, 0.1)
 
-                                strgt(p4, p2, itest, acBlkTblRecm, tr)
+                                strgt(p4, p2, bardesc1, acBlkTblRecm, tr)
 
                                 strgt(p1, p3, bardesc2, acBlkTblRecm, tr)
                                 theta = GETANG(p1, p3)
                                 If (RadiansToDegrees(theta)) < 180.0 Then
-                                    slbtx(p1, theta, theta + DegreesToRadians(90), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p1, theta, theta + DegreesToRadians(90), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
                                 If RadiansToDegrees(theta) >= 180.0 Then
-                                    slbtx(p3, theta + DegreesToRadians(180), theta + DegreesToRadians(270), nbars, lbsharp, acBlkTblRecm, tr)
+                                    slbtx(p3, theta + DegreesToRadians(180), theta + DegreesToRadians(270), slabno, lbsharp, acBlkTblRecm, tr)
                                 End If
 
                             End If

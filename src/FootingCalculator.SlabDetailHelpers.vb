@@ -38,7 +38,7 @@ Partial Public Class FootingCalculator
         actext1(CStr(st1), p1, 0.3, RadiansToDegrees(an1), 2, 3, acBlkTblRec, acTrans)
     End Sub
 
-    Sub strgt(ByRef pk1, ByRef pk2, ByRef dist, ByRef acBlkTblRec, ByRef acTrans)
+    Sub strgt(ByRef pk1, ByRef pk2, ByRef bartext, ByRef acBlkTblRec, ByRef acTrans)
         Dim sngAng, sngDis As Single
         Dim p1, p2, p3, p4 As Point3d
 
@@ -70,13 +70,13 @@ Partial Public Class FootingCalculator
             p4 = polar3d(p2, 180, 0.2)
 
             drawldr(p1, p2, p4, 7, 1, acBlkTblRec, acTrans)
-            actext1(dist, p4, 0.18, 0, 7, 2, acBlkTblRec, acTrans)
+            actext1(bartext, p4, 0.18, 0, 7, 2, acBlkTblRec, acTrans)
         Else
 
             p4 = polar3d(p2, 0, 0.2)
 
             drawldr(p1, p2, p4, 7, 1, acBlkTblRec, acTrans)
-            actext1(dist, p4, 0.18, 0, 7, 4, acBlkTblRec, acTrans)
+            actext1(bartext, p4, 0.18, 0, 7, 4, acBlkTblRec, acTrans)
 
         End If
 
