@@ -39,7 +39,7 @@ Partial Public Class FootingCalculator
             ' its own transaction.
             If PP2.Status = PromptStatus.Cancel Then FileClose(1) : Exit Sub
             Dim DD(1) As Object, DRx As Integer, ELx As Single, ELy As Single,
-                NRx As Integer, NRy As Integer, Ovy As Integer, Bx As Single, By As Single, TP As Single
+                NRx As Integer, NRy As Integer, DRy As Integer, Bx As Single, By As Single, TP As Single
             Dim DFF, DF1, ECC1, ECC2 As Single
             Dim Dx As Single, Dy As Single, SPCx As Integer, SPCy As Integer, P As Integer
             Dim BasPnt, PointF As Point3d, Txt As String
@@ -80,7 +80,7 @@ Partial Public Class FootingCalculator
             P = InStr(1, WP, "NRY")
             DD = NEXTSTR(WP, P + 4, "^") : NRy = DD(1)
             P = InStr(1, WP, "DRY")
-            DD = NEXTSTR(WP, P + 4, "^") : Ovy = DD(1)
+            DD = NEXTSTR(WP, P + 4, "^") : DRy = DD(1)
             P = InStr(1, WP, "SPCY")
             DD = NEXTSTR(WP, P + 5, "^") : SPCy = DD(1)
             P = InStr(1, WP, "ECC")
@@ -106,8 +106,7 @@ Partial Public Class FootingCalculator
                 s = Bx : Bx = By : By = s
                 s = Dx : Dx = Dy : Dy = s
                 s = NRx : NRx = NRy : NRy = s
-                ' Ovy holds the DRY value, so it swaps with DRx.
-                s = DRx : DRx = Ovy : Ovy = s
+                s = DRx : DRx = DRy : DRy = s
                 s = SPCx : SPCx = SPCy : SPCy = s
             End If
 
@@ -150,7 +149,7 @@ Partial Public Class FootingCalculator
             drawdim(PointS(1), PointS(2), PointF, 7, 0.5, Txt, Btr, Tr, db)
             'ha kell akkor a TXT nem kell!
             PointF = New Point3d((PointS(3).X + PointS(2).X) / 2, PointS(3).Y + 0.25, 0)
-            Txt = "#" & CStr(Ovy) & "@" & CStr(SPCy)
+            Txt = "#" & CStr(DRy) & "@" & CStr(SPCy)
             drawdim(PointS(3), PointS(2), PointF, 7, 0.5, Txt, Btr, Tr, db)
 
             ''RACS 2 vonal
@@ -332,7 +331,7 @@ Partial Public Class FootingCalculator
 
             'csekko
             BasPntx = New Point3d(PointSx(2).X + 0.1, PointSx(2).Y + 0.4, 0)
-            actext1("#" & CStr(Ovy) & "@" & CStr(SPCy), BasPntx, 0.09, 0, 7, 4, Btr, Tr)
+            actext1("#" & CStr(DRy) & "@" & CStr(SPCy), BasPntx, 0.09, 0, 7, 4, Btr, Tr)
             ' This start point is the centre of dot NRy-4, the fourth from the right.
             pt1 = New Point3d(PointSx(1).X + 0.006 + (NRy - 4) * SPCy / 1000, PointSx(1).Y + 0.006, 0)
             pt2 = New Point3d(PointSx(1).X + (NRy - 3) * SPCy / 1000, PointSx(1).Y + 0.45, 0)
