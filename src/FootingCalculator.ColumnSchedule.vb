@@ -18,23 +18,23 @@ Partial Public Class FootingCalculator
         Dim acTrans As Transaction
 
         ' COLD1.TXT starts with the column count, then the level count. Each column then takes
-        ' a number line, a type line and two lines per level, so it holds 2 + 2 * nbot lines
+        ' a number line, a type line and two lines per level, so it holds 2 + 2 * nlev lines
         ' per column. The reads below must stay in that order.
-        Dim ntop As Integer = CInt(LineInput(1))
-        Dim nbot As Integer = CInt(LineInput(1))
+        Dim ncol As Integer = CInt(LineInput(1))
+        Dim nlev As Integer = CInt(LineInput(1))
 
-        ' Width is one title column plus ntop columns, each 1.5 units wide. Height is one
-        ' header row plus nbot rows of 1 unit. For 4 columns and 3 levels the table is 7.5 by
+        ' Width is one title column plus ncol columns, each 1.5 units wide. Height is one
+        ' header row plus nlev rows of 1 unit. For 4 columns and 3 levels the table is 7.5 by
         ' 4.
-        Dim value1 As Single = 1.5 * (ntop + 1)
-        Dim rowheight As Single = 1.0 * (nbot + 1)
+        Dim tablewidth As Single = 1.5 * (ncol + 1)
+        Dim tableheight As Single = 1.0 * (nlev + 1)
 
         ' first draw table
         Dim pPtRes As PromptPointResult
         Dim pPtOpts As PromptPointOptions = New PromptPointOptions("")
         pPtOpts.Message = vbLf & "Enter start point of tables:"
         pPtRes = doc.Editor.GetPoint(pPtOpts)
-        Dim PP1, L, K1, D1pt, QQ2, qw, req, ree, rt, rtw, rtr, rte As Point2d
+        Dim PP1, L, K1, D1pt, sec1, sec2, sec3, sec4, lnk1, lnk2, lnk3, lnk4 As Point2d
         Dim ppt1 As Point3d = pPtRes.Value
         PP1 = New Point2d(ppt1.X, ppt1.Y)
         ' Only the data file is open at this point and no transaction has started yet, so
@@ -43,9 +43,9 @@ Partial Public Class FootingCalculator
             FileClose(1)
             Exit Sub
         End If
-        L = New Point2d(PP1.X + value1, PP1.Y)
-        K1 = New Point2d(L.X, L.Y + rowheight)
-        D1pt = New Point2d(PP1.X, PP1.Y + rowheight)
+        L = New Point2d(PP1.X + tablewidth, PP1.Y)
+        K1 = New Point2d(L.X, L.Y + tableheight)
+        D1pt = New Point2d(PP1.X, PP1.Y + tableheight)
 
         acTrans = db.TransactionManager.StartTransaction()
         Using acTrans
@@ -64,18 +64,18 @@ Partial Public Class FootingCalculator
         drawpline1(PP1, L, K1, D1pt, 3, True, acBlkTblRec, acTrans)
 
         ' row lines
-        For i = 1 To nbot
-            ' Row spacing of 1 must match rowheight, and column spacing of 1.5 must match
-            ' value1, or the grid will not meet the outline.
+        For i = 1 To nlev
+            ' Row spacing of 1 must match tableheight, and column spacing of 1.5 must match
+            ' tablewidth, or the grid will not meet the outline.
             po1 = New Point3d(PP1.X, PP1.Y + i, 0)
-            po2 = New Point3d(po1.X + value1, po1.Y, 0)
+            po2 = New Point3d(po1.X + tablewidth, po1.Y, 0)
             acline1(po1, po2, 3, acBlkTblRec, acTrans)
         Next
 
         ' column lines
-        For i = 1 To ntop
+        For i = 1 To ncol
             po1 = New Point3d(PP1.X + i * 1.5, PP1.Y, 0)
-            po2 = New Point3d(po1.X, po1.Y + rowheight, 0)
+            po2 = New Point3d(po1.X, po1.Y + tableheight, 0)
             acline1(po1, po2, 3, acBlkTblRec, acTrans)
         Next
 
@@ -85,9 +85,9 @@ Partial Public Class FootingCalculator
 
         ' row titles
         FileOpen(2, "COLHTP.TXT", Microsoft.VisualBasic.OpenMode.Input)
-        ' COLHTP.TXT must hold at least nbot lines. The fourth "^" field of line i titles row
+        ' COLHTP.TXT must hold at least nlev lines. The fourth "^" field of line i titles row
         ' i, counting from the bottom of the table.
-        For i = 1 To nbot
+        For i = 1 To nlev
             input1 = LineInput(2)
             str1 = NthField(input1, 4, "^")
             pc = New Point3d(PP1.X + 0.1, PP1.Y + i - 0.5, 0)
@@ -101,7 +101,7 @@ Partial Public Class FootingCalculator
         Dim e8, e9, e10, e11, e12, e13, e14, e15, e16, e17, e18, e19 As Point3d
         Dim q1, q2, q3, q4 As Point2d
 
-        For j = 1 To ntop
+        For j = 1 To ncol
             ' column number
             ee2 = LineInput(1)
             ' Column j's number goes in the header row, 0.1 in from the left of the j-th data
@@ -115,7 +115,7 @@ Partial Public Class FootingCalculator
             ' lines are still read.
             strt6 = NthField(input1, 2, "^")
 
-            For i = 1 To nbot
+            For i = 1 To nlev
                 ' Both lines of a level are read even when the cell is empty (";"), so the
                 ' reader stays in step with the file layout.
                 input1 = LineInput(1)
@@ -159,37 +159,37 @@ Partial Public Class FootingCalculator
                         ' by 0.45 tall, with its bottom 0.225 below the middle. The cell is 1
                         ' unit tall and the sketch starts 0.85 into the 1.5-wide cell. Depths
                         ' over 1000 or widths over 650 therefore run past the cell.
-                        QQ2 = New Point2d(po4.X, po4.Y - d3 / 2000)
-                        qw = New Point2d(QQ2.X + d1 / 1000, QQ2.Y)
-                        req = New Point2d(qw.X, qw.Y + d3 / 1000)
-                        ree = New Point2d(req.X - d1 / 1000, req.Y)
-                        drawpline1(QQ2, qw, req, ree, 4, True, acBlkTblRec, acTrans)
+                        sec1 = New Point2d(po4.X, po4.Y - d3 / 2000)
+                        sec2 = New Point2d(sec1.X + d1 / 1000, sec1.Y)
+                        sec3 = New Point2d(sec2.X, sec2.Y + d3 / 1000)
+                        sec4 = New Point2d(sec3.X - d1 / 1000, sec3.Y)
+                        drawpline1(sec1, sec2, sec3, sec4, 4, True, acBlkTblRec, acTrans)
 
                         '******************************************************************
                         ' links
-                        rt = New Point2d(QQ2.X + 0.03, QQ2.Y + 0.03)
-                        rtw = New Point2d(qw.X - 0.03, qw.Y + 0.03)
-                        rtr = New Point2d(req.X - 0.03, req.Y - 0.03)
-                        rte = New Point2d(ree.X + 0.03, ree.Y - 0.03)
+                        lnk1 = New Point2d(sec1.X + 0.03, sec1.Y + 0.03)
+                        lnk2 = New Point2d(sec2.X - 0.03, sec2.Y + 0.03)
+                        lnk3 = New Point2d(sec3.X - 0.03, sec3.Y - 0.03)
+                        lnk4 = New Point2d(sec4.X + 0.03, sec4.Y - 0.03)
 
-                        e5 = New Point3d(rt.X + 0.01, rt.Y, 0)
-                        e4 = New Point3d(rtw.X - 0.01, rtw.Y, 0)
+                        e5 = New Point3d(lnk1.X + 0.01, lnk1.Y, 0)
+                        e4 = New Point3d(lnk2.X - 0.01, lnk2.Y, 0)
                         acline1(e5, e4, 5, acBlkTblRec, acTrans)
-                        e4 = New Point3d(rtw.X, rtw.Y + 0.01, 0)
-                        e3 = New Point3d(rtr.X, rtr.Y - 0.01, 0)
+                        e4 = New Point3d(lnk2.X, lnk2.Y + 0.01, 0)
+                        e3 = New Point3d(lnk3.X, lnk3.Y - 0.01, 0)
                         acline1(e4, e3, 5, acBlkTblRec, acTrans)
-                        e3 = New Point3d(rtr.X - 0.01, rtr.Y, 0)
-                        e6 = New Point3d(rte.X + 0.01, rte.Y, 0)
+                        e3 = New Point3d(lnk3.X - 0.01, lnk3.Y, 0)
+                        e6 = New Point3d(lnk4.X + 0.01, lnk4.Y, 0)
                         acline1(e3, e6, 5, acBlkTblRec, acTrans)
-                        e6 = New Point3d(rte.X, rte.Y - 0.01, 0)
-                        e5 = New Point3d(rt.X, rt.Y + 0.01, 0)
+                        e6 = New Point3d(lnk4.X, lnk4.Y - 0.01, 0)
+                        e5 = New Point3d(lnk1.X, lnk1.Y + 0.01, 0)
                         acline1(e6, e5, 5, acBlkTblRec, acTrans)
 
                         ' From here e5, e4, e3 and e6 are the centres of the bottom-left,
                         ' bottom-right, top-right and top-left bars, 0.04 in from each face.
                         ' The extra-bar layouts below measure from them. For 300x450 the spans
                         ' are 0.22 across (sp1) and 0.37 up (sp2).
-                        e5 = New Point3d(rt.X + 0.01, rt.Y + 0.01, 0)
+                        e5 = New Point3d(lnk1.X + 0.01, lnk1.Y + 0.01, 0)
                         DrawCircle(e5, 0.01, 1, acBlkTblRec, acTrans)
 
                         'tie hook
@@ -210,13 +210,13 @@ Partial Public Class FootingCalculator
                         acline1(hk1, hk2, 5, acBlkTblRec, acTrans)
 
                         ' corner bars
-                        e4 = New Point3d(rtw.X - 0.01, rtw.Y + 0.01, 0)
+                        e4 = New Point3d(lnk2.X - 0.01, lnk2.Y + 0.01, 0)
                         DrawCircle(e4, 0.01, 1, acBlkTblRec, acTrans)
 
-                        e3 = New Point3d(rtr.X - 0.01, rtr.Y - 0.01, 0)
+                        e3 = New Point3d(lnk3.X - 0.01, lnk3.Y - 0.01, 0)
                         DrawCircle(e3, 0.01, 1, acBlkTblRec, acTrans)
 
-                        e6 = New Point3d(rte.X + 0.01, rte.Y - 0.01, 0)
+                        e6 = New Point3d(lnk4.X + 0.01, lnk4.Y - 0.01, 0)
                         DrawCircle(e6, 0.01, 1, acBlkTblRec, acTrans)
 
                         ' bars beyond the four corners
@@ -531,19 +531,19 @@ Partial Public Class FootingCalculator
                         ' 0.6 right of the text. The link ring is 0.03 in, and bar centres are
                         ' 0.01 further in so the bars touch the link. For 450 DIA the radii
                         ' are 0.225, 0.195 and 0.185.
-                        Dim tr0 As New Point3d(po4.X + d1 / 2000, po4.Y, 0)
-                        Dim tr1 As Point3d
-                        Dim tr4 As Single = d1 / 2000
-                        Dim tr5 As Single = d1 / 2000 - 0.03
-                        Dim ta1 As Single = tr5 - 0.01
-                        DrawCircle(tr0, tr4, 4, acBlkTblRec, acTrans)
+                        Dim cen As New Point3d(po4.X + d1 / 2000, po4.Y, 0)
+                        Dim barpt As Point3d
+                        Dim rout As Single = d1 / 2000
+                        Dim rlink As Single = d1 / 2000 - 0.03
+                        Dim rbar As Single = rlink - 0.01
+                        DrawCircle(cen, rout, 4, acBlkTblRec, acTrans)
 
-                        DrawCircle(tr0, tr5, 5, acBlkTblRec, acTrans)
+                        DrawCircle(cen, rlink, 5, acBlkTblRec, acTrans)
 
-                        ' Sets tr1 to the 0-degree bar position before the loop. With a bar
+                        ' Sets barpt to the 0-degree bar position before the loop. With a bar
                         ' count of zero the loop does not run, and the hook below still has
                         ' this point.
-                        tr1 = New Point3d(tr0.X + tr5 - 0.01, tr0.Y, 0)
+                        barpt = New Point3d(cen.X + rlink - 0.01, cen.Y, 0)
                         ' Bars are evenly spaced from angc up to 360 degrees, so the last one
                         ' is at the rightmost point. For example, 8 bars fall at 45-degree
                         ' steps.
@@ -552,12 +552,12 @@ Partial Public Class FootingCalculator
                         Dim QQ5, QQ6 As Point2d
                         Dim hk3, hk4 As Point3d
                         For f = 1 To d2
-                            tr1 = New Point3d(tr0.X + ta1 * Math.Cos(DegreesToRadians(f * angc)), tr0.Y + ta1 * Math.Sin(DegreesToRadians(f * angc)), 0)
-                            DrawCircle(tr1, 0.01, 1, acBlkTblRec, acTrans)
+                            barpt = New Point3d(cen.X + rbar * Math.Cos(DegreesToRadians(f * angc)), cen.Y + rbar * Math.Sin(DegreesToRadians(f * angc)), 0)
+                            DrawCircle(barpt, 0.01, 1, acBlkTblRec, acTrans)
                         Next
 
                         'tie hook
-                        QQ5 = New Point2d(tr1.X, tr1.Y)
+                        QQ5 = New Point2d(barpt.X, barpt.Y)
                         QQ5 = polar(QQ5, 90, 0.01)
                         QQ6 = polar(QQ5, 180, 0.025)
                         hk3 = New Point3d(QQ5.X, QQ5.Y, 0)
