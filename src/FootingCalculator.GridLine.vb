@@ -66,7 +66,7 @@ Partial Public Class FootingCalculator
         Dim STR_2(5000) As String
         Dim STR_3(5000) As String
 
-        Dim MODE200 As Integer
+        Dim LABELMODE As Integer
         Dim N1 As Integer
         Dim N2 As Integer
         Dim N3 As Integer
@@ -310,7 +310,7 @@ Partial Public Class FootingCalculator
         ' The labels come from what is read back here, including the mode on the first line,
         ' not from the arrays above.
         FileOpen(1, "GRIDX.TXT", Microsoft.VisualBasic.OpenMode.Input)
-        MODE200 = LineInput(1)
+        LABELMODE = LineInput(1)
         COUNTA = 0
         Do Until EOF(1)
 
@@ -321,13 +321,13 @@ Partial Public Class FootingCalculator
             PTN3 = New Point3d(NU1, PTN1.Y, PTN1.Z)
             PTN4 = New Point3d(NU1, PTN2.Y, PTN2.Z)
             DrawCircle(PTN3, 0.3, 7, MS, TR)
-            If (MODE200 = 1) Then
+            If (LABELMODE = 1) Then
                 ' Counts up from A: index 0 gives A and index 2 gives C.
                 txtwrite = Chr(COUNTA + 65)
             End If
 
             ' With any other mode, txtwrite keeps its previous value.
-            If (MODE200 = 2) Then
+            If (LABELMODE = 2) Then
                 txtwrite = COUNTA + 1
             End If
 
@@ -342,7 +342,7 @@ Partial Public Class FootingCalculator
         FileClose(1)
 
         FileOpen(1, "GRIDY.TXT", Microsoft.VisualBasic.OpenMode.Input)
-        MODE200 = LineInput(1)
+        LABELMODE = LineInput(1)
         COUNTA = 0
         Do Until EOF(1)
 
@@ -352,11 +352,11 @@ Partial Public Class FootingCalculator
             PTN3 = New Point3d(PTN1.X, NU2, PTN1.Z)
             PTN4 = New Point3d(PTN2.X, NU2, PTN2.Z)
             DrawCircle(PTN3, 0.3, 7, MS, TR)
-            If (MODE200 = 1) Then
+            If (LABELMODE = 1) Then
                 txtwrite = COUNTA + 1
             End If
 
-            If (MODE200 = 2) Then
+            If (LABELMODE = 2) Then
                 txtwrite = Chr(COUNTA + 65)
             End If
 

@@ -19,7 +19,7 @@ Partial Public Class FootingCalculator
 
         FileOpen(2, "GRIDX.TXT", Microsoft.VisualBasic.OpenMode.Input)
         I1 = LineInput(2)
-        ' The first line of GRIDX.TXT holds the grid count; above 3, the result is an empty
+        ' The first line of GRIDX.TXT holds the label mode; above 3, the result is an empty
         ' string.
         If (I1 > 3) Then
             FileClose(2)
@@ -57,7 +57,7 @@ Partial Public Class FootingCalculator
             If Z2 = 0 Then Z2 = 1
 
             If Z1 = 0 Then Z1 = 1
-            ' Count 3, x on the 2nd line, y unmatched gives "3^2^1^".
+            ' Mode 3, x on the 2nd line, y unmatched gives "3^2^1^".
             Element = CStr(I1) & "^" & Z1 & "^" & Z2 & "^"
         End If
         Return Element
