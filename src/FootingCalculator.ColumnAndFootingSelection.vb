@@ -34,12 +34,12 @@ Partial Public Class FootingCalculator
             Dim ptlab1(cnt) As Point3d
             Dim collayer(cnt), labellayer(cnt), labelstr(cnt) As String
             Dim buffer1(1), buffer2(1), buffer3(1) As Object
-            Dim colnumberr, labelnumber As Integer
-            Dim usedcol(cnt) As Integer
+            Dim colnumber, labelnumber As Integer
+            Dim matchlab(cnt) As Integer
             Dim trans As Transaction
             Dim dbobj As DBObject
             trans = db.TransactionManager.StartTransaction()
-            colnumberr = 0
+            colnumber = 0
             labelnumber = 0
             Dim objName As String
             Dim cnt1 As Integer
@@ -60,10 +60,10 @@ Partial Public Class FootingCalculator
                         lp2 = New Point3d(Format(lp2.X, "#0.000"), Format(lp2.Y, "#0.000"), Format(lp2.Z, "#0.000"))
                         GETEXTDATA(dbobj, buffer1, buffer2, "VALLETRO")
                         If Left(buffer2(1), 6) = "COLUMN" Then
-                            colnumberr = colnumberr + 1
-                            ptcol1(colnumberr) = lp1
-                            ptcol2(colnumberr) = lp2
-                            collayer(colnumberr) = buffer2(1)
+                            colnumber = colnumber + 1
+                            ptcol1(colnumber) = lp1
+                            ptcol2(colnumber) = lp2
+                            collayer(colnumber) = buffer2(1)
                         End If
                     Case "POINT"
                         Dim p As DBPoint
@@ -89,7 +89,7 @@ Partial Public Class FootingCalculator
             selSet.Dispose()
             trans.Commit()
             Dim lineno As Integer
-            lineno = colnumberr
+            lineno = colnumber
 
             Dim lineno1, brk1, i, j, l1, l As Integer
             Dim barlab As String
@@ -109,25 +109,25 @@ Partial Public Class FootingCalculator
                     ' taken.
                     If Abs(ptcol1(l1).X - ptlab1(i).X) <= 0.15 And Abs(ptcol1(l1).Y - ptlab1(i).Y) <= 0.15 And InStr(1, labelstr(i), "DS3", 1) > 0 Then
                         brk1 = brk1 + 1
-                        usedcol(brk1) = i
+                        matchlab(brk1) = i
                     End If
                 Next i
                 ' The inner loop moves the lowest remaining Z into position i before it is
                 ' printed, so labels come out in ascending Z.
                 For i = 1 To brk1
                     For j = i + 1 To brk1
-                        If ptlab1(usedcol(j)).Z < ptlab1(usedcol(i)).Z Then
-                            l = usedcol(j)
-                            usedcol(j) = usedcol(i)
-                            usedcol(i) = l
+                        If ptlab1(matchlab(j)).Z < ptlab1(matchlab(i)).Z Then
+                            l = matchlab(j)
+                            matchlab(j) = matchlab(i)
+                            matchlab(i) = l
                         End If
                     Next j
 
                     'PRINT COLUMN MAIN BARS
-                    Print(2, Format(ptlab1(usedcol(i)).Z, "#0.000") & "^" & vbLf)
+                    Print(2, Format(ptlab1(matchlab(i)).Z, "#0.000") & "^" & vbLf)
                     ' Only the part of the label from "DS3" onward is written.
-                    v = InStr(1, labelstr(usedcol(i)), "DS3", 1)
-                    barlab = Mid(labelstr(usedcol(i)), v)
+                    v = InStr(1, labelstr(matchlab(i)), "DS3", 1)
+                    barlab = Mid(labelstr(matchlab(i)), v)
                     Print(2, barlab & vbLf)
                 Next i
                 Print(2, ";" & vbLf)
@@ -135,8 +135,8 @@ Partial Public Class FootingCalculator
             FileClose(2)
 
 
-            Dim ptcoltoplvl(5000), ptcolboplvl(5000) As Single
-            Dim colsizetplvl(5000) As String
+            Dim rangelowlvl(5000), rangeupplvl(5000) As Single
+            Dim rangetitle(5000) As String
 
             'READING COLUMNS TOP AND BOTTOM LEVEL
             FileOpen(1, "COLHTP.TXT", Microsoft.VisualBasic.OpenMode.Input)
@@ -144,16 +144,16 @@ Partial Public Class FootingCalculator
                 Dim lab1 As String
                 lab1 = LineInput(1)
                 l1 = NthField(lab1, 1, "^")
-                ptcoltoplvl(l1) = NthField(lab1, 2, "^")
-                ptcolboplvl(l1) = NthField(lab1, 3, "^")
-                colsizetplvl(l1) = NthField(lab1, 4, "^")
+                rangelowlvl(l1) = NthField(lab1, 2, "^")
+                rangeupplvl(l1) = NthField(lab1, 3, "^")
+                rangetitle(l1) = NthField(lab1, 4, "^")
             Loop
 
             FileClose(1)
-            Dim norcolumn As Integer
+            Dim norange As Integer
             ' The range count is the index on the last line of COLHTP.TXT, so that file must end
             ' with its highest index.
-            norcolumn = l1
+            norange = l1
 
             Dim bar1(100) As Single
             Dim lab2(100) As String
@@ -165,7 +165,7 @@ Partial Public Class FootingCalculator
             FileOpen(2, "COLDM.TXT", Microsoft.VisualBasic.OpenMode.Output)
             ' COLDM.TXT starts with the range count. Each column then has its two header lines, a
             ' "range^size^" line and the chosen bar line, or ";", for each range, and ";".
-            Print(2, Format(norcolumn, "#") & vbLf)
+            Print(2, Format(norange, "#") & vbLf)
             Do While EOF(1) <> True
                 lab3 = LineInput(1)
                 Print(2, lab3 & vbLf)
@@ -180,9 +180,9 @@ SJ1:
                 rcl = NthField(rcb, 1, "^")
 SJ:
                 ' A level sends the column on to the next range only when it lies above
-                ' ptcolboplvl(l1) and outside the range. The same rcl is then tested again at SJ
+                ' rangeupplvl(l1) and outside the range. The same rcl is then tested again at SJ
                 ' without reading a new line.
-                If Not ((rcl >= ptcoltoplvl(l1)) And (rcl <= ptcolboplvl(l1))) And (rcl > ptcolboplvl(l1)) Then GoTo SK
+                If Not ((rcl >= rangelowlvl(l1)) And (rcl <= rangeupplvl(l1))) And (rcl > rangeupplvl(l1)) Then GoTo SK
                 brk1 = brk1 + 1
                 lab2(brk1) = LineInput(1)
                 bar1(brk1) = NthField(lab2(brk1), 4, "^")
@@ -198,12 +198,12 @@ SK:
                         End If
                     End If
                 Next
-                Print(2, Format(l1, "##") & "^" & colsizetplvl(l1) & "^" & vbLf)
+                Print(2, Format(l1, "##") & "^" & rangetitle(l1) & "^" & vbLf)
                 Print(2, If(brk1 = 0, ";", lab2(selbar)) & vbLf)
                 If rcb <> ";" Then
                     l1 = l1 + 1
                     brk1 = 0
-                    If l1 <= norcolumn Then GoTo SJ
+                    If l1 <= norange Then GoTo SJ
                     ' Levels above the last range are read past, up to the column's ";".
                     Do While LineInput(1) <> ";"
                     Loop
@@ -216,26 +216,26 @@ SK:
             Dim flag1(cnt) As Integer
             Dim footlab(cnt), footlab1(cnt) As String
             ' Blocks are held by selection count and up to 100 ranges, so lineno must not exceed
-            ' cnt and norcolumn must not exceed 100.
-            Dim secbeamheader(cnt, 100) As String
-            Dim secremaining(cnt, 100) As String
+            ' cnt and norange must not exceed 100.
+            Dim rangeheader(cnt, 100) As String
+            Dim rangebars(cnt, 100) As String
             FileOpen(1, "COLDM.TXT", Microsoft.VisualBasic.OpenMode.Input)
-            norcolumn = LineInput(1)
+            norange = LineInput(1)
             For l1 = 1 To lineno
                 flag1(l1) = 0
             Next
             For l1 = 1 To lineno
                 footlab(l1) = LineInput(1)
                 footlab1(l1) = LineInput(1)
-                For i = 1 To norcolumn
-                    secbeamheader(l1, i) = LineInput(1)
-                    If secbeamheader(l1, i) = ";" Then secremaining(l1, i) = ";"
+                For i = 1 To norange
+                    rangeheader(l1, i) = LineInput(1)
+                    If rangeheader(l1, i) = ";" Then rangebars(l1, i) = ";"
                     ' A block ended early by ";" skips the extra read below. A full block of
-                    ' norcolumn pairs still has its ";" line read after the loop.
-                    If secbeamheader(l1, i) = ";" Then GoTo SI
+                    ' norange pairs still has its ";" line read after the loop.
+                    If rangeheader(l1, i) = ";" Then GoTo SI
 
                     'EXCLUDE BOUNDARY LEVEL INFO.
-                    secremaining(l1, i) = LineInput(1)
+                    rangebars(l1, i) = LineInput(1)
                 Next i
                 lab3 = LineInput(1)
                 'EXCLUDE LOCATION
@@ -265,8 +265,8 @@ SI:
                     ' Their grid labels are joined with commas.
                     If footlab1(l1) <> footlab1(i) Then find1 = 1
                     If find1 = 0 Then
-                        For brk1 = 1 To norcolumn
-                            If secremaining(l1, brk1) <> secremaining(i, brk1) Then find1 = find1 + 1
+                        For brk1 = 1 To norange
+                            If rangebars(l1, brk1) <> rangebars(i, brk1) Then find1 = find1 + 1
                         Next
                     End If
                     If find1 = 0 Then
@@ -275,13 +275,13 @@ SI:
                     End If
 SK1:
                 Next i
-                For i = 1 To norcolumn
+                For i = 1 To norange
                     ' Copying the first column of a group down to slot brk3 is allowed because
                     ' brk3 never exceeds l1 and every column below l1 is already flagged, so no
                     ' slot still needed for comparison is overwritten.
                     footlab1(brk3) = footlab1(l1)
-                    secbeamheader(brk3, i) = secbeamheader(l1, i)
-                    secremaining(brk3, i) = secremaining(l1, i)
+                    rangeheader(brk3, i) = rangeheader(l1, i)
+                    rangebars(brk3, i) = rangebars(l1, i)
                 Next i
 SK2:
             Next l1
@@ -290,13 +290,13 @@ SK2:
             ' grid labels, its layer line and two lines for every range, ";" for a range the column
             ' does not reach.
             Print(2, brk3 & vbLf)
-            Print(2, norcolumn & vbLf)
+            Print(2, norange & vbLf)
             For l1 = 1 To brk3
                 Print(2, foot(l1) & vbLf)
                 Print(2, footlab1(l1) & vbLf)
-                For i = 1 To norcolumn
-                    Print(2, If(secbeamheader(l1, i) = "", ";", secbeamheader(l1, i)) & vbLf)
-                    Print(2, If(secremaining(l1, i) = "", ";", secremaining(l1, i)) & vbLf)
+                For i = 1 To norange
+                    Print(2, If(rangeheader(l1, i) = "", ";", rangeheader(l1, i)) & vbLf)
+                    Print(2, If(rangebars(l1, i) = "", ";", rangebars(l1, i)) & vbLf)
                 Next i
             Next l1
             FileClose(2)
@@ -377,63 +377,63 @@ SK2:
 
         Dim nofoot, brk1, flag(5000), i, j, brk2 As Integer
         nofoot = brk
-        Dim footair(5000), footfloor(5000), house(5000) As String
-        Dim footarea(5000), foorfloorl(5000), flag1(5000) As Single
-        Dim footarea1(5000), footfloorl1(5000), foorfloorl1(5000) As Single
-        Dim footlayer1(5000), footlayer2(5000) As String
+        Dim footxy(5000), foottext(5000), footkind(5000) As String
+        Dim footload(5000), footelx(5000), flag1(5000) As Single
+        Dim grpload(5000), footfloorl1(5000), footely(5000) As Single
+        Dim grplabels(5000), grptext(5000) As String
 
         For i = 1 To nofoot
             flag(i) = 0
         Next
         For i = 1 To nofoot
-            footair(i) = Format(foot1(i).X, "#0.000") & "^" & Format(foot1(i).Y, "#0.000") & "^"
-            footfloor(i) = footlayer(i)
+            footxy(i) = Format(foot1(i).X, "#0.000") & "^" & Format(foot1(i).Y, "#0.000") & "^"
+            foottext(i) = footlayer(i)
         Next
 
         brk1 = 0
         For i = 1 To nofoot
             If flag(i) <> 0 Then GoTo SK2
             brk1 = brk1 + 1
-            footlayer1(brk1) = GRIDP(footair(i))
-            house(i) = Mid(footfloor(i), 1, 6)
+            grplabels(brk1) = GRIDP(footxy(i))
+            footkind(i) = Mid(foottext(i), 1, 6)
 
-            foot = InStr(1, footfloor(i), "LFT", 1)
-            buffer3 = NEXTSTR(footfloor(i), foot + 4, "^")
-            footarea(i) = buffer3(1)
+            foot = InStr(1, foottext(i), "LFT", 1)
+            buffer3 = NEXTSTR(foottext(i), foot + 4, "^")
+            footload(i) = buffer3(1)
             ' The layer text keeps its first six characters and everything from LFT onward.
-            footfloor(i) = house(i) & Mid(footfloor(i), foot)
-            footarea1(brk1) = footarea(i)
-            footlayer2(brk1) = footfloor(i)
+            foottext(i) = footkind(i) & Mid(foottext(i), foot)
+            grpload(brk1) = footload(i)
+            grptext(brk1) = foottext(i)
 
             ' ELX and ELY are looked for in the shortened text, so they are found only when they
             ' come after LFT in the layer text.
-            foot = InStr(1, footfloor(i), "ELX", 1)
-            buffer3 = NEXTSTR(footfloor(i), foot + 4, "^")
-            foorfloorl(i) = buffer3(1)
-            foot = InStr(1, footfloor(i), "ELY", 1)
-            buffer3 = NEXTSTR(footfloor(i), foot + 4, "^")
-            foorfloorl1(i) = buffer3(1)
+            foot = InStr(1, foottext(i), "ELX", 1)
+            buffer3 = NEXTSTR(foottext(i), foot + 4, "^")
+            footelx(i) = buffer3(1)
+            foot = InStr(1, foottext(i), "ELY", 1)
+            buffer3 = NEXTSTR(foottext(i), foot + 4, "^")
+            footely(i) = buffer3(1)
             flag(i) = 1
             For j = i + 1 To nofoot
                 brk2 = 0
                 If flag(j) = 0 Then
-                    house(j) = Mid(footfloor(j), 1, 6)
-                    If house(i) <> house(j) Then brk2 = 1
+                    footkind(j) = Mid(foottext(j), 1, 6)
+                    If footkind(i) <> footkind(j) Then brk2 = 1
                     If brk2 = 0 Then
-                        foot = InStr(1, footfloor(j), "LFT", 1)
-                        buffer3 = NEXTSTR(footfloor(j), foot + 4, "^")
-                        footarea(j) = buffer3(1)
-                        footfloor(j) = house(j) & Mid(footfloor(j), foot)
-                        foot = InStr(1, footfloor(j), "ELX", 1)
-                        buffer3 = NEXTSTR(footfloor(j), foot + 4, "^")
-                        foorfloorl(j) = buffer3(1)
-                        foot = InStr(1, footfloor(j), "ELY", 1)
-                        buffer3 = NEXTSTR(footfloor(j), foot + 4, "^")
-                        foorfloorl1(j) = buffer3(1)
+                        foot = InStr(1, foottext(j), "LFT", 1)
+                        buffer3 = NEXTSTR(foottext(j), foot + 4, "^")
+                        footload(j) = buffer3(1)
+                        foottext(j) = footkind(j) & Mid(foottext(j), foot)
+                        foot = InStr(1, foottext(j), "ELX", 1)
+                        buffer3 = NEXTSTR(foottext(j), foot + 4, "^")
+                        footelx(j) = buffer3(1)
+                        foot = InStr(1, foottext(j), "ELY", 1)
+                        buffer3 = NEXTSTR(foottext(j), foot + 4, "^")
+                        footely(j) = buffer3(1)
 
                         ' And binds tighter than Or, so this reads as equal (ELX, ELY) pairs Or
                         ' swapped pairs. A footing turned a quarter turn still joins the group.
-                        If ((foorfloorl(i) = foorfloorl(j)) And (foorfloorl1(i) = foorfloorl1(j))) Or (foorfloorl(i) = foorfloorl1(j)) And (foorfloorl1(i) = foorfloorl(j)) Then
+                        If ((footelx(i) = footelx(j)) And (footely(i) = footely(j))) Or (footelx(i) = footely(j)) And (footely(i) = footelx(j)) Then
                             brk2 = 0
                         Else
                             brk2 = 1
@@ -442,12 +442,12 @@ SK2:
                     If brk2 = 0 Then
                         ' The group keeps the layer text of its largest LFT value. On a tie the
                         ' earlier footing stays.
-                        If footarea(j) > footarea1(brk1) Then
-                            footarea1(brk1) = footarea(j)
-                            footlayer2(brk1) = footfloor(j)
+                        If footload(j) > grpload(brk1) Then
+                            grpload(brk1) = footload(j)
+                            grptext(brk1) = foottext(j)
                         End If
                         flag(j) = 1
-                        footlayer1(brk1) = footlayer1(brk1) & "," & GRIDP(footair(j))
+                        grplabels(brk1) = grplabels(brk1) & "," & GRIDP(footxy(j))
                     End If
                 End If
             Next j
@@ -457,8 +457,8 @@ SK2:
         ' layer text.
         FileOpen(2, "FOOTD.TXT", Microsoft.VisualBasic.OpenMode.Output)
         For i = 1 To brk1
-            Print(2, footlayer1(i) & vbLf)
-            Print(2, footlayer2(i) & vbLf)
+            Print(2, grplabels(i) & vbLf)
+            Print(2, grptext(i) & vbLf)
         Next i
         FileClose(2)
         Call FOOTD()
