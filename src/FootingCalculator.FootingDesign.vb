@@ -92,11 +92,11 @@ Partial Public Class FootingCalculator
 
         Dim y1(5000), y2(5000), yp(5000), ytdp(5000) As Point3d
         Dim fi(5000), a, x2, y2t, xp, yp1, fia As Single
-        Dim levelst(5000), levelstp(5000), loadst(5000), lrbeam(5000) As String
-        Dim levelelst(5000) As String
-        Dim swallst(5000), sttxt As String
+        Dim colst(5000), tldst(5000), loadst(5000), footrec(5000) As String
+        Dim elst(5000) As String
+        Dim wlst(5000), sttxt As String
         Dim du, dfi As String
-        Dim avic As Boolean
+        Dim iscol As Boolean
 
         PromptSel = adoc.Editor.GetSelection
         If PromptSel.Status <> PromptStatus.OK Then Exit Sub
@@ -121,32 +121,32 @@ Partial Public Class FootingCalculator
             If DxfName = "LINE" Then
 
                 Dim olin As Line = obj
-                Dim cmonl As Point3d = olin.StartPoint
-                Dim ctmal As Point3d = olin.EndPoint
+                Dim lstart As Point3d = olin.StartPoint
+                Dim lend As Point3d = olin.EndPoint
                 ' Rounding both ends to three decimals puts lines and points on the same grid, so
                 ' the exact equality test below can match them.
-                cmonl = New Point3d(Format(cmonl.X, "#0.000"),
-                             Format(cmonl.Y, "#0.000"), Format(cmonl.Z, "#0.000"))
-                ctmal = New Point3d(Format(ctmal.X, "#0.000"),
-                             Format(ctmal.Y, "#0.000"), Format(ctmal.Z, "#0.000"))
+                lstart = New Point3d(Format(lstart.X, "#0.000"),
+                             Format(lstart.Y, "#0.000"), Format(lstart.Z, "#0.000"))
+                lend = New Point3d(Format(lend.X, "#0.000"),
+                             Format(lend.Y, "#0.000"), Format(lend.Z, "#0.000"))
                 GETEXTDATA(obj, result, result2, "VALLETRO")
 
                 ' A line counts as a column only when its VALLETRO text contains "COLUMN", in any
                 ' case.
-                avic = InStr(1, result2(1), "COLUMN", CompareMethod.Text) <> 0
-                If avic Then
+                iscol = InStr(1, result2(1), "COLUMN", CompareMethod.Text) <> 0
+                If iscol Then
                     st2 = st2 + 1
-                    y1(st2) = cmonl
-                    y2(st2) = ctmal
-                    levelst(st2) = result2(1)
+                    y1(st2) = lstart
+                    y2(st2) = lend
+                    colst(st2) = result2(1)
                 End If
             End If
 
             'POINT
             If DxfName = "POINT" Then
 
-                Dim oplin As DBPoint = obj
-                Dim colp As Point3d = oplin.Position
+                Dim opoint As DBPoint = obj
+                Dim colp As Point3d = opoint.Position
                 colp = New Point3d(Format(colp.X, "#0.000"),
                              Format(colp.Y, "#0.000"), Format(colp.Z, "#0.000"))
                 GETEXTDATA(obj, result, result2, "VALLETRO")
@@ -158,21 +158,21 @@ Partial Public Class FootingCalculator
                 If itld Then
                     st4 = st4 + 1
                     yp(st4) = colp
-                    levelstp(st4) = result2(1)
+                    tldst(st4) = result2(1)
 
-                    ise4 = InStr(1, levelstp(st4), ";WL", CompareMethod.Text)
+                    ise4 = InStr(1, tldst(st4), ";WL", CompareMethod.Text)
                     If Not ise4 = 0 Then
                         GETEXTDATA(obj, result, result2, "CADMAXW")
-                        swallst(st4) = result2(1)
+                        wlst(st4) = result2(1)
                     Else
-                        swallst(st4) = ""
+                        wlst(st4) = ""
                     End If
-                    ise4 = InStr(1, levelstp(st4), ";EL", CompareMethod.Text)
+                    ise4 = InStr(1, tldst(st4), ";EL", CompareMethod.Text)
                     If Not ise4 = 0 Then
                         GETEXTDATA(obj, result, result2, "CADMAXQ")
-                        levelelst(st4) = result2(1)
+                        elst(st4) = result2(1)
                     Else
-                        levelelst(st4) = ""
+                        elst(st4) = ""
                     End If
 
                 End If
@@ -187,18 +187,18 @@ Partial Public Class FootingCalculator
             ' Field 2 is the shape: "R" reads three values and "C" reads two, using the one size
             ' for both x2 and a. The last value is taken as degrees below. Any other shape keeps
             ' the previous column's values.
-            du = NthField(levelst(st1), 2, "^")
+            du = NthField(colst(st1), 2, "^")
             If du = "R" Then
                 fir = 1
-                a = NthField(levelst(st1), 3, "^")
-                x2 = NthField(levelst(st1), 4, "^")
-                y2t = NthField(levelst(st1), 5, "^")
+                a = NthField(colst(st1), 3, "^")
+                x2 = NthField(colst(st1), 4, "^")
+                y2t = NthField(colst(st1), 5, "^")
             End If
             If du = "C" Then
                 fir = 2
-                a = NthField(levelst(st1), 3, "^")
+                a = NthField(colst(st1), 3, "^")
                 x2 = a
-                y2t = NthField(levelst(st1), 4, "^")
+                y2t = NthField(colst(st1), 4, "^")
             End If
 
             For st2 = 1 To vstk
@@ -209,21 +209,21 @@ Partial Public Class FootingCalculator
                     ' Field 1 of foottype picks the footing routine.
                     dfi = NthField(FootingDesignForm.foottype, 1, "^")
                     If dfi = "ISFOOT" Then
-                        Call IFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                        Call IFOOT(tldst(st2), wlst(st2), elst(st2), a, x2, y2t, fir, sttxt)
                     End If
                     If dfi = "IRFOOT" Then
-                        Call RFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                        Call RFOOT(tldst(st2), wlst(st2), elst(st2), a, x2, y2t, fir, sttxt)
                     End If
                     If dfi = "IEFOOT" Then
-                        Call EFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                        Call EFOOT(tldst(st2), wlst(st2), elst(st2), a, x2, y2t, fir, sttxt)
                     End If
                     If dfi = "ICFOOT" Then
-                        Call CFOOT(levelstp(st2), swallst(st2), levelelst(st2), a, x2, y2t, fir, sttxt)
+                        Call CFOOT(tldst(st2), wlst(st2), elst(st2), a, x2, y2t, fir, sttxt)
                     End If
 
                     st3 = st3 + 1
                     ytdp(st3) = yp(st2)
-                    lrbeam(st3) = sttxt
+                    footrec(st3) = sttxt
                     fia = DegreesToRadians(y2t)
                     fi(st3) = fia
                 End If
@@ -236,7 +236,7 @@ Partial Public Class FootingCalculator
         For st1 = 1 To vsp
             Call SetLayer("FOOT")
             Dim rdt As String
-            rdt = lrbeam(st1)
+            rdt = footrec(st1)
 
             ' The value starts four characters after the tag, skipping the tag and one separator.
             nvs = InStr(1, rdt, "ELX", CompareMethod.Text)
@@ -279,13 +279,13 @@ Partial Public Class FootingCalculator
             blockTblRecMS.AppendEntity(PolLine)
             myT.AddNewlyCreatedDBObject(PolLine, True)
 
-            Dim aresbufflpp As New ResultBuffer
+            Dim rbfoot As New ResultBuffer
             Dim xobj As DBObject = myT.GetObject(PolLine.ObjectId, OpenMode.ForWrite)
             ' The full footing text is stored under VALLETRO, so it can be read back like the
             ' column and point tags.
-            aresbufflpp.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
-            aresbufflpp.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rdt))
-            xobj.XData = aresbufflpp
+            rbfoot.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
+            rbfoot.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, rdt))
+            xobj.XData = rbfoot
 
         Next st1
 
