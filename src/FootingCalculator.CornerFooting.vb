@@ -19,7 +19,7 @@ Partial Public Class FootingCalculator
         Dim FTN As Single
         Dim O(1) As Object
         DA = NthField(FootingDesignForm.foottype, 2, "^")
-        ASB = CSng(FootingDesignForm.sbc)
+        ASB = FootingDesignForm.sbc
         L = InStr(1, EXDJ, "MNO", vbTextCompare)
         If L <> 0 Then
             H1 = InStr(1, EXDJ, " ", vbTextCompare)
@@ -67,7 +67,7 @@ Partial Public Class FootingCalculator
         CA = CSng((SP * A1 * ((DF1 - (DX / 2000.0)) ^ 2)) / 2)
         CB = CSng((SP * DF1 * ((A1 - (DY / 2000.0)) ^ 2)) / 2)
         MRX = 0
-        CK = CSng(FootingDesignForm.cover) + 5
+        CK = FootingDesignForm.cover + 5
 
 30:
         ' ET is the trial depth from DMF less CK, which is the cover plus 5.

@@ -10,10 +10,10 @@ Partial Public Class FootingCalculator
         Dim NRX As Integer, DRX As Single, SPCX As Single, NRY As Integer, DRY As Single, SPCY As Single
         Dim F As Single, CC As Single, D As Single, INX As Integer, INI As Integer, DF1 As Single
         Dim ASX As Single, ASCX As Single, [AS] As Single, ASC As Single, ECCX As Single, ECCY As Single
-        Dim raq As Single, rpt As Single
+        Dim ELBX As Single, ELBY As Single
         Dim arr(1)
         FTYP = NthField(FootingDesignForm.foottype, 2, "^") 'Footing type LX,Rx,BY,UY
-        WY = NthField(FootingDesignForm.foottype, 3, "^") 'column width for footing
+        WY = NthField(FootingDesignForm.foottype, 3, "^") 'fixed other side of the footing, m
         INX = InStr(1, EXDJ, "MNO", CompareMethod.Text)
         If INX <> 0 Then
             INI = InStr(1, EXDJ, " ", CompareMethod.Text)
@@ -76,18 +76,18 @@ Partial Public Class FootingCalculator
             BY = B * LX * (LY / 2 - DY / 2000) ^ 2 / 2 'Critical section Y to X
             'Determine the depth required
             INI = 0
-            CC = CSng(FootingDesignForm.cover) + 5
+            CC = FootingDesignForm.cover + 5
 10:             D = DFNS(INI)
             F = D - CC
-            raq = DX + F
-            rpt = LY * 1000
-            If rpt > LY * 1000 Then rpt = LY * 1000
-            If raq > LX * 1000 Then raq = LX * 1000
+            ELBX = DX + F
+            ELBY = LY * 1000
+            If ELBY > LY * 1000 Then ELBY = LY * 1000
+            If ELBX > LX * 1000 Then ELBX = LX * 1000
             'ASX in long direction
-            FSTEEL(BX, rpt, D, CC, ASX, ASCX)
+            FSTEEL(BX, ELBY, D, CC, ASX, ASCX)
             If ASCX = 0 And D = DFNS(INI) Then
                 'BX in width direction 
-                FSTEEL(BY, raq, D, CC, [AS], ASC)
+                FSTEEL(BY, ELBX, D, CC, [AS], ASC)
                 If ASC = 0 And D = DFNS(INI) Then GoTo 30 Else GoTo 20
             End If
 20:             For INI = 0 To 24
@@ -125,8 +125,8 @@ Partial Public Class FootingCalculator
                 & "ELX^" & Format(LX, "#0.00") & "^" _
                 & "ELY^" & Format(LY, "#0.00") & "^" _
                 & "SP^" & Format(B, "#0.00") & "^" _
-                & "BX^" & Format(raq, "##") & "^" _
-                & "BY^" & Format(rpt, "##") & "^" _
+                & "BX^" & Format(ELBX, "##") & "^" _
+                & "BY^" & Format(ELBY, "##") & "^" _
                 & "TP^" & Format(TP, "##") & "^" _
                 & "DX^" & Format(DX, "##") & "^" _
                 & "DY^" & Format(DY, "##") & "^" _
@@ -146,8 +146,8 @@ Partial Public Class FootingCalculator
                 & "ELX^" & Format(LX, "#0.00") & "^" _
                 & "ELY^" & Format(LY, "#0.00") & "^" _
                 & "SP^" & Format(B, "#0.00") & "^" _
-                & "BX^" & Format(raq, "##") & "^" _
-                & "BY^" & Format(rpt, "##") & "^" _
+                & "BX^" & Format(ELBX, "##") & "^" _
+                & "BY^" & Format(ELBY, "##") & "^" _
                 & "TP^" & Format(TP, "##") & "^" _
                 & "DX^" & Format(DX, "##") & "^" _
                 & "DY^" & Format(DY, "##") & "^" _
@@ -190,18 +190,18 @@ Partial Public Class FootingCalculator
             BY = B * LX * (LY - DY / 2000) ^ 2 / 2
             'Determine the depth
             INI = 0
-            CC = CSng(FootingDesignForm.cover) + 5
+            CC = FootingDesignForm.cover + 5
 50:             D = DFNS(INI)
             F = D - CC
-            raq = LX * 1000
-            If raq > LX * 1000 Then raq = LX * 1000
-            rpt = DY + F
-            If rpt > LY * 1000 Then rpt = LY * 1000
+            ELBX = LX * 1000
+            If ELBX > LX * 1000 Then ELBX = LX * 1000
+            ELBY = DY + F
+            If ELBY > LY * 1000 Then ELBY = LY * 1000
             'ASX in long direction
-            FSTEEL(BX, rpt, D, CC, ASX, ASCX)
+            FSTEEL(BX, ELBY, D, CC, ASX, ASCX)
             If ASCX = 0 And D = DFNS(INI) Then
                 'BX in width direction 
-                FSTEEL(BY, raq, D, CC, [AS], ASC)
+                FSTEEL(BY, ELBX, D, CC, [AS], ASC)
                 If ASC = 0 And D = DFNS(INI) Then GoTo 40 Else GoTo 35
             End If
 35:             For INI = 0 To 24
@@ -230,8 +230,8 @@ Partial Public Class FootingCalculator
                 & "ELX^" & Format(LX, "#0.00") & "^" _
                 & "ELY^" & Format(LY, "#0.00") & "^" _
                 & "SP^" & Format(B, "#0.00") & "^" _
-                & "BX^" & Format(raq, "##") & "^" _
-                & "BY^" & Format(rpt, "##") & "^" _
+                & "BX^" & Format(ELBX, "##") & "^" _
+                & "BY^" & Format(ELBY, "##") & "^" _
                 & "TP^" & Format(TP, "##") & "^" _
                 & "DX^" & Format(DX, "##") & "^" _
                 & "DY^" & Format(DY, "##") & "^" _
@@ -251,8 +251,8 @@ Partial Public Class FootingCalculator
                 & "ELX^" & Format(LX, "#0.00") & "^" _
                 & "ELY^" & Format(LY, "#0.00") & "^" _
                 & "SP^" & Format(B, "#0.00") & "^" _
-                & "BX^" & Format(raq, "##") & "^" _
-                & "BY^" & Format(rpt, "##") & "^" _
+                & "BX^" & Format(ELBX, "##") & "^" _
+                & "BY^" & Format(ELBY, "##") & "^" _
                 & "TP^" & Format(TP, "##") & "^" _
                 & "DX^" & Format(DX, "##") & "^" _
                 & "DY^" & Format(DY, "##") & "^" _
@@ -340,7 +340,7 @@ Revise:     'This is a varible code to revise EM
 
         For INX = 0 To 24 'Chages depth
             If DN(INX) > DY Then
-                GoTo NO
+                GoTo NEXTDEPTH
             End If
         Next
         ' No deeper table depth is left: the last one is kept, with the steel for the whole
@@ -348,7 +348,7 @@ Revise:     'This is a varible code to revise EM
         K = EPSC
         GoTo Steel
 ' Takes the first table depth deeper than DY and rechecks from Start with the new effective depth.
-NO:         DY = DN(INX)
+NEXTDEPTH:  DY = DN(INX)
         GoTo Start
 ' STL is a percentage of width times effective depth, so this gives mm². ASCC is always 0.
 Pass:       AST = STL * DX * E / 100

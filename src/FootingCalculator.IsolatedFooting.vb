@@ -35,9 +35,9 @@ Mloop:
     End Sub
     Public Sub IFOOT(ByRef EXDJ, ByRef EXDJW, ByRef EXDJQ, ByRef DX, ByRef DY, ByRef ANC1, ByRef TP, ByRef DFT)
         Dim A(24) As Single
-        Dim SBC, PBX, PBY, TLD, DF, DFDEAD, DFLIVE, DFF, TQTY, ELY, SP, BDP, BDP2 As Single
+        Dim SBC, PBX, PBY, TLD, DF, DFWL, DFEL, DFF, ELX, ELY, SP, BDP, BDP2 As Single
         Dim CTF, LOCT, TD, ELBX, ELBY, AST1, TDR, AST2, TDR2, ASTMAX, DF1, TRDX, SPACX As Single
-        Dim B, TMNO, MNO, ELX, I, NRX As Integer
+        Dim B, TMNO, MNO, NSTEP, I, NRX As Integer
         Dim FDT(1) As Object
         'INSERTION OF INDIVIDUAL FOOTING UNIT
         SBC = FootingDesignForm.sbc
@@ -54,32 +54,31 @@ Mloop:
         ' TMNO + 4 skips TLD and the delimiter after it.
         FDT = NEXTSTR(EXDJ, TMNO + 4, "^") : TLD = FDT(1)
         FDT = NEXTSTR(EXDJ, FDT(0), "^") : DF = FDT(1)
-        DFDEAD = TLD + PBX
-        DFLIVE = TLD + PBY
+        DFWL = TLD + PBX
+        DFEL = TLD + PBY
         DF = DF + TLD
         ' The design load is the largest of TLD plus DF, PBX or PBY. The EXDJW and EXDJQ values
         ' are taken as absolute, so their sign never lowers it.
-        If DF >= DFDEAD Then DFF = DF Else DFF = DFDEAD
-        If DFLIVE >= DFF Then DFF = DFLIVE   'DFF IS THE  MAX  DF HT BETWEEN 3 CASES
+        If DF >= DFWL Then DFF = DF Else DFF = DFWL
+        If DFEL >= DFF Then DFF = DFEL   'DFF IS THE  MAX  DF HT BETWEEN 3 CASES
         If DFF < 0 Then DFF = 10
         Dim BAA As Single
         ' The area carries 10 percent over the load. DFF 500 on SBC 200 gives 2.75, a side of
         ' 1.658 that rounds up to 1.7.
         BAA = DFF * 1.1 / SBC
-        TQTY = BAA ^ 0.5
-        ' ELX holds the side only as a count of 0.1 steps. The side itself is kept in TQTY and
-        ' never goes below 0.9.
-        ELX = Ceiling(TQTY / 0.1 - 0.001)
-        TQTY = ELX * 0.1
-        If TQTY < 0.9 Then TQTY = 0.9
-        ELY = TQTY
-        SP = DFF / (TQTY * ELY)
+        ELX = BAA ^ 0.5
+        ' NSTEP counts the side in 0.1 steps, rounded up. The side ELX never goes below 0.9.
+        NSTEP = Ceiling(ELX / 0.1 - 0.001)
+        ELX = NSTEP * 0.1
+        If ELX < 0.9 Then ELX = 0.9
+        ELY = ELX
+        SP = DFF / (ELX * ELY)
 
         'CALCULATION OF BDP
-        BDP = SP * ELY * ((TQTY / 2 - DX / 2000) ^ 2) / 2 ''NOMENCLATURE OF DRAWING BDP x-x DIR X-DIR fixed ON 12/02/05
+        BDP = SP * ELY * ((ELX / 2 - DX / 2000) ^ 2) / 2 ''NOMENCLATURE OF DRAWING BDP x-x DIR X-DIR fixed ON 12/02/05
         ' Each moment treats soil pressure from the column face to the edge as a cantilever. DX
         ' and DY are in millimetres, so dividing by 2000 gives half the column in metres.
-        BDP2 = SP * TQTY * ((ELY / 2 - DY / 2000) ^ 2) / 2
+        BDP2 = SP * ELX * ((ELY / 2 - DY / 2000) ^ 2) / 2
         I = 0 : CTF = FootingDesignForm.cover : CTF = CTF + 5
 Aloop:
         LOCT = A(I) : TD = LOCT - CTF : ELBX = DX + TD : ELBY = DY + TD
@@ -99,7 +98,7 @@ Bloop:
 ' X count, diameter and spacing.
 Cloop: ASTMAX = Math.Max(AST1, AST2)
         If LOCT <= 450 Then DF1 = 200 Else DF1 = LOCT / 2
-        Call FSTEEL2(TQTY, ASTMAX, TRDX, NRX, SPACX)
+        Call FSTEEL2(ELX, ASTMAX, TRDX, NRX, SPACX)
 
 
         '-------------
@@ -107,16 +106,16 @@ Cloop: ASTMAX = Math.Max(AST1, AST2)
             ' Each label precedes its value. The label DFF carries the depth LOCT, while LFT
             ' carries the load DFF. Field positions differ with and without a mark number, so
             ' values should be found by label.
-            DFT = "ISFOOT" & "^" & "MNO:" & "^" & MNO & "^" & "LFT" & "^" & Format(DFF, "####") & "^" & "SBC" & "^" & Format(SBC, "###0.00") & "^" & "ELX" & "^" & Format(TQTY, "#0.00") & "^" & "ELY" & "^" & Format(ELY, "#0.00") & "^" & "SP" & "^" & Format(SP, "#0.00") & "^" & "BX" & "^" & Format(ELBX, "###") & "^" & "BY" & "^" & Format(ELBY, "###") & "^" & "TP" & "^" & Format(TP, "##") & "^" & "DX" & "^" & Format(DX, "###") & "^" & "DY" & "^" & Format(DY, "###") & "^" & "DFF" & "^" & Format(LOCT, "###") & "^" & "DF1" & "^" & Format(DF1, "###") & "^" & "NRX" & "^" & Format(NRX, "###") & "^" & "DRX" & "^" & Format(TRDX, "###") & "^" & "SPCX" & "^" & Format(SPACX, "###") & "^" & "NRY" & "^" & Format(NRX, "###") & "^" & "DRY" & "^" & Format(TRDX, "##") & "^" & "SPCY" & "^" & Format(SPACX, "###") & "^"
+            DFT = "ISFOOT" & "^" & "MNO:" & "^" & MNO & "^" & "LFT" & "^" & Format(DFF, "####") & "^" & "SBC" & "^" & Format(SBC, "###0.00") & "^" & "ELX" & "^" & Format(ELX, "#0.00") & "^" & "ELY" & "^" & Format(ELY, "#0.00") & "^" & "SP" & "^" & Format(SP, "#0.00") & "^" & "BX" & "^" & Format(ELBX, "###") & "^" & "BY" & "^" & Format(ELBY, "###") & "^" & "TP" & "^" & Format(TP, "##") & "^" & "DX" & "^" & Format(DX, "###") & "^" & "DY" & "^" & Format(DY, "###") & "^" & "DFF" & "^" & Format(LOCT, "###") & "^" & "DF1" & "^" & Format(DF1, "###") & "^" & "NRX" & "^" & Format(NRX, "###") & "^" & "DRX" & "^" & Format(TRDX, "###") & "^" & "SPCX" & "^" & Format(SPACX, "###") & "^" & "NRY" & "^" & Format(NRX, "###") & "^" & "DRY" & "^" & Format(TRDX, "##") & "^" & "SPCY" & "^" & Format(SPACX, "###") & "^"
         Else
-            DFT = "ISFOOT" & "^" & "" & "^" & "LFT" & "^" & Format(DFF, "####") & "^" & "SBC" & "^" & Format(SBC, "###0.00") & "^" & "ELX" & "^" & Format(TQTY, "#0.00") & "^" & "ELY" & "^" & Format(ELY, "#0.00") & "^" & "SP" & "^" & Format(SP, "#0.00") & "^" & "BX" & "^" & Format(ELBX, "###") & "^" & "BY" & "^" & Format(ELBY, "###") & "^" & "TP" & "^" & Format(TP, "##") & "^" & "DX" & "^" & Format(DX, "###") & "^" & "DY" & "^" & Format(DY, "###") & "^" & "DFF" & "^" & Format(LOCT, "###") & "^" & "DF1" & "^" & Format(DF1, "###") & "^" & "NRX" & "^" & Format(NRX, "###") & "^" & "DRX" & "^" & Format(TRDX, "###") & "^" & "SPCX" & "^" & Format(SPACX, "###") & "^" & "NRY" & "^" & Format(NRX, "###") & "^" & "DRY" & "^" & Format(TRDX, "##") & "^" & "SPCY" & "^" & Format(SPACX, "###") & "^"
+            DFT = "ISFOOT" & "^" & "" & "^" & "LFT" & "^" & Format(DFF, "####") & "^" & "SBC" & "^" & Format(SBC, "###0.00") & "^" & "ELX" & "^" & Format(ELX, "#0.00") & "^" & "ELY" & "^" & Format(ELY, "#0.00") & "^" & "SP" & "^" & Format(SP, "#0.00") & "^" & "BX" & "^" & Format(ELBX, "###") & "^" & "BY" & "^" & Format(ELBY, "###") & "^" & "TP" & "^" & Format(TP, "##") & "^" & "DX" & "^" & Format(DX, "###") & "^" & "DY" & "^" & Format(DY, "###") & "^" & "DFF" & "^" & Format(LOCT, "###") & "^" & "DF1" & "^" & Format(DF1, "###") & "^" & "NRX" & "^" & Format(NRX, "###") & "^" & "DRX" & "^" & Format(TRDX, "###") & "^" & "SPCX" & "^" & Format(SPACX, "###") & "^" & "NRY" & "^" & Format(NRX, "###") & "^" & "DRY" & "^" & Format(TRDX, "##") & "^" & "SPCY" & "^" & Format(SPACX, "###") & "^"
         End If
 
 
     End Sub
     Public Sub RFOOT(ByRef EXDJ, ByRef EXDJW, ByRef EXDJQ, ByRef DX, ByRef DY, ByRef ANC1, ByRef TP, ByRef DFT)
         Dim A(24) As Single
-        Dim ELX, ELY, SBC, PBX, PBY, TLD, DF, DFDEAD, DFLIVE, DFF, SP, BDP, BDP2 As Single
+        Dim ELX, ELY, SBC, PBX, PBY, TLD, DF, DFWL, DFEL, DFF, SP, BDP, BDP2 As Single
         Dim CTF, LOCT, TD, ELBX, ELBY, AST1, TDR, AST2, TDR2, DF1 As Single
         Dim TRDX, SPACX, TRDY, SPACY As Single
         Dim B, TMNO, MNO, NXF, NYF, I, NRX, NRY As Integer
@@ -143,11 +142,11 @@ Cloop: ASTMAX = Math.Max(AST1, AST2)
         TMNO = InStr(1, EXDJ, "TLD", 1)
         FDT = NEXTSTR(EXDJ, TMNO + 4, "^") : TLD = FDT(1)
         FDT = NEXTSTR(EXDJ, FDT(0), "^") : DF = FDT(1)
-        DFDEAD = TLD + PBX
-        DFLIVE = TLD + PBY
+        DFWL = TLD + PBX
+        DFEL = TLD + PBY
         DF = DF + TLD
-        If DF >= DFDEAD Then DFF = DF Else DFF = DFDEAD
-        If DFLIVE >= DFF Then DFF = DFLIVE   'DFF IS THE  MAX  DF HT BETWEEN 3 CASES
+        If DF >= DFWL Then DFF = DF Else DFF = DFWL
+        If DFEL >= DFF Then DFF = DFEL   'DFF IS THE  MAX  DF HT BETWEEN 3 CASES
         If DFF < 0 Then DFF = 10
         Dim BAA As Single
         BAA = DFF * 1.1 / SBC
