@@ -44,7 +44,7 @@ Partial Public Class FootingCalculator
         Dim strw(ss_count) As String
         Dim strq(ss_count) As String
         Dim strtot(ss_count) As String
-        Dim typtd(ss_count) As String
+        Dim streq(ss_count) As String
         j = 0
         l = 0
         'SELECT BLOCKS
@@ -86,7 +86,7 @@ Partial Public Class FootingCalculator
                     If m Then
                         l = l + 1
                         pt0(l) = position
-                        ' strq holds the text from the TLD tag onward, so the width_ and height_
+                        ' strq holds the text from the TLD tag onward, so the dlp and llp
                         ' fields are counted from the tag.
                         strq(l) = Mid(rbpoint(1), m)
                         ' The ";EL" test below uses strq(l) rather than rbpoint(1), because the
@@ -101,9 +101,9 @@ Partial Public Class FootingCalculator
                         m = InStr(1, strq(l), ";EL", CompareMethod.Text)
                         If m Then
                             GETEXTDATA(ent, rbpline, rbpoint, "CADMAXQ")
-                            typtd(l) = rbpoint(1)
+                            streq(l) = rbpoint(1)
                         Else
-                            typtd(l) = ""
+                            streq(l) = ""
                         End If
                     End If
             End Select
@@ -118,19 +118,19 @@ Partial Public Class FootingCalculator
         Next
         Dim strtyp(ss_count) As String
         Dim pointer(ss_count) As Integer
-        Dim line_type_id(ss_count) As Integer
-        Dim mxfemd(ss_count) As Single
-        Dim mxfwmd(ss_count) As Single
-        Dim mxfwmu(ss_count) As Single
+        Dim govcase(ss_count) As Integer
+        Dim govp(ss_count) As Single
+        Dim govmx(ss_count) As Single
+        Dim govmy(ss_count) As Single
         Dim mxq(ss_count) As Single
         Dim myq(ss_count) As Single
         Dim mzq(ss_count) As Single
-        Dim mxw(ss_count) As Single
-        Dim myw(ss_count) As Single
-        Dim mzw(ss_count) As Single
-        Dim mxb(ss_count) As Single
-        Dim myb(ss_count) As Single
-        Dim mzb(ss_count) As Single
+        Dim nbar1(ss_count) As Single
+        Dim dbar1(ss_count) As Single
+        Dim nbar2(ss_count) As Single
+        Dim dbar2(ss_count) As Single
+        Dim dtie(ss_count) As Single
+        Dim stie(ss_count) As Single
         Dim datall As String
         Dim dataalpha As String
         Dim datanum As String
@@ -143,17 +143,17 @@ Partial Public Class FootingCalculator
         Dim qcol As Single
         Dim delz As Single
         Dim s1 As String
-        Dim width_, height_, width_ch, height_ch As Single
+        Dim dlp, llp, wlp, elp As Single
         Dim qz, qz2, qz3, qz4, qz5 As Single
         Dim qw, qw2, qw3, qw4, qw5 As Single
         Dim qmax As Single
-        Dim web_depth, flange_depth, web_width, flange_width As Single
-        Dim web_depth_uci, flange_depth_uci, web_width_uci, flange_width_uci As Single
-        Dim width_depth, width_width, width_depth_u, width_width_u As Single
-        Dim height_depth, height_width, height_depth_u, height_width_u As Single
+        Dim dlmx, dlmy, llmx, llmy As Single
+        Dim dlmxu, dlmyu, llmxu, llmyu As Single
+        Dim wlmx, wlmy, wlmxu, wlmyu As Single
+        Dim elmx, elmy, elmxu, elmyu As Single
         Dim qmx1, qmy1, qmx2, qmy2, qmx3, qmy3, qmx4, qmy4, qmx5, qmy5, qmx6, qmy6 As Single
         Dim xtot, ytot As Single
-        Dim xtot0, xtot1, xtot2, xtot3, xtot4, xtot5, xtot6, xtot7, xtot8, xtot9 As Single
+        Dim qcase0, qcase1, qcase2, qcase3, qcase4, qcase5, qcase6, qcase7, qcase8, qcase9 As Single
         Dim xmin, ymin, qmin As Single
         Dim xmx, ymx As Single
         Dim ichg As Integer
@@ -210,31 +210,31 @@ Partial Public Class FootingCalculator
             For j = nlev To 2 Step -1
                 ' Signs are dropped with Abs. A non-numeric field makes CSng throw, which ends the
                 ' command before Commit is reached.
-                width_ = Abs(CSng(NthField(strq(pointer(j)), 2, "^")))
-                height_ = Abs(CSng(NthField(strq(pointer(j)), 3, "^")))
+                dlp = Abs(CSng(NthField(strq(pointer(j)), 2, "^")))
+                llp = Abs(CSng(NthField(strq(pointer(j)), 3, "^")))
                 If strw(pointer(j)) <> "" Then
-                    width_ch = Abs(CSng(NthField(strw(pointer(j)), 2, "^")))
+                    wlp = Abs(CSng(NthField(strw(pointer(j)), 2, "^")))
                 Else
-                    width_ch = 0.0
+                    wlp = 0.0
                 End If
-                If typtd(pointer(j)) <> "" Then
-                    height_ch = Abs(CSng(NthField(typtd(pointer(j)), 2, "^")))
+                If streq(pointer(j)) <> "" Then
+                    elp = Abs(CSng(NthField(streq(pointer(j)), 2, "^")))
                 Else
-                    height_ch = 0.0
+                    elp = 0.0
                 End If
-                ' These are the ten combinations of the level loads. Example with width_ = 100,
-                ' height_ = 40, width_ch = 20 and height_ch = 10: qz = 210, qz2 = 180, qz3 = 120,
+                ' These are the ten combinations of the level loads. Example with dlp = 100,
+                ' llp = 40, wlp = 20 and elp = 10: qz = 210, qz2 = 180, qz3 = 120,
                 ' qw = 192, qw2 = 144, and qw5 = 90 + 15 = 105.
-                qz = 1.5 * (width_ + height_)
-                qz2 = 1.5 * (width_ + width_ch)
-                qz3 = 1.5 * (width_ - width_ch)
-                qz4 = 1.5 * (width_ + height_ch)
-                qz5 = 1.5 * (width_ - height_ch)
-                qw = 1.2 * (width_ + height_ + width_ch)
-                qw2 = 1.2 * (width_ + height_ - width_ch)
-                qw3 = 1.2 * (width_ + height_ + height_ch)
-                qw4 = 1.2 * (width_ + height_ - height_ch)
-                qw5 = 0.9 * width_ + 1.5 * height_ch
+                qz = 1.5 * (dlp + llp)
+                qz2 = 1.5 * (dlp + wlp)
+                qz3 = 1.5 * (dlp - wlp)
+                qz4 = 1.5 * (dlp + elp)
+                qz5 = 1.5 * (dlp - elp)
+                qw = 1.2 * (dlp + llp + wlp)
+                qw2 = 1.2 * (dlp + llp - wlp)
+                qw3 = 1.2 * (dlp + llp + elp)
+                qw4 = 1.2 * (dlp + llp - elp)
+                qw5 = 0.9 * dlp + 1.5 * elp
                 qmax = VMAX(qz, qz2, qz4, qw, qw3, qw5)
                 ' As NEXTSTR is used here, ddd(0) is the next start position and ddd(1) is the
                 ' value read. n + 4 steps past the three-letter tag and its separator. The first
@@ -244,25 +244,25 @@ Partial Public Class FootingCalculator
                 If n Then
                     ddd = NEXTSTR(strq(pointer(j)), n + 4, "^")
                     ddd = NEXTSTR(strq(pointer(j)), ddd(0), "^")
-                    web_depth = Abs(CSng(ddd(1)))
+                    dlmx = Abs(CSng(ddd(1)))
                     ddd = NEXTSTR(strq(pointer(j)), ddd(0), "^")
                     ddd = NEXTSTR(strq(pointer(j)), ddd(0), "^")
-                    flange_depth = Abs(CSng(ddd(1)))
+                    dlmy = Abs(CSng(ddd(1)))
                 Else
-                    web_depth = 0.0
-                    flange_depth = 0.0
+                    dlmx = 0.0
+                    dlmy = 0.0
                 End If
                 n = InStr(1, strq(pointer(j)), "LMD", CompareMethod.Text)
                 If n Then
                     ddd = NEXTSTR(strq(pointer(j)), n + 4, "^")
                     ddd = NEXTSTR(strq(pointer(j)), ddd(0), "^")
-                    web_width = Abs(CSng(ddd(1)))
+                    llmx = Abs(CSng(ddd(1)))
                     ddd = NEXTSTR(strq(pointer(j)), ddd(0), "^")
                     ddd = NEXTSTR(strq(pointer(j)), ddd(0), "^")
-                    flange_width = Abs(CSng(ddd(1)))
+                    llmy = Abs(CSng(ddd(1)))
                 Else
-                    web_width = 0.0
-                    flange_width = 0.0
+                    llmx = 0.0
+                    llmy = 0.0
                 End If
                 ' Tags ending in D are read on level j, and tags ending in U on the level below
                 ' it. The Max calls further down keep the larger value of each pair, so a storey
@@ -271,133 +271,133 @@ Partial Public Class FootingCalculator
                 If n Then
                     ddd = NEXTSTR(strq(pointer(j - 1)), n + 4, "^")
                     ddd = NEXTSTR(strq(pointer(j - 1)), ddd(0), "^")
-                    web_depth_uci = Abs(CSng(ddd(1)))
+                    dlmxu = Abs(CSng(ddd(1)))
                     ddd = NEXTSTR(strq(pointer(j - 1)), ddd(0), "^")
                     ddd = NEXTSTR(strq(pointer(j - 1)), ddd(0), "^")
-                    flange_depth_uci = Abs(CSng(ddd(1)))
+                    dlmyu = Abs(CSng(ddd(1)))
                 Else
-                    web_depth_uci = 0.0
-                    flange_depth_uci = 0.0
+                    dlmxu = 0.0
+                    dlmyu = 0.0
                 End If
                 n = InStr(1, strq(pointer(j - 1)), "LMU", CompareMethod.Text)
                 If n Then
                     ddd = NEXTSTR(strq(pointer(j - 1)), n + 4, "^")
                     ddd = NEXTSTR(strq(pointer(j - 1)), ddd(0), "^")
-                    web_width_uci = Abs(CSng(ddd(1)))
+                    llmxu = Abs(CSng(ddd(1)))
                     ddd = NEXTSTR(strq(pointer(j - 1)), ddd(0), "^")
                     ddd = NEXTSTR(strq(pointer(j - 1)), ddd(0), "^")
-                    flange_width_uci = Abs(CSng(ddd(1)))
+                    llmyu = Abs(CSng(ddd(1)))
                 Else
-                    web_width_uci = 0.0
-                    flange_width_uci = 0.0
+                    llmxu = 0.0
+                    llmyu = 0.0
                 End If
                 If strw(pointer(j)) <> "" Then
                     n = InStr(1, strw(pointer(j)), "FMD", CompareMethod.Text)
                     If n Then
                         ddd = NEXTSTR(strw(pointer(j)), n + 4, "^")
                         ddd = NEXTSTR(strw(pointer(j)), ddd(0), "^")
-                        width_depth = Abs(CSng(ddd(1)))
+                        wlmx = Abs(CSng(ddd(1)))
                         ddd = NEXTSTR(strw(pointer(j)), ddd(0), "^")
                         ddd = NEXTSTR(strw(pointer(j)), ddd(0), "^")
-                        width_width = Abs(CSng(ddd(1)))
+                        wlmy = Abs(CSng(ddd(1)))
                     Else
-                        width_depth = 0.0
-                        width_width = 0.0
+                        wlmx = 0.0
+                        wlmy = 0.0
                     End If
                 Else
-                    width_depth = 0.0
-                    width_width = 0.0
+                    wlmx = 0.0
+                    wlmy = 0.0
                 End If
                 If strw(pointer(j - 1)) <> "" Then
                     n = InStr(1, strw(pointer(j - 1)), "FMU", CompareMethod.Text)
                     If n Then
                         ddd = NEXTSTR(strw(pointer(j - 1)), n + 4, "^")
                         ddd = NEXTSTR(strw(pointer(j - 1)), ddd(0), "^")
-                        width_depth_u = Abs(CSng(ddd(1)))
+                        wlmxu = Abs(CSng(ddd(1)))
                         ddd = NEXTSTR(strw(pointer(j - 1)), ddd(0), "^")
                         ddd = NEXTSTR(strw(pointer(j - 1)), ddd(0), "^")
-                        width_width_u = Abs(CSng(ddd(1)))
+                        wlmyu = Abs(CSng(ddd(1)))
                     Else
-                        width_depth_u = 0.0
-                        width_width_u = 0.0
+                        wlmxu = 0.0
+                        wlmyu = 0.0
                     End If
                 Else
-                    width_depth_u = 0.0
-                    width_width_u = 0.0
+                    wlmxu = 0.0
+                    wlmyu = 0.0
                 End If
-                If typtd(pointer(j)) <> "" Then
-                    n = InStr(1, typtd(pointer(j)), "FMD", CompareMethod.Text)
+                If streq(pointer(j)) <> "" Then
+                    n = InStr(1, streq(pointer(j)), "FMD", CompareMethod.Text)
                     If n Then
-                        ddd = NEXTSTR(typtd(pointer(j)), n + 4, "^")
-                        ddd = NEXTSTR(typtd(pointer(j)), ddd(0), "^")
-                        height_depth = Abs(CSng(ddd(1)))
-                        ddd = NEXTSTR(typtd(pointer(j)), ddd(0), "^")
-                        ddd = NEXTSTR(typtd(pointer(j)), ddd(0), "^")
-                        height_width = Abs(CSng(ddd(1)))
+                        ddd = NEXTSTR(streq(pointer(j)), n + 4, "^")
+                        ddd = NEXTSTR(streq(pointer(j)), ddd(0), "^")
+                        elmx = Abs(CSng(ddd(1)))
+                        ddd = NEXTSTR(streq(pointer(j)), ddd(0), "^")
+                        ddd = NEXTSTR(streq(pointer(j)), ddd(0), "^")
+                        elmy = Abs(CSng(ddd(1)))
                     Else
-                        height_depth = 0.0
-                        height_width = 0.0
+                        elmx = 0.0
+                        elmy = 0.0
                     End If
                 Else
-                    height_depth = 0.0
-                    height_width = 0.0
+                    elmx = 0.0
+                    elmy = 0.0
                 End If
-                If typtd(pointer(j - 1)) <> "" Then
-                    n = InStr(1, typtd(pointer(j - 1)), "FMU", CompareMethod.Text)
+                If streq(pointer(j - 1)) <> "" Then
+                    n = InStr(1, streq(pointer(j - 1)), "FMU", CompareMethod.Text)
                     If n Then
-                        ddd = NEXTSTR(typtd(pointer(j - 1)), n + 4, "^")
-                        ddd = NEXTSTR(typtd(pointer(j - 1)), ddd(0), "^")
-                        height_depth_u = Abs(CSng(ddd(1)))
-                        ddd = NEXTSTR(typtd(pointer(j - 1)), ddd(0), "^")
-                        ddd = NEXTSTR(typtd(pointer(j - 1)), ddd(0), "^")
-                        height_width_u = Abs(CSng(ddd(1)))
+                        ddd = NEXTSTR(streq(pointer(j - 1)), n + 4, "^")
+                        ddd = NEXTSTR(streq(pointer(j - 1)), ddd(0), "^")
+                        elmxu = Abs(CSng(ddd(1)))
+                        ddd = NEXTSTR(streq(pointer(j - 1)), ddd(0), "^")
+                        ddd = NEXTSTR(streq(pointer(j - 1)), ddd(0), "^")
+                        elmyu = Abs(CSng(ddd(1)))
                     Else
-                        height_depth_u = 0.0
-                        height_width_u = 0.0
+                        elmxu = 0.0
+                        elmyu = 0.0
                     End If
                 Else
-                    height_depth_u = 0.0
-                    height_width_u = 0.0
+                    elmxu = 0.0
+                    elmyu = 0.0
                 End If
-                flange_depth = Math.Max(flange_depth, flange_depth_uci)
-                flange_width = Math.Max(flange_width, flange_width_uci)
-                width_depth = Math.Max(width_depth, width_depth_u)
-                height_depth = Math.Max(height_depth, height_depth_u)
-                web_depth = Math.Max(web_depth, web_depth_uci)
-                web_width = Math.Max(web_width, web_width_uci)
-                width_width = Math.Max(width_width, width_width_u)
-                height_width = Math.Max(height_width, height_width_u)
-                qmx1 = 1.5 * (web_depth + web_width)
-                qmy1 = 1.5 * (flange_depth + flange_width)
+                dlmy = Math.Max(dlmy, dlmyu)
+                llmy = Math.Max(llmy, llmyu)
+                wlmx = Math.Max(wlmx, wlmxu)
+                elmx = Math.Max(elmx, elmxu)
+                dlmx = Math.Max(dlmx, dlmxu)
+                llmx = Math.Max(llmx, llmxu)
+                wlmy = Math.Max(wlmy, wlmyu)
+                elmy = Math.Max(elmy, elmyu)
+                qmx1 = 1.5 * (dlmx + llmx)
+                qmy1 = 1.5 * (dlmy + llmy)
                 ' A combination that needs an absent side load gets zero moments, so it is still
                 ' run but with no moment terms.
-                If width_depth <> 0.0 Then
-                    qmx2 = 1.5 * (web_depth + width_depth)
-                    qmx4 = 1.2 * (web_depth + web_width + width_depth)
+                If wlmx <> 0.0 Then
+                    qmx2 = 1.5 * (dlmx + wlmx)
+                    qmx4 = 1.2 * (dlmx + llmx + wlmx)
                 Else
                     qmx2 = 0.0
                     qmx4 = 0.0
                 End If
-                If width_width <> 0.0 Then
-                    qmy2 = 1.5 * (flange_depth + width_width)
-                    qmy4 = 1.2 * (flange_depth + flange_width + width_width)
+                If wlmy <> 0.0 Then
+                    qmy2 = 1.5 * (dlmy + wlmy)
+                    qmy4 = 1.2 * (dlmy + llmy + wlmy)
                 Else
                     qmy2 = 0.0
                     qmy4 = 0.0
                 End If
-                If height_depth <> 0 Then
-                    qmx3 = 1.5 * (web_depth + height_depth)
-                    qmx5 = 1.2 * (web_depth + web_width + height_depth)
-                    qmx6 = 0.9 * web_depth + 1.5 * height_depth
+                If elmx <> 0 Then
+                    qmx3 = 1.5 * (dlmx + elmx)
+                    qmx5 = 1.2 * (dlmx + llmx + elmx)
+                    qmx6 = 0.9 * dlmx + 1.5 * elmx
                 Else
                     qmx3 = 0.0
                     qmx5 = 0.0
                     qmx6 = 0.0
                 End If
-                If height_width <> 0 Then
-                    qmy3 = 1.5 * (flange_depth + height_width)
-                    qmy5 = 1.2 * (flange_depth + flange_width + height_width)
-                    qmy6 = 0.9 * flange_depth + 1.5 * height_width
+                If elmy <> 0 Then
+                    qmy3 = 1.5 * (dlmy + elmy)
+                    qmy5 = 1.2 * (dlmy + llmy + elmy)
+                    qmy6 = 0.9 * dlmy + 1.5 * elmy
                 Else
                     qmy3 = 0.0
                     qmy5 = 0.0
@@ -417,104 +417,104 @@ Partial Public Class FootingCalculator
                     ' strictly larger than every earlier case's qcol. It therefore ends as the
                     ' number of the first case that reaches the highest qcol, and ties keep the
                     ' earlier case.
-                    line_type_id(pointer(j)) = 1
-                    DCOL(strtyp(i), xtot, ytot, qz, qmx1, qmy1, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                    govcase(pointer(j)) = 1
+                    DCOL(strtyp(i), xtot, ytot, qz, qmx1, qmy1, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                     If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                         mxq(pointer(j)) = xtot
                         myq(pointer(j)) = ytot
                     Else
-                        ' xtot0 to xtot9 hold the qcol result of one case each, not x sizes.
-                        xtot0 = qcol
+                        ' qcase0 to qcase9 hold the qcol result of one case each.
+                        qcase0 = qcol
                         'ESSAI TYPE1
-                        DCOL(strtyp(i), xtot, ytot, qz2, qmx2, qmy2, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                        DCOL(strtyp(i), xtot, ytot, qz2, qmx2, qmy2, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                         If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                             'REPARER
                             mxq(pointer(j)) = xtot
                             myq(pointer(j)) = ytot
                         Else
-                            xtot1 = qcol
-                            If xtot1 > xtot0 Then
-                                line_type_id(pointer(j)) = 2
+                            qcase1 = qcol
+                            If qcase1 > qcase0 Then
+                                govcase(pointer(j)) = 2
                             End If
                             'ESSAI TYPE2
-                            DCOL(strtyp(i), xtot, ytot, qz3, qmx2, qmy2, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                            DCOL(strtyp(i), xtot, ytot, qz3, qmx2, qmy2, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                             If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                 'REPARER
                                 mxq(pointer(j)) = xtot
                                 myq(pointer(j)) = ytot
                             Else
-                                xtot2 = qcol
-                                If xtot2 > xtot0 And xtot2 > xtot1 Then
-                                    line_type_id(pointer(j)) = 3
+                                qcase2 = qcol
+                                If qcase2 > qcase0 And qcase2 > qcase1 Then
+                                    govcase(pointer(j)) = 3
                                 End If
                                 'ESSAI TYPE3
-                                DCOL(strtyp(i), xtot, ytot, qz4, qmx3, qmy3, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                DCOL(strtyp(i), xtot, ytot, qz4, qmx3, qmy3, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                 If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                     'REPARER
                                     mxq(pointer(j)) = xtot
                                     myq(pointer(j)) = ytot
                                 Else
-                                    xtot3 = qcol
-                                    If xtot3 > xtot0 And xtot3 > xtot1 And xtot3 > xtot2 Then
-                                        line_type_id(pointer(j)) = 4
+                                    qcase3 = qcol
+                                    If qcase3 > qcase0 And qcase3 > qcase1 And qcase3 > qcase2 Then
+                                        govcase(pointer(j)) = 4
                                     End If
                                     'ESSAI TYPE4
-                                    DCOL(strtyp(i), xtot, ytot, qz5, qmx3, qmy3, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                    DCOL(strtyp(i), xtot, ytot, qz5, qmx3, qmy3, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                     If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                         'REPARER
                                         mxq(pointer(j)) = xtot
                                         myq(pointer(j)) = ytot
                                     Else
-                                        xtot4 = qcol
-                                        If xtot4 > xtot0 And xtot4 > xtot1 And xtot4 > xtot2 And xtot4 > xtot3 Then
-                                            line_type_id(pointer(j)) = 5
+                                        qcase4 = qcol
+                                        If qcase4 > qcase0 And qcase4 > qcase1 And qcase4 > qcase2 And qcase4 > qcase3 Then
+                                            govcase(pointer(j)) = 5
                                         End If
                                         'ESSAI TYPE5
-                                        DCOL(strtyp(i), xtot, ytot, qw, qmx4, qmy4, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                        DCOL(strtyp(i), xtot, ytot, qw, qmx4, qmy4, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                         If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                             'REPARER
                                             mxq(pointer(j)) = xtot
                                             myq(pointer(j)) = ytot
                                         Else
-                                            xtot5 = qcol
-                                            If xtot5 > xtot0 And xtot5 > xtot1 And xtot5 > xtot2 And xtot5 > xtot3 And xtot5 > xtot4 Then
-                                                line_type_id(pointer(j)) = 6
+                                            qcase5 = qcol
+                                            If qcase5 > qcase0 And qcase5 > qcase1 And qcase5 > qcase2 And qcase5 > qcase3 And qcase5 > qcase4 Then
+                                                govcase(pointer(j)) = 6
                                             End If
                                             'ESSAI TYPE6
-                                            DCOL(strtyp(i), xtot, ytot, qw2, qmx4, qmy4, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                            DCOL(strtyp(i), xtot, ytot, qw2, qmx4, qmy4, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                             If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                 'REPARER
                                                 mxq(pointer(j)) = xtot
                                                 myq(pointer(j)) = ytot
                                             Else
-                                                xtot6 = qcol
-                                                If xtot6 > xtot0 And xtot6 > xtot1 And xtot6 > xtot2 And xtot6 > xtot3 And xtot6 > xtot4 And xtot6 > xtot5 Then
-                                                    line_type_id(pointer(j)) = 7
+                                                qcase6 = qcol
+                                                If qcase6 > qcase0 And qcase6 > qcase1 And qcase6 > qcase2 And qcase6 > qcase3 And qcase6 > qcase4 And qcase6 > qcase5 Then
+                                                    govcase(pointer(j)) = 7
                                                 End If
                                                 'ESSAI TYPE7
-                                                DCOL(strtyp(i), xtot, ytot, qw3, qmx5, qmy5, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                                DCOL(strtyp(i), xtot, ytot, qw3, qmx5, qmy5, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                                 If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                     'REPARER
                                                     mxq(pointer(j)) = xtot
                                                     myq(pointer(j)) = ytot
                                                 Else
-                                                    xtot7 = qcol
-                                                    If xtot7 > xtot0 And xtot7 > xtot1 And xtot7 > xtot2 And xtot7 > xtot3 And xtot7 > xtot4 And xtot7 > xtot5 And xtot7 > xtot6 Then
-                                                        line_type_id(pointer(j)) = 8
+                                                    qcase7 = qcol
+                                                    If qcase7 > qcase0 And qcase7 > qcase1 And qcase7 > qcase2 And qcase7 > qcase3 And qcase7 > qcase4 And qcase7 > qcase5 And qcase7 > qcase6 Then
+                                                        govcase(pointer(j)) = 8
                                                     End If
                                                     'ESSAI TYPE8
-                                                    DCOL(strtyp(i), xtot, ytot, qw4, qmx5, qmy5, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                                    DCOL(strtyp(i), xtot, ytot, qw4, qmx5, qmy5, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                                     If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                         'REPARER
                                                         mxq(pointer(j)) = xtot
                                                         myq(pointer(j)) = ytot
                                                     Else
-                                                        xtot8 = qcol
-                                                        If xtot8 > xtot0 And xtot8 > xtot1 And xtot8 > xtot2 And xtot8 > xtot3 And xtot8 > xtot4 And xtot8 > xtot5 And xtot8 > xtot6 And xtot8 > xtot7 Then
-                                                            line_type_id(pointer(j)) = 9
+                                                        qcase8 = qcol
+                                                        If qcase8 > qcase0 And qcase8 > qcase1 And qcase8 > qcase2 And qcase8 > qcase3 And qcase8 > qcase4 And qcase8 > qcase5 And qcase8 > qcase6 And qcase8 > qcase7 Then
+                                                            govcase(pointer(j)) = 9
                                                         End If
                                                         'ESSAI TYPE9
-                                                        DCOL(strtyp(i), xtot, ytot, qw5, qmx6, qmy6, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                                                        DCOL(strtyp(i), xtot, ytot, qw5, qmx6, qmy6, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                                                         If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                             'REPARER
                                                             mxq(pointer(j)) = xtot
@@ -534,67 +534,67 @@ Partial Public Class FootingCalculator
                 Loop
                 ' The tenth case's qcol is read here because the loop exits only after that case
                 ' has passed.
-                xtot9 = qcol
-                If xtot9 > xtot0 And xtot9 > xtot1 And xtot9 > xtot2 And xtot9 > xtot3 And xtot9 > xtot4 And xtot9 > xtot5 And xtot9 > xtot6 And xtot9 > xtot7 And xtot9 > xtot8 Then
-                    line_type_id(pointer(j)) = 10
+                qcase9 = qcol
+                If qcase9 > qcase0 And qcase9 > qcase1 And qcase9 > qcase2 And qcase9 > qcase3 And qcase9 > qcase4 And qcase9 > qcase5 And qcase9 > qcase6 And qcase9 > qcase7 And qcase9 > qcase8 Then
+                    govcase(pointer(j)) = 10
                 End If
                 ' The loads of the governing case are kept for the consistency pass below. Cases 2
                 ' and 3, 4 and 5, 6 and 7, and 8 and 9 share their moment pairs.
-                If line_type_id(pointer(j)) = 1 Then
-                    mxfemd(pointer(j)) = qz
-                    mxfwmd(pointer(j)) = qmx1
-                    mxfwmu(pointer(j)) = qmy1
+                If govcase(pointer(j)) = 1 Then
+                    govp(pointer(j)) = qz
+                    govmx(pointer(j)) = qmx1
+                    govmy(pointer(j)) = qmy1
                 End If
-                If line_type_id(pointer(j)) = 2 Then
-                    mxfemd(pointer(j)) = qz2
-                    mxfwmd(pointer(j)) = qmx2
-                    mxfwmu(pointer(j)) = qmy2
+                If govcase(pointer(j)) = 2 Then
+                    govp(pointer(j)) = qz2
+                    govmx(pointer(j)) = qmx2
+                    govmy(pointer(j)) = qmy2
                 End If
-                If line_type_id(pointer(j)) = 3 Then
-                    mxfemd(pointer(j)) = qz3
-                    mxfwmd(pointer(j)) = qmx2
-                    mxfwmu(pointer(j)) = qmy2
+                If govcase(pointer(j)) = 3 Then
+                    govp(pointer(j)) = qz3
+                    govmx(pointer(j)) = qmx2
+                    govmy(pointer(j)) = qmy2
                 End If
-                If line_type_id(pointer(j)) = 4 Then
-                    mxfemd(pointer(j)) = qz4
-                    mxfwmd(pointer(j)) = qmx3
-                    mxfwmu(pointer(j)) = qmy3
+                If govcase(pointer(j)) = 4 Then
+                    govp(pointer(j)) = qz4
+                    govmx(pointer(j)) = qmx3
+                    govmy(pointer(j)) = qmy3
                 End If
-                If line_type_id(pointer(j)) = 5 Then
-                    mxfemd(pointer(j)) = qz5
-                    mxfwmd(pointer(j)) = qmx3
-                    mxfwmu(pointer(j)) = qmy3
+                If govcase(pointer(j)) = 5 Then
+                    govp(pointer(j)) = qz5
+                    govmx(pointer(j)) = qmx3
+                    govmy(pointer(j)) = qmy3
                 End If
-                If line_type_id(pointer(j)) = 6 Then
-                    mxfemd(pointer(j)) = qw
-                    mxfwmd(pointer(j)) = qmx4
-                    mxfwmu(pointer(j)) = qmy4
+                If govcase(pointer(j)) = 6 Then
+                    govp(pointer(j)) = qw
+                    govmx(pointer(j)) = qmx4
+                    govmy(pointer(j)) = qmy4
                 End If
-                If line_type_id(pointer(j)) = 7 Then
-                    mxfemd(pointer(j)) = qw2
-                    mxfwmd(pointer(j)) = qmx4
-                    mxfwmu(pointer(j)) = qmy4
+                If govcase(pointer(j)) = 7 Then
+                    govp(pointer(j)) = qw2
+                    govmx(pointer(j)) = qmx4
+                    govmy(pointer(j)) = qmy4
                 End If
-                If line_type_id(pointer(j)) = 8 Then
-                    mxfemd(pointer(j)) = qw3
-                    mxfwmd(pointer(j)) = qmx5
-                    mxfwmu(pointer(j)) = qmy5
+                If govcase(pointer(j)) = 8 Then
+                    govp(pointer(j)) = qw3
+                    govmx(pointer(j)) = qmx5
+                    govmy(pointer(j)) = qmy5
                 End If
-                If line_type_id(pointer(j)) = 9 Then
-                    mxfemd(pointer(j)) = qw4
-                    mxfwmd(pointer(j)) = qmx5
-                    mxfwmu(pointer(j)) = qmy5
+                If govcase(pointer(j)) = 9 Then
+                    govp(pointer(j)) = qw4
+                    govmx(pointer(j)) = qmx5
+                    govmy(pointer(j)) = qmy5
                 End If
-                If line_type_id(pointer(j)) = 10 Then
-                    mxfemd(pointer(j)) = qw5
-                    mxfwmd(pointer(j)) = qmx6
-                    mxfwmu(pointer(j)) = qmy6
+                If govcase(pointer(j)) = 10 Then
+                    govp(pointer(j)) = qw5
+                    govmx(pointer(j)) = qmx6
+                    govmy(pointer(j)) = qmy6
                 End If
             Next
             ' This is the second pass, from the top storey down. A storey is never smaller in x or
             ' y than the storey above it (xmin, ymin), and its qcol never drops below the one
             ' above it (qmin). When qcol would drop, the storey takes the upper value and also
-            ' copies the six mxw to mzb results from pointer(j + 1), so the saved figures stay
+            ' copies the six nbar1 to stie results from pointer(j + 1), so the saved figures stay
             ' consistent with that qcol.
             Do
                 xmin = 0.0
@@ -610,7 +610,7 @@ Partial Public Class FootingCalculator
                     If myq(pointer(j)) < ymin Then
                         myq(pointer(j)) = ymin
                     End If
-                    DCOL(strtyp(i), mxq(pointer(j)), myq(pointer(j)), mxfemd(pointer(j)), mxfwmd(pointer(j)), mxfwmu(pointer(j)), qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
+                    DCOL(strtyp(i), mxq(pointer(j)), myq(pointer(j)), govp(pointer(j)), govmx(pointer(j)), govmy(pointer(j)), qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
                     xmin = mxq(pointer(j))
                     ymin = myq(pointer(j))
                     If qcol >= qmin Then
@@ -619,12 +619,12 @@ Partial Public Class FootingCalculator
                     Else
                         qcol = qmin
                         mzq(pointer(j)) = qcol
-                        mxw(pointer(j)) = mxw(pointer(j + 1))
-                        myw(pointer(j)) = myw(pointer(j + 1))
-                        mzw(pointer(j)) = mzw(pointer(j + 1))
-                        mxb(pointer(j)) = mxb(pointer(j + 1))
-                        myb(pointer(j)) = myb(pointer(j + 1))
-                        mzb(pointer(j)) = mzb(pointer(j + 1))
+                        nbar1(pointer(j)) = nbar1(pointer(j + 1))
+                        dbar1(pointer(j)) = dbar1(pointer(j + 1))
+                        nbar2(pointer(j)) = nbar2(pointer(j + 1))
+                        dbar2(pointer(j)) = dbar2(pointer(j + 1))
+                        dtie(pointer(j)) = dtie(pointer(j + 1))
+                        stie(pointer(j)) = stie(pointer(j + 1))
                     End If
                 Next
                 ' With two or more levels, any size difference between neighbouring levels sets
@@ -648,10 +648,10 @@ Partial Public Class FootingCalculator
                 Next
             Loop
             For j = nlev To 2 Step -1
-                'SET Z HTS TYP MIN MXW MYW
-                datall = CStr(line_type_id(pointer(j))) + "^DS1^" + Format(mxfemd(pointer(j)), "#0.00") + "^" + Format(mxfwmd(pointer(j)), "#0.00") + "^" + Format(mxfwmu(pointer(j)), "#0.00") + "^"
+                'SET Z HTS TYP MIN nbar1 dbar1
+                datall = CStr(govcase(pointer(j))) + "^DS1^" + Format(govp(pointer(j)), "#0.00") + "^" + Format(govmx(pointer(j)), "#0.00") + "^" + Format(govmy(pointer(j)), "#0.00") + "^"
                 dataalpha = "DS2^" + data11(pointer(j))
-                datanum = "DS3^" + Format(mxq(pointer(j)), "####") + "^" + Format(myq(pointer(j)), "####") + "^" + Format(mzq(pointer(j)), "#####") + "^" + Format(mxw(pointer(j)), "##") + "^" + Format(myw(pointer(j)), "##") + "^" + Format(mzw(pointer(j)), "##") + "^" + Format(mxb(pointer(j)), "##") + "^" + Format(myb(pointer(j)), "##") + "^" + Format(mzb(pointer(j)), "##") + "^"
+                datanum = "DS3^" + Format(mxq(pointer(j)), "####") + "^" + Format(myq(pointer(j)), "####") + "^" + Format(mzq(pointer(j)), "#####") + "^" + Format(nbar1(pointer(j)), "##") + "^" + Format(dbar1(pointer(j)), "##") + "^" + Format(nbar2(pointer(j)), "##") + "^" + Format(dbar2(pointer(j)), "##") + "^" + Format(dtie(pointer(j)), "##") + "^" + Format(stie(pointer(j)), "##") + "^"
                 strtot(pointer(j)) = datall + dataalpha + datanum
             Next
             ' The bottom level gets the same saved data as the storey above it, since no storey
