@@ -19,10 +19,10 @@ Partial Public Class FootingCalculator
         Dim DSUBD As Single, XUMAX As Single, MULIM As Single, ASTREQ As Single, ASCREQ As Single
         Dim ASC1 As Single, ASC As Single, MTLIM As Single
         Dim ASTT1 As Single, ASCT1 As Single, ASCT2 As Single, SX As Single, K1 As Single, K2 As Single
-        FCK = CType(BeamDesignForm.FCK, Single) : FY1 = CType(BeamDesignForm.FY1, Single)
-        FY2 = CType(BeamDesignForm.FY2, Single) : DIAMAIN = CType(BeamDesignForm.DIAMAIN, Single)
+        FCK = BeamDesignForm.FCK : FY1 = BeamDesignForm.FY1
+        FY2 = BeamDesignForm.FY2 : DIAMAIN = BeamDesignForm.DIAMAIN
         ' Effective cover is COVER plus a fixed 18.
-        DIASTR = CType(BeamDesignForm.DIASTR, Single) : DCON = CType(BeamDesignForm.COVER, Single) + 8 + 10
+        DIASTR = BeamDesignForm.DIASTR : DCON = BeamDesignForm.COVER + 8 + 10
 11:     DSUBD = DY - DCON
         ' XUMAX here holds DCON/DSUBD, the cover-to-depth ratio. It only picks the 0.05-wide bands
         ' below and is not a neutral-axis depth.
@@ -90,8 +90,8 @@ Partial Public Class FootingCalculator
         Dim DCON As Single, DSUBD As Single, XUMAX As Single, A As Single
         Dim B As Single
         Dim BF1 As Single
-        BF1 = WF * 1000 : FCK = CType(BeamDesignForm.FCK, Single) : FY1 = CType(BeamDesignForm.FY1, Single)
-        DCON = CType(BeamDesignForm.COVER, Single) + 8 + 10 : DSUBD = DY - DCON
+        BF1 = WF * 1000 : FCK = BeamDesignForm.FCK : FY1 = BeamDesignForm.FY1
+        DCON = BeamDesignForm.COVER + 8 + 10 : DSUBD = DY - DCON
         EX1 = 0.48 * DSUBD : A = 1.5 * EM * 1000000 / (FCK * BF1 * (DSUBD ^ 2))
         B = -0.36 : JAY = 0.1512
         ' The smaller root of 0.1512*x^2 - 0.36*x + A = 0 is the neutral-axis ratio for the flange
@@ -152,9 +152,9 @@ Partial Public Class FootingCalculator
         TABLE(26, 0) = 2.8 : TABLE(26, 1) = 0.71 : TABLE(26, 2) = 0.82 : TABLE(26, 3) = 0.91 : TABLE(26, 4) = 0.94 : TABLE(26, 5) = 0.97 : TABLE(26, 6) = 0.99
         TABLE(27, 0) = 2.9 : TABLE(27, 1) = 0.71 : TABLE(27, 2) = 0.82 : TABLE(27, 3) = 0.92 : TABLE(27, 4) = 0.95 : TABLE(27, 5) = 0.98 : TABLE(27, 6) = 1
         TABLE(28, 0) = 3 : TABLE(28, 1) = 0.71 : TABLE(28, 2) = 0.82 : TABLE(28, 3) = 0.92 : TABLE(28, 4) = 0.96 : TABLE(28, 5) = 0.99 : TABLE(28, 6) = 1.01
-        FCK = CType(BeamDesignForm.FCK, Single) : FY2 = CType(BeamDesignForm.FY2, Single)
-        DIAMAIN = CType(BeamDesignForm.DIAMAIN, Single) : DIASTR = CType(BeamDesignForm.DIASTR, Single)
-        DCON = CType(BeamDesignForm.COVER, Single) + 8 + 10
+        FCK = BeamDesignForm.FCK : FY2 = BeamDesignForm.FY2
+        DIAMAIN = BeamDesignForm.DIAMAIN : DIASTR = BeamDesignForm.DIASTR
+        DCON = BeamDesignForm.COVER + 8 + 10
         BAR = DIASTR : DSUBD = DY - DCON : JD = 0.75 * DSUBD
         If JD > 200.0 Then JD = 200.0
         SXT = SF * 1000 : PER = 100 * AST / (DX * DSUBD)
@@ -211,7 +211,7 @@ Partial Public Class FootingCalculator
         For [IF] = 0 To 6
             ASTRA([IF]) = 3.14 * ARION([IF]) ^ 2 / 4
         Next [IF]
-        DIA = CType(BeamDesignForm.DIAMAIN, Single) : PIF = DIA
+        DIA = BeamDesignForm.DIAMAIN : PIF = DIA
         ' A bar that is not in the table takes the next size up, and one above it the last, 25 mm.
         For [IF] = 0 To 5
             If ARION([IF]) >= PIF Then GoTo 9

@@ -291,7 +291,7 @@ Partial Public Class FootingCalculator
 
         ' 10 mm is added to the entered cover, so effective depth is TN − cover; 150 − (20 +
         ' 10) = 120 mm.
-        cover = CSng(pfslabinput.cover) + 10.0
+        cover = pfslabinput.cover + 10.0
         mrd = pfslabinput.mrd
         mspmin = pfslabinput.mspmin
         mspmax = pfslabinput.mspmax
