@@ -127,64 +127,64 @@ Partial Public Class FootingCalculator
     End Sub
 
     Function stlstress(strn1, fy)
-        Dim yieldstrain, maxstress, stress As Single
-        yieldstrain = Math.Abs(strn1)
+        Dim absstrain, maxstress, stress As Single
+        absstrain = Math.Abs(strn1)
         ' Elastic with Es = 2e5 up to the 0.87fy cap.
         If (fy = 250) Then
             maxstress = 0.87 * fy
-            stress = yieldstrain * 2 * 100000.0
+            stress = absstrain * 2 * 100000.0
             If (stress > maxstress) Then
                 stress = maxstress
             End If
         End If
         If (fy = 415) Then
-            If (yieldstrain >= 0.0038) Then
+            If (absstrain >= 0.0038) Then
                 stress = 0.87 * fy
             End If
             ' Each slope joins two breakpoints. For example, 0.025/(0.0038-0.00276) = 24.04
             ' lifts 0.975 to 1.0.
-            If (yieldstrain < 0.0038 And yieldstrain >= 0.00276) Then
-                stress = (0.975 + 24.0384615384615580000 * (yieldstrain - 0.00276)) * 0.87 * fy
+            If (absstrain < 0.0038 And absstrain >= 0.00276) Then
+                stress = (0.975 + 24.0384615384615580000 * (absstrain - 0.00276)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00276 And yieldstrain >= 0.00241) Then
-                stress = (0.95 + 71.4285714285714900000 * (yieldstrain - 0.00241)) * 0.87 * fy
+            If (absstrain < 0.00276 And absstrain >= 0.00241) Then
+                stress = (0.95 + 71.4285714285714900000 * (absstrain - 0.00241)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00241 And yieldstrain >= 0.00192) Then
-                stress = (0.9 + 102.0408163265305200000 * (yieldstrain - 0.00192)) * 0.87 * fy
+            If (absstrain < 0.00241 And absstrain >= 0.00192) Then
+                stress = (0.9 + 102.0408163265305200000 * (absstrain - 0.00192)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00192 And yieldstrain >= 0.00163) Then
-                stress = (0.85 + 172.4137931034483700000 * (yieldstrain - 0.00163)) * 0.87 * fy
+            If (absstrain < 0.00192 And absstrain >= 0.00163) Then
+                stress = (0.85 + 172.4137931034483700000 * (absstrain - 0.00163)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00163 And yieldstrain >= 0.00144) Then
-                stress = (0.8 + 263.1578947368419700000 * (yieldstrain - 0.00144)) * 0.87 * fy
+            If (absstrain < 0.00163 And absstrain >= 0.00144) Then
+                stress = (0.8 + 263.1578947368419700000 * (absstrain - 0.00144)) * 0.87 * fy
             End If
             ' At 0.00144 the elastic value of 288 meets 0.8*0.87*415, so the curve stays
             ' continuous.
-            If (yieldstrain < 0.00144) Then
-                stress = (yieldstrain * 2 * 100000.0)
+            If (absstrain < 0.00144) Then
+                stress = (absstrain * 2 * 100000.0)
             End If
         End If
         If (fy >= 500) Then
-            If (yieldstrain >= 0.00417) Then
+            If (absstrain >= 0.00417) Then
                 stress = 0.87 * fy
             End If
-            If (yieldstrain < 0.00417 And yieldstrain >= 0.00312) Then
-                stress = (0.975 + 23.8095238095238280000 * (yieldstrain - 0.00312)) * 0.87 * fy
+            If (absstrain < 0.00417 And absstrain >= 0.00312) Then
+                stress = (0.975 + 23.8095238095238280000 * (absstrain - 0.00312)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00312 And yieldstrain >= 0.00277) Then
-                stress = (0.95 + 71.4285714285714900000 * (yieldstrain - 0.00277)) * 0.87 * fy
+            If (absstrain < 0.00312 And absstrain >= 0.00277) Then
+                stress = (0.95 + 71.4285714285714900000 * (absstrain - 0.00277)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00277 And yieldstrain >= 0.00226) Then
-                stress = (0.9 + 98.0392156862743700000 * (yieldstrain - 0.00226)) * 0.87 * fy
+            If (absstrain < 0.00277 And absstrain >= 0.00226) Then
+                stress = (0.9 + 98.0392156862743700000 * (absstrain - 0.00226)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00226 And yieldstrain >= 0.00195) Then
-                stress = (0.85 + 161.2903225806453200000 * (yieldstrain - 0.00195)) * 0.87 * fy
+            If (absstrain < 0.00226 And absstrain >= 0.00195) Then
+                stress = (0.85 + 161.2903225806453200000 * (absstrain - 0.00195)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00195 And yieldstrain >= 0.00174) Then
-                stress = (0.8 + 238.0952380952379000000 * (yieldstrain - 0.00174)) * 0.87 * fy
+            If (absstrain < 0.00195 And absstrain >= 0.00174) Then
+                stress = (0.8 + 238.0952380952379000000 * (absstrain - 0.00174)) * 0.87 * fy
             End If
-            If (yieldstrain < 0.00174) Then
-                stress = (yieldstrain * 2 * 100000.0)
+            If (absstrain < 0.00174) Then
+                stress = (absstrain * 2 * 100000.0)
             End If
         End If
         ' Works on the magnitude and then restores the sign. Any fy other than 250, 415 or 500

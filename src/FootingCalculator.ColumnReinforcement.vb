@@ -255,9 +255,9 @@ Partial Public Class FootingCalculator
 
         Dim MUFI(20), PROY(20), SOM(9), DOM(9) As Single
 
-        Dim P, CFC, D, MU1FI, SSFNI, SCFNI1, SSTFNI1, MUFINI, PROYNI, TOTAL1, MOMENT1 As Single
+        Dim P, CFC, D, MU1FI, SSFNI, SCFNI1, SSTFNI1, MUFINI, PROYNI, STLFORCE As Single
 
-        Dim CXU1, CXU2, SUM2, TS1, PROYNI1, TOTAL2, MOMENT2 As Single
+        Dim CXU1, CXU2, SUM2, TS1, PROYNI1, STLMOMENT, CONCMOMENT As Single
 
         PI = 3.14
 
@@ -394,15 +394,14 @@ Partial Public Class FootingCalculator
 
             Next KOUNT
 
-            TOTAL1 = (SUM2 * P) / 100
+            STLFORCE = (SUM2 * P) / 100
 
-            TOTAL2 = PROYNI * P / 100
+            STLMOMENT = PROYNI * P / 100
 
-            MOMENT1 = S1
-            MOMENT2 = S1 * (0.5 - MU1FI)
+            CONCMOMENT = S1 * (0.5 - MU1FI)
 
-            TS = TOTAL1 + MOMENT1
-            TS1 = TOTAL2 + MOMENT2
+            TS = STLFORCE + S1
+            TS1 = STLMOMENT + CONCMOMENT
 
             ' On the first pass SCFNI is the pure axial capacity, so a higher load means this
             ' P is too small.
@@ -456,21 +455,21 @@ Partial Public Class FootingCalculator
     ''' </summary>
     Public Sub FINDPBYFCKREC(ByRef fck, ByRef fy, ByRef dcd, ByRef pu1fckbd, ByRef muxfckbd2, ByRef pfck1, ByRef mux1fckbd2)
 
-        Dim clcstress(6), bar(6) As Single
+        Dim rowshare(6), bar(6) As Single
 
-        Dim pfck, fsc, steel, cfc, fc, fc2, area, centroid, cr, mcr, z, x1, x2 As Single
+        Dim pfck, fsc, steel, cfc, fc, fc2, area, moarea, cr, mcr, z, x1, x2 As Single
 
-        Dim sum, summation, stlsf, conccompstr, stlsubs, momen, prod, concF, stlmoment, prodmoment, tsmoment, ts, totalmoment As Single
+        Dim sum, summation, stlsf, conccompstr, stlsubs, rowforce, rowmoment, stlforce, stlmoment, concmoment, ts, totalmoment As Single
 
         Dim nof As Integer
 
         ' Share of total steel per row, 0.3 at each face and 0.1 inside, summing to 1.
-        clcstress(1) = 0.3
-        clcstress(2) = 0.1
-        clcstress(3) = 0.1
-        clcstress(4) = 0.1
-        clcstress(5) = 0.1
-        clcstress(6) = 0.3
+        rowshare(1) = 0.3
+        rowshare(2) = 0.1
+        rowshare(3) = 0.1
+        rowshare(4) = 0.1
+        rowshare(5) = 0.1
+        rowshare(6) = 0.3
 
         bar(1) = dcd ' Right face bars
         ' Example: dcd 0.1 gives rows 0.1, 0.26, 0.42, 0.58, 0.74, 0.9.
@@ -494,14 +493,14 @@ Partial Public Class FootingCalculator
 
             If fc >= 1 Then
 
-                ' At fc = 1 both branches give area 0.8095 and centroid 0.3367, so the curve
+                ' At fc = 1 both branches give area 0.8095 and moarea 0.3367, so the curve
                 ' is continuous. Example: fc 1.2 gives fc2 about 0.549 and area about 0.895.
                 fc2 = (4 / ((7 * fc) - 3)) ^ 2
                 area = 1 - (0.19047619047619047 * fc2)
-                centroid = 0.5 - (0.16326530612244897 * fc2)
+                moarea = 0.5 - (0.16326530612244897 * fc2)
                 cr = area * 0.446
-                mcr = centroid * 0.446
-                z = centroid / area
+                mcr = moarea * 0.446
+                z = moarea / area
                 x1 = (0.002 / (fc - 0.42857142857142855)) * fc
                 x2 = (0.002 / (fc - 0.42857142857142855)) * (fc - 1)
 
@@ -511,10 +510,10 @@ Partial Public Class FootingCalculator
             If fc < 1 Then
 
                 area = fc * 0.8095238095238095
-                centroid = fc ^ 2 * 0.33673469387755106
+                moarea = fc ^ 2 * 0.33673469387755106
                 cr = area * 0.446
-                mcr = centroid * 0.446
-                z = centroid / area
+                mcr = moarea * 0.446
+                z = moarea / area
                 x1 = 0.0035
                 x2 = (0.0035 / fc) * (fc - 1)
 
@@ -535,27 +534,25 @@ Partial Public Class FootingCalculator
 
                 stlsubs = stlsf - conccompstr
 
-                momen = stlsubs * clcstress(nof)
+                rowforce = stlsubs * rowshare(nof)
 
-                prod = (stlsubs * clcstress(nof)) * (0.5 - bar(nof))
+                rowmoment = (stlsubs * rowshare(nof)) * (0.5 - bar(nof))
 
-                sum = sum + momen
+                sum = sum + rowforce
 
-                summation = summation + prod
+                summation = summation + rowmoment
 
             Next nof
 
-            concF = sum * pfck / 100
+            stlforce = sum * pfck / 100
 
             stlmoment = summation * pfck / 100
 
-            prodmoment = cr
+            concmoment = cr * (0.5 - (mcr / cr))
 
-            tsmoment = cr * (0.5 - (mcr / cr))
+            ts = stlforce + cr
 
-            ts = concF + prodmoment
-
-            totalmoment = stlmoment + tsmoment
+            totalmoment = stlmoment + concmoment
 
             If pu1fckbd > steel Then
 

@@ -5,9 +5,9 @@ Partial Public Class FootingCalculator
 
     Sub DCOL(ByRef MN, ByRef DX, ByRef DY, ByRef P, ByVal EMX, ByVal EMY, ByRef AST, ByRef TNR1, ByRef TDR1, ByRef TNR2, ByRef TDR2, ByRef DRT, ByRef SPT, ByRef H, ByRef STRX)
         Dim PCAPREC(13, 10) As Single, TPRECI(13, 10) As Single, RED(13, 10) As Single, DD(13, 10) As Single
-        Dim PMIN, DIAM, TDIAM, FCK, FY1, COVER, KX, KY, W, Z, EX, EY, OMEGA, PU, PB, PBX, PBY, PBC, ALPHAX, ALPHAY, EXX, EYY, XX, YY, ZZ, MUX, MUY, A, B, IOV, EMX0, EMY0 As Single
+        Dim PMIN, DIAM, TDIAM, FCK, FY1, COVER, KX, KY, W, Z, EX, EY, OMEGA, PU, PUZ, PBX, PBY, PBC, ALPHAX, ALPHAY, EXX, EYY, XX, YY, ZZ, MUX, MUY, A, B, IOV, EMX0, EMY0 As Single
         Dim EMIN, SLENDER As Boolean
-        Dim LLINKS, LREB, FF, GG, j As Integer
+        Dim SLENDX, SLENDY, GROWDX, GROWDY, j As Integer
         PMIN = ColumnDesignForm.pmin
         DIAM = ColumnDesignForm.diamain
         TDIAM = ColumnDesignForm.diatie
@@ -34,8 +34,8 @@ SPOT:
         ' which adds no moment.
         W = H / (DX / 1000)
         Z = H / (DY / 1000)
-        LREB = 0
-        LLINKS = 0
+        SLENDY = 0
+        SLENDX = 0
 
         ''''''''''''''''''''''''''''''''''
         '''' INPUT EMEPI'S OF SLENDER ''''
@@ -44,21 +44,21 @@ SPOT:
         If SLENDER = True Then
 
             If W > 12 And Z <= 12 Then
-                LLINKS = 1
+                SLENDX = 1
                 ' Extra moment P·d·W²/2000, e.g. P = 1000, DX = 300, W = 15 gives 33.75.
                 EX = (P * (DX / 1000) * W ^ 2) / 2000
                 EMX = EMX + EX
             End If
 
             If Z > 12 And W <= 12 Then
-                LREB = 1
+                SLENDY = 1
                 EY = (P * (DY / 1000) * Z ^ 2) / 2000
                 EMY = EMY + EY
             End If
 
             If W > 12 And Z > 12 Then
-                LLINKS = 1
-                LREB = 1
+                SLENDX = 1
+                SLENDY = 1
 
                 OMEGA = 0.1
 
@@ -71,7 +71,7 @@ SPOT:
 
                     AST = (PU / 100) * DX * DY
                     ' Axial capacity 0.45·FCK·Ac + 0.75·FY1·As, divided by 1000 to give kN.
-                    PB = ((0.45 * FCK) * (DX * DY - AST) + (0.75 * FY1) * AST) / 1000
+                    PUZ = ((0.45 * FCK) * (DX * DY - AST) + (0.75 * FY1) * AST) / 1000
 
                     ''''''''''''''''''''''''''''''''''''''''''''''''''''
                     '''' MAX CREEP COLLAPSE LOAD CAPACITY (X AXIS) ''''
@@ -84,8 +84,8 @@ SPOT:
 
                     ' ALPHAX and ALPHAY are capped at 1, so the reduction never enlarges the
                     ' slenderness moment.
-                    ALPHAX = ((PB - P) / (PB - PBX))
-                    ALPHAY = ((PB - P) / (PB - PBY))
+                    ALPHAX = ((PUZ - P) / (PUZ - PBX))
+                    ALPHAY = ((PUZ - P) / (PUZ - PBY))
 
                     If ALPHAX > 1 Then ALPHAX = 1
                     If ALPHAY > 1 Then ALPHAY = 1
@@ -108,7 +108,7 @@ SPOT:
                     '''''''''''''''''''''''
 
                     AST = (PU / 100) * (3.14 / 4) * DX * DY
-                    PB = ((0.45 * FCK) * (3.14 / 4 * DX * DY - AST) + (0.75 * FY1) * AST) / 1000
+                    PUZ = ((0.45 * FCK) * (3.14 / 4 * DX * DY - AST) + (0.75 * FY1) * AST) / 1000
 
                     ''''''''''''''''''''''''''''''''''''''''''''''''''''
                     '''' MAX CREEP COLLAPSE LOAD CAPACITY (X AXIS) ''''
@@ -119,8 +119,8 @@ SPOT:
                     PBX = (PBC * FCK * DX * DY) / 1000
                     PBY = (PBC * FCK * DX * DY) / 1000
 
-                    ALPHAX = ((PB - P) / (PB - PBX))
-                    ALPHAY = ((PB - P) / (PB - PBY))
+                    ALPHAX = ((PUZ - P) / (PUZ - PBX))
+                    ALPHAY = ((PUZ - P) / (PUZ - PBY))
 
                     If ALPHAX > 1 Then ALPHAX = 1
                     If ALPHAY > 1 Then ALPHAY = 1
@@ -173,19 +173,19 @@ LOOP1:
         Call FINDPBYFCKREC(FCK, FY1, KX, XX, YY, OMEGA, MUX)
         Call FINDPBYFCKREC(FCK, FY1, KY, XX, ZZ, OMEGA, MUY)
 
-        If OMEGA > 0.26 Then GoTo DGH
+        If OMEGA > 0.26 Then GoTo GROWSECTION
         PU = OMEGA * FCK
 
         ''''''''''''''''''''''''''''''
         '''' ASTOTAL
         ''''''''''''''''''''''''''''''
         AST = (PU / 100) * DX * DY
-        PB = ((0.45 * FCK) * (DX * DY - AST) + (0.75 * FY1) * AST) / 1000
+        PUZ = ((0.45 * FCK) * (DX * DY - AST) + (0.75 * FY1) * AST) / 1000
 
         ''''''''''''''''''''''''''''''
         '''' ALPHA
         ''''''''''''''''''''''''''''''
-        A = P / PB
+        A = P / PUZ
 
         If A <= 0.2 Then B = 1
         ' B rises linearly from 1 at A = 0.2 to 2 at A = 0.8, e.g. A = 0.5 gives B = 1.5.
@@ -195,7 +195,7 @@ LOOP1:
         ' The biaxial check passes when this sum is at most 1.
         IOV = (YY / MUX) ^ B + (ZZ / MUY) ^ B
 
-        If IOV <= 1 Then GoTo JKL Else OMEGA = OMEGA + 0.01
+        If IOV <= 1 Then GoTo SETSTEEL Else OMEGA = OMEGA + 0.01
         GoTo LOOP1
 
 CIRCUL:
@@ -204,19 +204,19 @@ LOOP2:
         Call FindReinforcementRatioCircular(FCK, FY1, KX, XX, YY, OMEGA, MUX)
         Call FindReinforcementRatioCircular(FCK, FY1, KY, XX, ZZ, OMEGA, MUY)
 
-        If OMEGA > 0.26 Then GoTo DGH
+        If OMEGA > 0.26 Then GoTo GROWSECTION
         PU = OMEGA * FCK
 
         ''''''''''''''''''''''''''''''
         '''' ASTOTAL
         ''''''''''''''''''''''''''''''
         AST = (PU / 100) * (3.14 / 4) * DX * DY
-        PB = ((0.45 * FCK) * (3.14 / 4 * DX * DY - AST) + (0.75 * FY1) * AST) / 1000
+        PUZ = ((0.45 * FCK) * (3.14 / 4 * DX * DY - AST) + (0.75 * FY1) * AST) / 1000
 
         ''''''''''''''''''''''''''''''
         '''' ALPHA
         ''''''''''''''''''''''''''''''
-        A = P / PB
+        A = P / PUZ
 
         If A <= 0.2 Then B = 1
         If A > 0.2 And A <= 0.8 Then B = 1 + (A - 0.2) / 0.6
@@ -224,14 +224,14 @@ LOOP2:
 
         IOV = (YY / MUX) ^ B + (ZZ / MUY) ^ B
 
-        If IOV <= 1 Then GoTo JKL Else OMEGA = OMEGA + 0.01
+        If IOV <= 1 Then GoTo SETSTEEL Else OMEGA = OMEGA + 0.01
         GoTo LOOP2
 
-DGH:
+GROWSECTION:
         ' When no OMEGA up to 0.26 passes, the section grows in the axis with the larger moment,
         ' DX when EMX >= EMY and DY otherwise.
-        If EMX >= EMY Then FF = 1 Else FF = 0
-        If EMX < EMY Then GG = 1 Else GG = 0
+        If EMX >= EMY Then GROWDX = 1 Else GROWDX = 0
+        If EMX < EMY Then GROWDY = 1 Else GROWDY = 0
 
 SPC:
         Dim X(24) As Single
@@ -239,26 +239,26 @@ SPC:
 SPOT3:
         For j = 0 To 24
             ' The loop takes the first entry of X larger than the current dimension.
-            If FF = 1 And X(j) > DX Then Exit For
-            If GG = 1 And X(j) > DY Then GoTo SPOT5
+            If GROWDX = 1 And X(j) > DX Then Exit For
+            If GROWDY = 1 And X(j) > DY Then GoTo SPOT5
         Next j
         ' Past the largest entry the other side grows instead, as for the 2:1 limit below. With
         ' both sides the largest, the section keeps its size and takes the largest steel tried.
-        If j > 24 And FF = 1 And DY < X(24) Then FF = 0 : GG = 1 : GoTo SPOT3
-        If j > 24 And GG = 1 And DX < X(24) Then GG = 0 : FF = 1 : GoTo SPOT3
+        If j > 24 And GROWDX = 1 And DY < X(24) Then GROWDX = 0 : GROWDY = 1 : GoTo SPOT3
+        If j > 24 And GROWDY = 1 And DX < X(24) Then GROWDY = 0 : GROWDX = 1 : GoTo SPOT3
         If j > 24 Then
             PU = 0.26 * FCK
             AST = (PU / 100) * DX * DY
             If MN = "C" Then AST = AST * 3.14 / 4
-            GoTo JKL
+            GoTo SETSTEEL
         End If
 
         ' For rectangles a new DX may not exceed twice DY, so the search switches to growing DY
         ' instead (and the reverse at SPOT5).
         If X(j) > 2 * DY And MN = "R" Then
 
-            FF = 0
-            GG = 1
+            GROWDX = 0
+            GROWDY = 1
 
             GoTo SPOT3
 
@@ -271,8 +271,8 @@ SPOT3:
 
 SPOT5:
         If X(j) > 2 * DX And MN = "R" Then
-            GG = 0
-            FF = 1
+            GROWDY = 0
+            GROWDX = 1
             GoTo SPOT3
         End If
 
@@ -280,7 +280,7 @@ SPOT5:
         If MN = "C" Then DX = X(j)
         GoTo SPOT
 
-JKL:
+SETSTEEL:
         ' PMIN is a percentage. Below it, steel is set from PMIN instead of the OMEGA found.
         If PU < PMIN And MN = "R" Then AST = (PMIN / 100) * DX * DY
         If PU < PMIN And MN = "C" Then AST = (PMIN / 100) * (3.14 / 4) * DX * DY
@@ -288,7 +288,7 @@ JKL:
         Call STEEL2COL(DX, DY, AST, TDR1, TNR1, TDR2, TNR2, DRT, SPT, DIAM, TDIAM)
 
         ' STRX holds the caret-separated design values in a fixed order.
-        STRX = LLINKS & "^" & LREB & "^" & Format(XX, "#0.000") & "^" & Format(YY, "#0.000") & "^" & Format(ZZ, "#0.000") & "^" & Format(PU, "#0.000") & "^" & Format(MUX, "#0.000") & "^" & Format(MUY, "#0.000") & "^" & Format(PB, "###") & "^" & Format(A, "#0.000") & "^" & Format(B, "#0.000") & "^" & Format(IOV, "#0.000") & "^"
+        STRX = SLENDX & "^" & SLENDY & "^" & Format(XX, "#0.000") & "^" & Format(YY, "#0.000") & "^" & Format(ZZ, "#0.000") & "^" & Format(PU, "#0.000") & "^" & Format(MUX, "#0.000") & "^" & Format(MUY, "#0.000") & "^" & Format(PUZ, "###") & "^" & Format(A, "#0.000") & "^" & Format(B, "#0.000") & "^" & Format(IOV, "#0.000") & "^"
 
     End Sub
 
