@@ -21,9 +21,9 @@ Partial Public Class FootingCalculator
         Dim SS As SelectionSet, Rs As PromptSelectionResult
         Dim I, J, K, N, IFOOT, IBEAM, ICOLUMN, INOD, JTLD, IG, IG1, IG2, IG3, IG5, IG6, V As Integer
         Dim ECOLN1(100) As Integer, LCCOL, LCOLL, JNODC As Integer
-        Dim DIAC, COV, PUZ1, MAIN, LATTE, PUX33, PUY33 As Integer
-        Dim Lx, Ly, D1, DX1, DY1, DF, DF1, NX, DSX, NY, DSY, SPCX, SP1 As Single
-        Dim SBC, PDL, PLL, DX, DY, AB, BC, CX1, CY, b1, b2 As Single
+        Dim NBAR1, DBAR1, ASTEEL, NBAR2, DBAR2, TIEDIA, TIESPC As Integer
+        Dim TOPBX, TOPBY, COLTYP, DX1, DY1, DF, DF1, NX, DSX, NY, DSY, SPCX, SPCY As Single
+        Dim LFT, SBC, ELX, ELY, SOILP, ECX, ECY, CX1, CY, MOMX, MOMY As Single
         Dim PUX1, PUY1, PUX2, PUY2, PUX3, PUX4, PUZ, PUZX As Single
         Dim PD1, PL1, PUX31, PUY31, PUZ31 As Single
         Dim PUX32, PUY32, PUZ32, PCENT, MUX1, MUY1, PUZZ, PUZY, PUZZX, INTRX, AREQ As Single
@@ -62,11 +62,11 @@ Partial Public Class FootingCalculator
         Dim PSTY(1) As Object
         Dim DATAA(1) As Object
         'CSV method----------------------------------------------------------
-        Dim ImportFileName As String = doc.Name
+        Dim DWGNAME As String = doc.Name
         ' The report path is the drawing name up to and including its last dot, plus CSV, so
-        ' plan.dwg becomes plan.CSV. A name with no dot gives Countt 0 and the path CSV.
-        Dim Countt As Integer = InStrRev(ImportFileName, ".", -1, CompareMethod.Text)
-        Dim importfilename1 As String = Microsoft.VisualBasic.Left(ImportFileName, Countt) & "CSV"
+        ' plan.dwg becomes plan.CSV. A name with no dot gives DOTPOS 0 and the path CSV.
+        Dim DOTPOS As Integer = InStrRev(DWGNAME, ".", -1, CompareMethod.Text)
+        Dim CSVFILE As String = Microsoft.VisualBasic.Left(DWGNAME, DOTPOS) & "CSV"
         'CSV method end ----------------------------------------------------------
         MEMB = pfdespro.memb
         ' LZV and UZV bound the Z level of the beams, column lines and nodes taken into the
@@ -128,7 +128,7 @@ Partial Public Class FootingCalculator
             IG = IFOOT
             ' Append mode adds each run to the end of an existing report. Channel 12 stays open
             ' until FileClose.
-            FileOpen(12, importfilename1, Microsoft.VisualBasic.OpenMode.Append)
+            FileOpen(12, CSVFILE, Microsoft.VisualBasic.OpenMode.Append)
             For I = 1 To IG
                 Print(12, """DESIGN OF FOOTING:""" & ",""" & GRIDP(FOOT1(I)) & Chr(34) & ",," & vbLf)
                 Print(12, """TYPE OF FOOTING:""" & ",,," & vbLf)
@@ -146,24 +146,20 @@ Partial Public Class FootingCalculator
                 If SO = "ICFOOT" Then
                     Print(12, """ISOLATED CORNER FOOTING""" & ",,," & vbLf)
                 End If
-                ' The variable names do not match the tags. SBC receives the LFT field and is
-                ' printed as the load on the footing. PDL receives the SBC field and is printed as
-                ' the soil bearing capacity.
-                SBC = SUBSTR(STELB(I), "LFT", "^")
-                PDL = SUBSTR(STELB(I), "SBC", "^")
-                Print(12, """LOAD ON FOOTING=""" & "," & CONVAL(SBC, 8, 0) & ",KN.," & vbLf & """SBC OF SOIL=""" & "," & CONVAL(PDL, 8, 2) & ",KN/M2," & vbLf)
-                ' PLL is the footing length in metres (ELX), DX the width in metres (ELY) and DY
-                ' the soil pressure in kN/m2 (SP). The formulas below depend on these meanings,
-                ' not on the names.
-                PLL = SUBSTR(STELB(I), "ELX", "^")
-                DX = SUBSTR(STELB(I), "ELY", "^")
-                DY = SUBSTR(STELB(I), "SP", "^")
-                Print(12, """Lx Length OF FOOTING=""" & "," & CONVAL(PLL, 5, 2) & ",M.," & vbLf & """Ly Width of footing""" & "," & CONVAL(DX, 5, 2) & ",M.," & vbLf & """SOIL PRESSURE=""" & "," & CONVAL(DY, 7, 2) & ",KN/M2," & vbLf)
-                ' Lx, Ly, DX1, DY1, DF and DF1 are millimetres. They are divided by 1000 or 2000
+                LFT = SUBSTR(STELB(I), "LFT", "^")
+                SBC = SUBSTR(STELB(I), "SBC", "^")
+                Print(12, """LOAD ON FOOTING=""" & "," & CONVAL(LFT, 8, 0) & ",KN.," & vbLf & """SBC OF SOIL=""" & "," & CONVAL(SBC, 8, 2) & ",KN/M2," & vbLf)
+                ' ELX is the footing length and ELY the width in metres, SOILP the soil pressure in
+                ' kN/m2 (SP).
+                ELX = SUBSTR(STELB(I), "ELX", "^")
+                ELY = SUBSTR(STELB(I), "ELY", "^")
+                SOILP = SUBSTR(STELB(I), "SP", "^")
+                Print(12, """Lx Length OF FOOTING=""" & "," & CONVAL(ELX, 5, 2) & ",M.," & vbLf & """Ly Width of footing""" & "," & CONVAL(ELY, 5, 2) & ",M.," & vbLf & """SOIL PRESSURE=""" & "," & CONVAL(SOILP, 7, 2) & ",KN/M2," & vbLf)
+                ' TOPBX, TOPBY, DX1, DY1, DF and DF1 are millimetres. They are divided by 1000 or 2000
                 ' wherever they are combined with the metre values above.
-                Lx = SUBSTR(STELB(I), "BX", "^")
-                Ly = SUBSTR(STELB(I), "BY", "^")
-                D1 = SUBSTR(STELB(I), "TP", "^")
+                TOPBX = SUBSTR(STELB(I), "BX", "^")
+                TOPBY = SUBSTR(STELB(I), "BY", "^")
+                COLTYP = SUBSTR(STELB(I), "TP", "^")
                 DX1 = SUBSTR(STELB(I), "DX", "^")
                 DY1 = SUBSTR(STELB(I), "DY", "^")
                 DF = SUBSTR(STELB(I), "DFF", "^")
@@ -173,70 +169,70 @@ Partial Public Class FootingCalculator
                 SPCX = SUBSTR(STELB(I), "SPCX", "^")
                 NY = SUBSTR(STELB(I), "NRY", "^")
                 DSY = SUBSTR(STELB(I), "DRY", "^")
-                SP1 = SUBSTR(STELB(I), "SPCY", "^")
-                AB = 0
-                BC = 0
+                SPCY = SUBSTR(STELB(I), "SPCY", "^")
+                ECX = 0
+                ECY = 0
                 V = InStr(1, STELB(I), "ECC", CompareMethod.Text)
                 If V Then
                     DATAA = NEXTSTR(STELB(I), V + 4, "^")
-                    AB = DATAA(1)
+                    ECX = DATAA(1)
                     DATAA = NEXTSTR(STELB(I), DATAA(0), "^")
-                    BC = DATAA(1)
+                    ECY = DATAA(1)
                 End If
                 ' This is the cantilever moment of soil pressure about the column face: pressure
-                ' times width times projection squared, over two. A centred column projects PLL/2
+                ' times width times projection squared, over two. A centred column projects ELX/2
                 ' less half the column size, and DX1/2000 turns millimetres into that half width
-                ' in metres. Example: DY=150, DX=2, PLL=2 and DX1=400 give 150*2*(1-0.2)^2/2 = 96
+                ' in metres. Example: SOILP=150, ELY=2, ELX=2 and DX1=400 give 150*2*(1-0.2)^2/2 = 96
                 ' kN.m.
-                If AB = 0 Then
-                    b1 = DY * DX * (PLL / 2 - DX1 / 2000) ^ 2 / 2
+                If ECX = 0 Then
+                    MOMX = SOILP * ELY * (ELX / 2 - DX1 / 2000) ^ 2 / 2
                 End If
-                If BC = 0 Then
-                    b2 = DY * PLL * (DX / 2 - DY1 / 2000) ^ 2 / 2
+                If ECY = 0 Then
+                    MOMY = SOILP * ELX * (ELY / 2 - DY1 / 2000) ^ 2 / 2
                 End If
                 ' With an eccentricity the projection is the whole length less half the column
                 ' size.
-                If AB <> 0 Then
-                    b1 = DY * DX * (PLL - DX1 / 2000) ^ 2 / 2
+                If ECX <> 0 Then
+                    MOMX = SOILP * ELY * (ELX - DX1 / 2000) ^ 2 / 2
                 End If
-                If BC <> 0 Then
-                    b2 = DY * PLL * (DX - DY1 / 2000) ^ 2 / 2
+                If ECY <> 0 Then
+                    MOMY = SOILP * ELX * (ELY - DY1 / 2000) ^ 2 / 2
                 End If
-                Print(12, """MOMENT ALONG X-DIRN.=""" & "," & CONVAL(b1, 10, 2) & ",KN.M.," & vbLf)
-                Print(12, """MOMENT ALONG Y-DIRN.=""" & "," & CONVAL(b2, 10, 2) & ",KN.M.," & vbLf)
+                Print(12, """MOMENT ALONG X-DIRN.=""" & "," & CONVAL(MOMX, 10, 2) & ",KN.M.," & vbLf)
+                Print(12, """MOMENT ALONG Y-DIRN.=""" & "," & CONVAL(MOMY, 10, 2) & ",KN.M.," & vbLf)
                 Print(12, """DEPTH OF FOOTING=""" & "," & CONVAL(DF, 5, 0) & ",mm.," & vbLf & """EDGE DEPTH=""" & "," & CONVAL(DF1, 5, 0) & ",mm.," & vbLf)
-                Print(12, """Bx TOP length OF FOOTING=""" & "," & CONVAL(Lx, 5, 0) & ",mm.," & vbLf & """By TOP width OF FOOTING=""" & "," & CONVAL(Ly, 5, 0) & ",mm.," & vbLf)
+                Print(12, """Bx TOP length OF FOOTING=""" & "," & CONVAL(TOPBX, 5, 0) & ",mm.," & vbLf & """By TOP width OF FOOTING=""" & "," & CONVAL(TOPBY, 5, 0) & ",mm.," & vbLf)
                 ' TP selects the column shape: 1 is rectangular, 2 is circular.
-                If D1 = 1 Then
+                If COLTYP = 1 Then
                     Print(12, """Dx SIZE OF COLUMN=""" & "," & CONVAL(DX1, 5, 0) & ",mm.," & vbLf & """Dy SIZE OF COLUMN=""" & "," & CONVAL(DY1, 5, 0) & ",mm.," & vbLf)
                 End If
-                If D1 = 2 Then
+                If COLTYP = 2 Then
                     Print(12, """DIAMETER OF COLUMN=""" & "," & CONVAL(DX1, 5, 0) & ",mm.," & vbLf)
                 End If
                 Print(12, """REINFORCEMENT ALONG X-DIRECTION=""" & "," & NX & "#" & DSX & "@" & SPCX & "mm.,," & vbLf)
-                Print(12, """REINFORCEMENT ALONG Y-DIRECTION=""" & "," & NY & "#" & DSY & "@" & SP1 & "mm.,," & vbLf)
+                Print(12, """REINFORCEMENT ALONG Y-DIRECTION=""" & "," & NY & "#" & DSY & "@" & SPCY & "mm.,," & vbLf)
                 ' Punching stress in N/mm2 is the soil pressure on the footing area outside the
                 ' column, times 1000 to turn kN into N, divided by column perimeter times full
-                ' depth in mm. Example: DY=150, a 2 m x 2 m footing, a 400 x 400 column and DF=500
+                ' depth in mm. Example: SOILP=150, a 2 m x 2 m footing, a 400 x 400 column and DF=500
                 ' give 150*3.84*1000/(1600*500) = 0.72.
-                PUX1 = DY * (PLL * DX - DX1 / 1000 * (DY1 / 1000)) * 1000 / ((2 * DX1 + 2 * DY1) * DF)
+                PUX1 = SOILP * (ELX * ELY - DX1 / 1000 * (DY1 / 1000)) * 1000 / ((2 * DX1 + 2 * DY1) * DF)
                 ' Effective depth in mm is the overall depth less a fixed 40 mm.
                 PUY1 = DF - 40
                 ' PUZ is half the length less the top length, in metres. PUZX is the soil force in
-                ' kN on a strip of that length across the full width DX.
-                PUZ = PLL / 2 - Lx / 1000
-                PUZX = DY * PUZ * DX
+                ' kN on a strip of that length across the full width ELY.
+                PUZ = ELX / 2 - TOPBX / 1000
+                PUZX = SOILP * PUZ * ELY
                 ' PUX2 is the length of the sloping part, from the edge of the top block to the
                 ' footing edge. If it is 0, the Single divisions below give Infinity or NaN rather
                 ' than an exception.
-                PUX2 = PLL / 2 - Lx / 2000
+                PUX2 = ELX / 2 - TOPBX / 2000
                 ' Depth and width at the shear section shrink in the ratio PUZ/PUX2. The depth
                 ' goes from DF-40 towards DF1-40, and the width from the full footing width
-                ' towards the top width Ly.
+                ' towards the top width TOPBY.
                 PUX3 = (DF - DF1) / PUX2 * PUZ
                 PUY1 = PUY1 - PUX3
-                PUX4 = (DX * 1000 - Ly) / PUX2 * PUZ
-                PUX4 = DX * 1000 - PUX4
+                PUX4 = (ELY * 1000 - TOPBY) / PUX2 * PUZ
+                PUX4 = ELY * 1000 - PUX4
                 ' Diagonal shear stress in N/mm2 is the force PUZX in kN, times 1000, divided by
                 ' the reduced depth times the section width, both in mm.
                 PUY2 = PUZX * 1000 / (PUY1 * PUX4)
@@ -254,9 +250,9 @@ Partial Public Class FootingCalculator
                 classm = oid.ObjectClass.DxfName
                 If classm = "LINE" Then
                     Dim DBOG As DBObject = tr.GetObject(SKEY(CEKOUNT).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    Dim PersonalLine As Line = DBOG
-                    Pv1 = PersonalLine.StartPoint
-                    Pv2 = PersonalLine.EndPoint
+                    Dim LINEOBJ As Line = DBOG
+                    Pv1 = LINEOBJ.StartPoint
+                    Pv2 = LINEOBJ.EndPoint
                     Pv1 = New Point3D(Format((Pv1.X), "#0.000"), Format(Pv1.Y, "#0.000"), Format(Pv1.Z, "#0.000"))
                     Pv2 = New Point3D(Format(Pv2.X, "#0.000"), Format(Pv2.Y, "#0.000"), Format(Pv2.Z, "#0.000"))
                     'check for xdata------------
@@ -290,7 +286,7 @@ Partial Public Class FootingCalculator
                             STELBV(IBEAM) = PSTY(1)
                             ' Each beam is written by PROBEAM as soon as it is read. This block
                             ' never opens channel 12 itself.
-                            Call PROBEAM(importfilename1, TLTX(IBEAM), TLTY(IBEAM), STELB(IBEAM), STELBT1(IBEAM), STELBW(IBEAM), STELBQ(IBEAM), STELBT(IBEAM), STELBV(IBEAM), 2)
+                            Call PROBEAM(CSVFILE, TLTX(IBEAM), TLTY(IBEAM), STELB(IBEAM), STELBT1(IBEAM), STELBW(IBEAM), STELBQ(IBEAM), STELBT(IBEAM), STELBV(IBEAM), 2)
                         End If
                     End If
                 End If
@@ -305,9 +301,9 @@ Partial Public Class FootingCalculator
                 classm = oid.ObjectClass.DxfName
                 If classm = "LINE" Then
                     Dim DBOG As DBObject = tr.GetObject(SKEY(CEKOUNT).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    Dim PersonalLine As Line = DBOG
-                    Pv1 = PersonalLine.StartPoint
-                    Pv2 = PersonalLine.EndPoint
+                    Dim LINEOBJ As Line = DBOG
+                    Pv1 = LINEOBJ.StartPoint
+                    Pv2 = LINEOBJ.EndPoint
                     Pv1 = New Point3D(Format((Pv1.X), "#0.000"), Format(Pv1.Y, "#0.000"), Format(Pv1.Z, "#0.000"))
                     Pv2 = New Point3D(Format(Pv2.X, "#0.000"), Format(Pv2.Y, "#0.000"), Format(Pv2.Z, "#0.000"))
                     'check for xdata------------
@@ -326,8 +322,8 @@ Partial Public Class FootingCalculator
                 ' Points with TLD data are analysis nodes that carry the loads and design results.
                 If classm = "POINT" Then
                     Dim DBOG As DBObject = tr.GetObject(SKEY(CEKOUNT).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    Dim PersonalPoint As DBPoint = DBOG
-                    Pv1 = PersonalPoint.Position
+                    Dim PTOBJ As DBPoint = DBOG
+                    Pv1 = PTOBJ.Position
                     Pv1 = New Point3D(Format((Pv1.X), "#0.000"), Format(Pv1.Y, "#0.000"), Format(Pv1.Z, "#0.000"))
                     GETEXTDATA(DBOG, DATA, PSTY, "VALLETRO")
                     INOD = InStr(1, PSTY(1), "TLD", CompareMethod.Text)
@@ -359,7 +355,7 @@ Partial Public Class FootingCalculator
             Next
             IG = IBEAM
             IG6 = ICOLUMN
-            FileOpen(12, importfilename1, Microsoft.VisualBasic.OpenMode.Append)
+            FileOpen(12, CSVFILE, Microsoft.VisualBasic.OpenMode.Append)
             For I = 1 To IG
                 LCCOL = 0
                 For J = 1 To IG6
@@ -673,44 +669,44 @@ Partial Public Class FootingCalculator
                     Print(12, """(Mux/Mux1)^ALFA+(Muy/Muy1)^ALFA=""" & "," & INTRX & ",< 1.0 HENCE SAFE," & vbLf)
                     V = InStr(1, STELCE(ECOLN1(J + 1)), "DS3", CompareMethod.Text)
                     ' DS3 has two skipped values first. Then come the steel area, two main bar
-                    ' groups printed as DIAC#COV and MAIN#LATTE, then tie size and tie spacing.
+                    ' groups printed as NBAR1#DBAR1 and NBAR2#DBAR2, then tie size and tie spacing.
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), V + 4, "^")
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
-                    PUZ1 = DATAA(1)
+                    ASTEEL = DATAA(1)
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
-                    DIAC = DATAA(1)
+                    NBAR1 = DATAA(1)
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
-                    COV = DATAA(1)
+                    DBAR1 = DATAA(1)
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
                     ' An empty field is taken as 0, because assigning an empty string to an
-                    ' Integer throws. MAIN = 0 then selects the single-group text.
+                    ' Integer throws. NBAR2 = 0 then selects the single-group text.
                     If DATAA(1) <> "" Then
-                        MAIN = DATAA(1)
+                        NBAR2 = DATAA(1)
                     End If
                     If DATAA(1) = "" Then
-                        MAIN = 0
+                        NBAR2 = 0
                     End If
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
                     If DATAA(1) <> "" Then
-                        LATTE = DATAA(1)
+                        DBAR2 = DATAA(1)
                     End If
                     If DATAA(1) = "" Then
-                        LATTE = 0
+                        DBAR2 = 0
                     End If
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
-                    PUX33 = DATAA(1)
+                    TIEDIA = DATAA(1)
                     DATAA = NEXTSTR(STELCE(ECOLN1(J + 1)), DATAA(0), "^")
-                    PUY33 = DATAA(1)
-                    ABM = """AREA OF STEEL=""," & PUZ1 & ",mm2,"
-                    If MAIN = 0 Then
-                        MAINBAR = "MAIN REINFORCEMENT:" & DIAC & "#" & COV & ",,,"
+                    TIESPC = DATAA(1)
+                    ABM = """AREA OF STEEL=""," & ASTEEL & ",mm2,"
+                    If NBAR2 = 0 Then
+                        MAINBAR = "MAIN REINFORCEMENT:" & NBAR1 & "#" & DBAR1 & ",,,"
                     End If
-                    If MAIN > 0 Then
-                        MAINBAR = "MAIN REINFORCEMENT:" & DIAC & "#" & COV & "+" & MAIN & "#" & LATTE & ",,,"
+                    If NBAR2 > 0 Then
+                        MAINBAR = "MAIN REINFORCEMENT:" & NBAR1 & "#" & DBAR1 & "+" & NBAR2 & "#" & DBAR2 & ",,,"
                     End If
                     ' The ductile tie spacing is always written as 110 mm.
-                    LATBAR = "LATERAL REINFORCEMENT: #" & PUX33 & "TIES AT" & PUY33 & "mm. SPACING,,," & vbLf & "DUCTILE REINFORCEMENT: #" & PUX33 & "TIES @ 110mm. SPACING 1/6 th Height of column,,,"
+                    LATBAR = "LATERAL REINFORCEMENT: #" & TIEDIA & "TIES AT" & TIESPC & "mm. SPACING,,," & vbLf & "DUCTILE REINFORCEMENT: #" & TIEDIA & "TIES @ 110mm. SPACING 1/6 th Height of column,,,"
                     Print(12, ABM & vbLf)
                     Print(12, MAINBAR & vbLf)
                     Print(12, LATBAR & vbLf)

@@ -15,8 +15,8 @@ Partial Public Class FootingCalculator
         Dim bx, by, C As Single, nrx, drx, spcx, nry, dry, spcy As Single
         Dim lft, sbc, psv, dxe, eu, ey, mux, muy As Single
         Dim ang, pdl, pll, pd As Single
-        Dim pd_fckd2, mux_fckd3, muy_fckd3, pc, mux1_fckd3, muy1_fckd3, puz, pu_puz, alfa, rla, areq, asx2 As Single
-        Dim nrxt2, drjx, dmcc1, dmbb1, spcxt1, nryt2 As Integer
+        Dim pd_fckd2, mux_fckd3, muy_fckd3, pc, mux1_fckd3, muy1_fckd3, puz, pu_puz, alfa, intrx, areq, asx2 As Single
+        Dim nbar1, dbar1, nbar2, dbar2, tiedia, tiespc As Integer
         Dim sss As String = "", sss1 As String = "", sss2 As String = ""
         Dim nut As String, str As String
         Dim lzv, uzv As Single
@@ -47,16 +47,16 @@ Partial Public Class FootingCalculator
         Dim bpost(1) As Object
         Dim apost(1) As Object
         Dim hpost(1) As Object
-        Dim function1 As String
-        Dim imofile As String = doc.Name
-        Dim pos As Integer = InStrRev(imofile, ".", -1, vbTextCompare)
+        Dim memb As String
+        Dim dwgname As String = doc.Name
+        Dim pos As Integer = InStrRev(dwgname, ".", -1, vbTextCompare)
         ' The output name is the drawing path up to and including the last dot, plus OUT. For
         ' example, C:\proj\plan.dwg gives C:\proj\plan.OUT.
-        Dim outfile As String = Left(imofile, pos) + "OUT"
-        function1 = pfdespro.memb
+        Dim outfile As String = Left(dwgname, pos) + "OUT"
+        memb = pfdespro.memb
         lzv = pfdespro.lzv
         uzv = pfdespro.uzv
-        Dim acspacedel As DBObject
+        Dim dbobj As DBObject
         Dim tr As Transaction = db.TransactionManager.StartTransaction
         Try
         Dim pline As Polyline
@@ -68,16 +68,16 @@ Partial Public Class FootingCalculator
         n01 = 0
         m01 = 0
 
-        ' function1 must be exactly FOOT, BEAM or COLUMN. Any other value produces no report,
+        ' memb must be exactly FOOT, BEAM or COLUMN. Any other value produces no report,
         ' but the selection is still disposed and the transaction committed.
-        If function1 = "FOOT" Then
+        If memb = "FOOT" Then
             For X = 0 To NumSelected - 1
                 ent_r(X) = AcadSelectionSet(X)
                 entType = ent_r(X).ObjectId.ObjectClass.DxfName
                 If entType = "LWPOLYLINE" Then
-                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    pline = acspacedel
-                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
+                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    pline = dbobj
+                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
                     ' InStr returns 0 when the text is absent, and If treats any other
                     ' position as true.
                     If InStr(1, apost(1), "FOOT", vbTextCompare) Then
@@ -189,21 +189,21 @@ Partial Public Class FootingCalculator
             Next
             FileClose(12)
         End If
-        If function1 = "BEAM" Then
+        If memb = "BEAM" Then
             For X = 0 To NumSelected - 1
                 ent_r(X) = AcadSelectionSet(X)
                 entType = ent_r(X).ObjectId.ObjectClass.DxfName
                 If entType = "LINE" Then
-                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     Dim linexd As Line
-                    linexd = acspacedel
+                    linexd = dbobj
                     Dim stpt As New Point3d
                     Dim endpt As New Point3d
                     stpt = linexd.StartPoint
                     endpt = linexd.EndPoint
                     stpt = New Point3d(Format(stpt.X, "#0.000"), Format(stpt.Y, "#0.000"), Format(stpt.Z, "#0.000"))
                     endpt = New Point3d(Format(endpt.X, "#0.000"), Format(endpt.Y, "#0.000"), Format(endpt.Z, "#0.000"))
-                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
+                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
                     If InStr(1, apost(1), "BEAM", vbTextCompare) Then
                         ' Both end levels must lie within lzv..uzv inclusive; a beam crossing
                         ' either limit is left out.
@@ -214,28 +214,28 @@ Partial Public Class FootingCalculator
                             ' Saved before the next GETEXTDATA call, which overwrites apost
                             ' with another application's data.
                             ent6(n01) = apost(1)
-                            GETEXTDATA(acspacedel, bpost, apost, "ELTAVIO")
+                            GETEXTDATA(dbobj, bpost, apost, "ELTAVIO")
                             ent7(n01) = apost(1)
                             ' Wind and earthquake data are read only when the VALLETRO record
                             ' contains the ;WL^ or ;EL^ tags. Otherwise empty strings are
                             ' stored, and those entries are skipped later.
                             k = InStr(1, ent6(n01), ";WL^", vbTextCompare)
                             If k Then
-                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXW")
+                                GETEXTDATA(dbobj, bpost, apost, "CADMAXW")
                                 ent8(n01) = apost(1)
                             Else
                                 ent8(n01) = ""
                             End If
                             k = InStr(1, ent6(n01), ";EL^", vbTextCompare)
                             If k Then
-                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXQ")
+                                GETEXTDATA(dbobj, bpost, apost, "CADMAXQ")
                                 ent9(n01) = apost(1)
                             Else
                                 ent9(n01) = ""
                             End If
-                            GETEXTDATA(acspacedel, bpost, apost, "CADMAX2")
+                            GETEXTDATA(dbobj, bpost, apost, "CADMAX2")
                             ent10(n01) = apost(1)
-                            GETEXTDATA(acspacedel, bpost, apost, "CADMAX3")
+                            GETEXTDATA(dbobj, bpost, apost, "CADMAX3")
                             ent11(n01) = apost(1)
                             ' Each beam is passed to PROBEAM with the output path as soon as
                             ' it passes the level filter. No file is opened in this method for
@@ -246,21 +246,21 @@ Partial Public Class FootingCalculator
                 End If
             Next
         End If
-        If function1 = "COLUMN" Then
+        If memb = "COLUMN" Then
             For X = 0 To NumSelected - 1
                 ent_r(X) = AcadSelectionSet(X)
                 entType = ent_r(X).ObjectId.ObjectClass.DxfName
                 If entType = "LINE" Then
-                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     Dim linexd As Line
-                    linexd = acspacedel
+                    linexd = dbobj
                     Dim stpt As New Point3d
                     Dim endpt As New Point3d
                     stpt = linexd.StartPoint
                     endpt = linexd.EndPoint
                     stpt = New Point3d(Format(stpt.X, "#0.000"), Format(stpt.Y, "#0.000"), Format(stpt.Z, "#0.000"))
                     endpt = New Point3d(Format(endpt.X, "#0.000"), Format(endpt.Y, "#0.000"), Format(endpt.Z, "#0.000"))
-                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
+                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
                     If InStr(1, apost(1), "COLUMN", vbTextCompare) Then
                         If lzv <= stpt.Z And uzv >= stpt.Z And lzv <= endpt.Z And uzv >= endpt.Z Then
                             n01 = n01 + 1
@@ -273,13 +273,13 @@ Partial Public Class FootingCalculator
                 ' Points tagged TLD carry the analysis results at each column level. They are
                 ' collected separately and matched to column lines afterwards.
                 If entType = "POINT" Then
-                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     Dim point2 As DBPoint
-                    point2 = acspacedel
+                    point2 = dbobj
                     Dim ptpt As New Point3d
                     ptpt = point2.Position
                     ptpt = New Point3d(Format(ptpt.X, "#0.000"), Format(ptpt.Y, "#0.000"), Format(ptpt.Z, "#0.000"))
-                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
+                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
                     k = InStr(1, apost(1), "TLD", vbTextCompare)
                     If k Then
                         ' Only the point's own Z is checked against the level range.
@@ -289,19 +289,19 @@ Partial Public Class FootingCalculator
                             ent1(m01) = apost(1)
                             k = InStr(1, ent1(m01), ";WL", vbTextCompare)
                             If k Then
-                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXW")
+                                GETEXTDATA(dbobj, bpost, apost, "CADMAXW")
                                 ent2(m01) = apost(1)
                             Else
                                 ent2(m01) = ""
                             End If
                             k = InStr(1, ent1(m01), ";EL", vbTextCompare)
                             If k Then
-                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXQ")
+                                GETEXTDATA(dbobj, bpost, apost, "CADMAXQ")
                                 ent3(m01) = apost(1)
                             Else
                                 ent3(m01) = ""
                             End If
-                            GETEXTDATA(acspacedel, bpost, apost, "ELTAVIO")
+                            GETEXTDATA(dbobj, bpost, apost, "ELTAVIO")
                             ent4(m01) = apost(1)
                         End If
                     End If
@@ -471,7 +471,7 @@ Partial Public Class FootingCalculator
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
                     alfa = hpost(1)
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
-                    rla = hpost(1)
+                    intrx = hpost(1)
                     sss = ""
                     ' A flag of 1 in i2 or i3 marks slenderness about X or Y. With neither
                     ' set, the column is reported as short.
@@ -496,7 +496,7 @@ Partial Public Class FootingCalculator
                         Print(12, "FROM CHARTS Mux1 / Fckbd2 = " & CONVAL(mux1_fckd3, 5, 3) & " Muy1 / Fckbd2 = " & CONVAL(muy1_fckd3, 5, 3) & vbLf)
                     End If
                     Print(12, "Puz=" & puz & "KN.Pu/Puz=" & pu_puz & "ALFA=" & alfa & vbLf)
-                    Print(12, "(Mux/Mux1)^ALFA+(Muy/Muy1)^ALFA=" & rla & "< 1.0 HENCE SAFE" & vbLf)
+                    Print(12, "(Mux/Mux1)^ALFA+(Muy/Muy1)^ALFA=" & intrx & "< 1.0 HENCE SAFE" & vbLf)
                     i1 = InStr(1, ent4(i(k + 1)), "DS3", vbTextCompare)
                     hpost = NEXTSTR(ent4(i(k + 1)), i1 + 4, "^")
                     ' t and dy are overwritten here with DS3 values. Areq above must be
@@ -507,25 +507,25 @@ Partial Public Class FootingCalculator
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
                     asx2 = CInt(hpost(1))
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
-                    nrxt2 = hpost(1)
+                    nbar1 = hpost(1)
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
-                    drjx = hpost(1)
+                    dbar1 = hpost(1)
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
                     ' A blank second bar group defaults to zero, which selects the
                     ' single-group reinforcement text below.
-                    If hpost(1) <> "" Then dmcc1 = hpost(1)
-                    If hpost(1) = "" Then dmcc1 = 0
+                    If hpost(1) <> "" Then nbar2 = hpost(1)
+                    If hpost(1) = "" Then nbar2 = 0
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
-                    If hpost(1) <> "" Then dmbb1 = hpost(1)
-                    If hpost(1) = "" Then dmbb1 = 0
+                    If hpost(1) <> "" Then dbar2 = hpost(1)
+                    If hpost(1) = "" Then dbar2 = 0
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
-                    spcxt1 = hpost(1)
+                    tiedia = hpost(1)
                     hpost = NEXTSTR(ent4(i(k + 1)), hpost(0), "^")
-                    nryt2 = hpost(1)
+                    tiespc = hpost(1)
                     sss = "AREA OF STEEL=" & asx2 & "mm2"
-                    If dmcc1 = 0 Then sss1 = "MAIN REINFORCEMENT:" & nrxt2 & "#" & drjx
-                    If dmcc1 > 0 Then sss1 = "MAIN REINFORCEMENT:" & nrxt2 & "#" & drjx & "+" & dmcc1 & "#" & dmbb1
-                    sss2 = "LATERAL REINFORCEMENT: #" & spcxt1 & "TIES @" & nryt2 & "mm. SPACING" & vbLf & "DUCTILE REINFORCEMENT: #" & spcxt1 & "TIES @ 110mm. SPACING 1/6 th Height of column"
+                    If nbar2 = 0 Then sss1 = "MAIN REINFORCEMENT:" & nbar1 & "#" & dbar1
+                    If nbar2 > 0 Then sss1 = "MAIN REINFORCEMENT:" & nbar1 & "#" & dbar1 & "+" & nbar2 & "#" & dbar2
+                    sss2 = "LATERAL REINFORCEMENT: #" & tiedia & "TIES @" & tiespc & "mm. SPACING" & vbLf & "DUCTILE REINFORCEMENT: #" & tiedia & "TIES @ 110mm. SPACING 1/6 th Height of column"
                     Print(12, sss & vbLf)
                     Print(12, sss1 & vbLf)
                     Print(12, sss2 & vbLf)
