@@ -4,7 +4,7 @@ Partial Public Class FootingCalculator
         Dim LAY As Integer
         Dim N As Object() = New Object(1) {}
         Dim X1, Y1, X2, Y2 As Single
-        Dim DL, LL, MX, MN As Single
+        Dim DLS, DLE, LLS, LLE As Single
         LAY = InStr(1, EXDB, "SFS", CompareMethod.Text)
         Do Until LAY = 0
             ' Skipping LAY + 4 steps over the three-letter tag and its caret. N(0) is the position
@@ -25,9 +25,9 @@ Partial Public Class FootingCalculator
         LAY = InStr(1, EXDB, "SFD", CompareMethod.Text)
         Do Until LAY = 0
             N = NEXTSTR(EXDB, LAY + 4, "^")
-            DL = N(1)
+            DLS = N(1)
             N = NEXTSTR(EXDB, N(0), "^")
-            LL = N(1)
+            DLE = N(1)
             LAY = N(0)
             LAY = InStr(LAY, EXDB, "SFD", CompareMethod.Text)
         Loop
@@ -35,21 +35,21 @@ Partial Public Class FootingCalculator
         LAY = InStr(1, EXDB, "SFL", CompareMethod.Text)
         Do Until LAY = 0
             N = NEXTSTR(EXDB, LAY + 4, "^")
-            MX = N(1)
+            LLS = N(1)
             N = NEXTSTR(EXDB, N(0), "^")
-            MN = N(1)
+            LLE = N(1)
             LAY = N(0)
             LAY = InStr(LAY, EXDB, "SFL", CompareMethod.Text)
         Loop
 
         ' NX other than 1 or 2 leaves DLA and LLA unchanged.
         If NX = 1 Then
-            DLA = DL
-            LLA = MX
+            DLA = DLS
+            LLA = LLS
         End If
         If NX = 2 Then
-            DLA = LL
-            LLA = MN
+            DLA = DLE
+            LLA = LLE
         End If
     End Sub
 

@@ -16,7 +16,7 @@ Partial Public Class FootingCalculator
 
     Public Sub STEEL(ByRef EM As Single, ByRef DX As Single, ByRef DY As Single, ByRef EXX As String)
         Dim FCK As Single, FY1 As Single, FY2 As Single, DIAMAIN As Single, DIASTR As Single, DCON As Single
-        Dim DSUBD As Single, XUMAX As Single, MULIM As Single, ASTREQ As Single, ASCREQ As Single
+        Dim DSUBD As Single, DRATIO As Single, MULIM As Single, ASTREQ As Single, ASCREQ As Single
         Dim ASC1 As Single, ASC As Single, MTLIM As Single
         Dim ASTT1 As Single, ASCT1 As Single, ASCT2 As Single, SX As Single, K1 As Single, K2 As Single
         FCK = BeamDesignForm.FCK : FY1 = BeamDesignForm.FY1
@@ -24,9 +24,8 @@ Partial Public Class FootingCalculator
         ' Effective cover is COVER plus a fixed 18.
         DIASTR = BeamDesignForm.DIASTR : DCON = BeamDesignForm.COVER + 8 + 10
 11:     DSUBD = DY - DCON
-        ' XUMAX here holds DCON/DSUBD, the cover-to-depth ratio. It only picks the 0.05-wide bands
-        ' below and is not a neutral-axis depth.
-        XUMAX = DCON / DSUBD
+        ' DRATIO is DCON/DSUBD, the cover-to-depth ratio. It only picks the 0.05-wide bands below.
+        DRATIO = DCON / DSUBD
         ' Moment per DX*DSUBD^2, with EM scaled by 10^6. EM 100, DX 300, DY 500 and cover 25 give
         ' DCON 43, DSUBD 457 and MULIM about 1.596.
         MULIM = EM * (10 ^ 6) / (DX * (DSUBD ^ 2))
@@ -40,22 +39,22 @@ Partial Public Class FootingCalculator
         MTLIM = 0.36 * 100 / 0.87 * K1 * FCK / FY1
         If MULIM <= K2 Then GoTo 10
         ASC = (MULIM - K2)
-        If XUMAX <= 0.05 Then ASC1 = ASC / (0.87 * FY1 * 0.95) * 100
-        If XUMAX > 0.05 And XUMAX <= 0.1 Then ASC1 = ASC / (0.87 * FY1 * 0.9) * 100
-        If XUMAX > 0.1 And XUMAX <= 0.15 Then ASC1 = ASC / (0.87 * FY1 * 0.85) * 100
-        If XUMAX > 0.15 Then ASC1 = ASC / (0.87 * FY1 * 0.8) * 100
+        If DRATIO <= 0.05 Then ASC1 = ASC / (0.87 * FY1 * 0.95) * 100
+        If DRATIO > 0.05 And DRATIO <= 0.1 Then ASC1 = ASC / (0.87 * FY1 * 0.9) * 100
+        If DRATIO > 0.1 And DRATIO <= 0.15 Then ASC1 = ASC / (0.87 * FY1 * 0.85) * 100
+        If DRATIO > 0.15 Then ASC1 = ASC / (0.87 * FY1 * 0.8) * 100
         ' Only FY1 of 250, 415, or 500 and above sets ASCT1. Any other grade leaves it at zero.
         If FY1 = 250 Then ASCT1 = ASC1 * 1.04
         If FY1 = 415 Then
-            If XUMAX <= 0.1 Then ASCT1 = ASC1 * 0.63 / 0.6
-            If XUMAX > 0.1 And XUMAX <= 0.15 Then ASCT1 = ASC1 * 0.65 / 0.6
-            If XUMAX > 0.15 Then ASCT1 = ASC1 * 0.68 / 0.6
+            If DRATIO <= 0.1 Then ASCT1 = ASC1 * 0.63 / 0.6
+            If DRATIO > 0.1 And DRATIO <= 0.15 Then ASCT1 = ASC1 * 0.65 / 0.6
+            If DRATIO > 0.15 Then ASCT1 = ASC1 * 0.68 / 0.6
         End If
         If FY1 >= 500 Then
-            If XUMAX <= 0.05 Then ASCT1 = ASC1 * 0.52 / 0.5
-            If XUMAX > 0.05 And XUMAX <= 0.1 Then ASCT1 = ASC1 * 0.54 / 0.5
-            If XUMAX > 0.1 And XUMAX <= 0.15 Then ASCT1 = ASC1 * 0.56 / 0.5
-            If XUMAX > 0.15 Then ASCT1 = ASC1 * 0.6 / 0.5
+            If DRATIO <= 0.05 Then ASCT1 = ASC1 * 0.52 / 0.5
+            If DRATIO > 0.05 And DRATIO <= 0.1 Then ASCT1 = ASC1 * 0.54 / 0.5
+            If DRATIO > 0.1 And DRATIO <= 0.15 Then ASCT1 = ASC1 * 0.56 / 0.5
+            If DRATIO > 0.15 Then ASCT1 = ASC1 * 0.6 / 0.5
         End If
         ASTREQ = MTLIM + ASC1 : SX = ASTREQ + ASCT1
         ' Above 5 percent total steel, DY steps up to the first BDEPTH size strictly greater than
@@ -203,51 +202,51 @@ Partial Public Class FootingCalculator
 
     Public Sub STEEL2(ByRef ASMAX As Single, ByRef AST As Single, ByRef EXX As String)
         ' All seven names are Integer, so PIF holds DIAMAIN rounded.
-        Dim [IF], PIF, TA, TB, IA, IB, DR1 As Integer
+        Dim IDIA, PIF, TA, TB, IA, IB, DR1 As Integer
         Dim ARION() As Single, ASTRA() As Single
         Dim DIA As Single, TAREA As Single, TEMP As Single
         ReDim ARION(6) : ReDim ASTRA(6)
         DIARODS(ARION)
-        For [IF] = 0 To 6
-            ASTRA([IF]) = 3.14 * ARION([IF]) ^ 2 / 4
-        Next [IF]
+        For IDIA = 0 To 6
+            ASTRA(IDIA) = 3.14 * ARION(IDIA) ^ 2 / 4
+        Next IDIA
         DIA = BeamDesignForm.DIAMAIN : PIF = DIA
         ' A bar that is not in the table takes the next size up, and one above it the last, 25 mm.
-        For [IF] = 0 To 5
-            If ARION([IF]) >= PIF Then GoTo 9
-        Next [IF]
-9:      Do While [IF] < 6
-            TEMP = 2 * ASTRA([IF]) + 3 * ASTRA([IF] + 1)
+        For IDIA = 0 To 5
+            If ARION(IDIA) >= PIF Then GoTo 9
+        Next IDIA
+9:      Do While IDIA < 6
+            TEMP = 2 * ASTRA(IDIA) + 3 * ASTRA(IDIA + 1)
             If TEMP >= ASMAX Then
                 For TB = 2 To 5
-                    TAREA = TB * ASTRA([IF])
+                    TAREA = TB * ASTRA(IDIA)
                     If TAREA >= AST Then GoTo 10
                 Next TB
                 TB = 2
                 TA = 2
-                TAREA = TB * ASTRA([IF]) + TA * ASTRA([IF] + 1)
+                TAREA = TB * ASTRA(IDIA) + TA * ASTRA(IDIA + 1)
                 If TAREA >= AST Then GoTo 11
                 TB = 3 : TA = 2
-                TAREA = TB * ASTRA([IF]) + TA * ASTRA([IF] + 1)
+                TAREA = TB * ASTRA(IDIA) + TA * ASTRA(IDIA + 1)
                 If TAREA >= AST Then GoTo 11
                 TB = 2
                 TA = 3
-                TAREA = TB * ASTRA([IF]) + TA * ASTRA([IF] + 1)
+                TAREA = TB * ASTRA(IDIA) + TA * ASTRA(IDIA + 1)
                 If TAREA >= AST Then GoTo 11
             End If
-            [IF] = [IF] + 1
+            IDIA = IDIA + 1
         Loop
         ' The last diameter has no partner, so bars are added from two upward until AST is met.
-        If [IF] = 6 Then
+        If IDIA = 6 Then
             TB = 2
             Do
-                TAREA = TB * ASTRA([IF])
+                TAREA = TB * ASTRA(IDIA)
                 If TAREA >= AST Then GoTo 10
                 TB = TB + 1
             Loop
         End If
-10:     DR1 = ARION([IF]) : IA = TB : IB = 0 : TA = 0 : GoTo 12
-11:     DR1 = ARION([IF]) : IA = TB : IB = ARION([IF] + 1) : TA = TA
+10:     DR1 = ARION(IDIA) : IA = TB : IB = 0 : TA = 0 : GoTo 12
+11:     DR1 = ARION(IDIA) : IA = TB : IB = ARION(IDIA + 1) : TA = TA
 12:     EXX = Format$(IA, "#0") & "^" & Format$(DR1, "#0") & "^" & Format$(TA, "#0") & "^" & Format$(IB, "#0") & "^"
     End Sub
 
@@ -276,16 +275,16 @@ Partial Public Class FootingCalculator
     End Function
 
     Public Sub GETEXTDATA(ByRef obj As DBObject, ByRef exdaty() As Object, ByRef exdata() As Object, ByRef extname As String)
-        Dim typedValueArray As ResultBuffer = Nothing
+        Dim xdataBuffer As ResultBuffer = Nothing
         Dim typedValueEnumerator As ResultBufferEnumerator = Nothing
         Dim typedValue As TypedValue
 
-        typedValueArray = obj.GetXDataForApplication(extname)
+        xdataBuffer = obj.GetXDataForApplication(extname)
         Dim i As Integer = 0
         ' An object without data under this name gives an empty string.
-        If typedValueArray Is Nothing Then exdata(1) = "" : Return
+        If xdataBuffer Is Nothing Then exdata(1) = "" : Return
 
-        typedValueEnumerator = typedValueArray.GetEnumerator()
+        typedValueEnumerator = xdataBuffer.GetEnumerator()
         While typedValueEnumerator.MoveNext()
 
             typedValue = typedValueEnumerator.Current
