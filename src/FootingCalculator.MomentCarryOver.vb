@@ -71,9 +71,9 @@ Partial Public Class FootingCalculator
         Do While I <> 0
 
 
-            Dim AAA As String
+            Dim PREFIX As String
             ' Text before this record, kept so the rewrite leaves earlier records intact.
-            AAA = Mid(CF1, 1, I - 1)
+            PREFIX = Mid(CF1, 1, I - 1)
 
 
 
@@ -93,7 +93,7 @@ Partial Public Class FootingCalculator
             ' Angles are compared as exact Singles. Records written with Format "#0" hold whole
             ' numbers, so matching relies on integer angles.
             If AN = AN1 And AD1 = AN2 Then
-                CF1 = AAA & "CFU^" & Format(AN1, "#0") & "^" & Format(DX, "#0.00") & "^" & Format(AN2, "#0") & "^" & Format(AD3, "#0.00") & "^" & Mid(CF1, ARR(0))
+                CF1 = PREFIX & "CFU^" & Format(AN1, "#0") & "^" & Format(DX, "#0.00") & "^" & Format(AN2, "#0") & "^" & Format(AD3, "#0.00") & "^" & Mid(CF1, ARR(0))
             End If
 
 
@@ -106,8 +106,8 @@ Partial Public Class FootingCalculator
         Do While I <> 0
 
 
-            Dim AAA As String
-            AAA = Mid(CF2, 1, I - 1)
+            Dim PREFIX As String
+            PREFIX = Mid(CF2, 1, I - 1)
 
             ARR = NEXTSTR(CF2, I + 4, "^")
             AN = ARR(1)
@@ -122,7 +122,7 @@ Partial Public Class FootingCalculator
             DY = DY + CSng(ARR(1))
 
             If AN = AN1 And AD1 = AN2 Then
-                CF2 = AAA & "CFD^" & Format(AN1, "##0") & "^" & Format(DT, "#0.00") & "^" & Format(AN2, "##0") & "^" & Format(DY, "#0.00") & "^" & Mid(CF2, ARR(0))
+                CF2 = PREFIX & "CFD^" & Format(AN1, "##0") & "^" & Format(DT, "#0.00") & "^" & Format(AN2, "##0") & "^" & Format(DY, "#0.00") & "^" & Mid(CF2, ARR(0))
             End If
 
 
@@ -179,8 +179,8 @@ Partial Public Class FootingCalculator
         Do While I <> 0
 
 
-            Dim AAA As String
-            AAA = Mid(CF1, 1, I - 1)
+            Dim PREFIX As String
+            PREFIX = Mid(CF1, 1, I - 1)
 
             ARR = NEXTSTR(CF1, I + 4, "^")
             AN = ARR(1)
@@ -193,7 +193,7 @@ Partial Public Class FootingCalculator
             ' with AN1 90 becomes "CFB^90^0.75^".
             If AN = AN1 Then
 
-                CF1 = AAA & "CFB" & "^" & Format(AN, "#0") & "^" & Format(AD3 + DT, "#0.00") & "^" & Mid(CF1, ARR(0))
+                CF1 = PREFIX & "CFB" & "^" & Format(AN, "#0") & "^" & Format(AD3 + DT, "#0.00") & "^" & Mid(CF1, ARR(0))
 
             End If
 
@@ -207,8 +207,8 @@ Partial Public Class FootingCalculator
         Do While I <> 0
 
 
-            Dim AAA As String
-            AAA = Mid(CF2, 1, I - 1)
+            Dim PREFIX As String
+            PREFIX = Mid(CF2, 1, I - 1)
 
             ARR = NEXTSTR(CF2, I + 4, "^")
             AN = ARR(1)
@@ -218,7 +218,7 @@ Partial Public Class FootingCalculator
 
             If AN = AN2 Then
 
-                CF2 = AAA & "CFB" & "^" & Format(AN, "#0") & "^" & Format(AD3 + AD2, "#0.00") & "^" & Mid(CF2, ARR(0))
+                CF2 = PREFIX & "CFB" & "^" & Format(AN, "#0") & "^" & Format(AD3 + AD2, "#0.00") & "^" & Mid(CF2, ARR(0))
             End If
 
 

@@ -22,7 +22,7 @@ Partial Public Class FootingCalculator
         If DC1 = DC2 Then 'PARALLEL LINES
 
         Else
-            GoTo PARRLINE
+            GoTo NOLOAD
         End If
 
         E1 = Dist3d(P1, PL1) : E2 = Dist3d(PL1, P2) : E3 = Dist3d(P1, PL2) : E4 = Dist3d(PL2, P2)
@@ -31,7 +31,7 @@ Partial Public Class FootingCalculator
         If Math.Abs(E5 - (E1 + E2)) <= 0.001 And Math.Abs(E5 - (E3 + E4)) <= 0.001 Then GoTo WHOLLY
         ' Both member ends lie on the wall, so the member lies within the wall. An exact overlap
         ' already matched the test above.
-        If Math.Abs(E6 - (E1 + E3)) <= 0.001 And Math.Abs(E6 - (E2 + E4)) <= 0.001 Then GoTo WHOLLY1
+        If Math.Abs(E6 - (E1 + E3)) <= 0.001 And Math.Abs(E6 - (E2 + E4)) <= 0.001 Then GoTo MEMBERINWALL
         ' The member start lies on the wall and the wall end lies on the member, so the wall
         ' overlaps the member start.
         If Math.Abs(E6 - (E1 + E3)) <= 0.001 And Math.Abs(E5 - (E3 + E4)) <= 0.001 Then GoTo OB_START_WALL
@@ -39,7 +39,7 @@ Partial Public Class FootingCalculator
         ' overlaps the member end.
         If Math.Abs(E5 - (E1 + E2)) <= 0.001 And Math.Abs(E6 - (E2 + E4)) <= 0.001 Then GoTo OB_END_WALL
 
-        GoTo PARRLINE
+        GoTo NOLOAD
 
 WHOLLY:
         ' LX holds a label, a start distance and value, then an end distance and value. Distances
@@ -49,11 +49,11 @@ WHOLLY:
         E7 = E1 + CSng(NthField(LX, 2, "^")) : E8 = NthField(LX, 3, "^")
         WALLOAD = WALLOAD & Format(E7, "#0.00") & "^" & Format(E8, "#0.00") & "^"
         E7 = E1 + CSng(NthField(LX, 4, "^")) : E8 = NthField(LX, 5, "^")
-        WALLOAD = WALLOAD & Format(E7, "#0.00") & "^" & Format(E8, "#0.00") & "^" : GoTo Line_Proj
+        WALLOAD = WALLOAD & Format(E7, "#0.00") & "^" & Format(E8, "#0.00") & "^" : GoTo CHECKWLD
 
-PARRLINE:
+NOLOAD:
         WALLOAD = "0" : GoTo Fin
-WHOLLY1:
+MEMBERINWALL:
         D4(1) = NthField(LX, 2, "^") : D5(1) = NthField(LX, 3, "^") : D4(2) = NthField(LX, 4, "^") : D5(2) = NthField(LX, 5, "^")
         WALLOAD = ""
         If E1 >= D4(1) And E1 <= D4(2) Then
@@ -71,7 +71,7 @@ WHOLLY1:
             E9 = D5(1) + (D5(2) - D5(1)) / (D4(2) - D4(1)) * (E2 - D4(1))
             WALLOAD = WALLOAD & Format(E2 - E1, "#0.00") & "^" & Format(E9, "#0.00") & "^"
         End If
-        WALLOAD = "WLD" & "^" & NthField(LX, 1, "^") & "^" & WALLOAD : GoTo Line_Proj
+        WALLOAD = "WLD" & "^" & NthField(LX, 1, "^") & "^" & WALLOAD : GoTo CHECKWLD
 
 
 OB_START_WALL:
@@ -85,7 +85,7 @@ OB_START_WALL:
             WALLOAD = WALLOAD & Format(D4(1) - E1, "#0.00") & "^" & Format(D5(1), "#0.00") & "^"
         End If
         WALLOAD = WALLOAD & Format(D4(2) - E1, "#0.00") & "^" & Format(D5(2), "#0.00") & "^"
-        WALLOAD = "WLD" & "^" & NthField(LX, 1, "^") & "^" & WALLOAD : GoTo Line_Proj
+        WALLOAD = "WLD" & "^" & NthField(LX, 1, "^") & "^" & WALLOAD : GoTo CHECKWLD
 OB_END_WALL:
         D4(1) = NthField(LX, 2, "^") : D5(1) = NthField(LX, 3, "^") : D4(2) = NthField(LX, 4, "^") : D5(2) = NthField(LX, 5, "^")
         WALLOAD = ""
@@ -96,9 +96,9 @@ OB_END_WALL:
         End If
         ' A load that ends on the member keeps its own end point.
         If D4(2) + E1 <= E5 Then WALLOAD = WALLOAD & Format(E1 + D4(2), "#0.00") & "^" & Format(D5(2), "#0.00") & "^"
-        WALLOAD = "WLD" & "^" & NthField(LX, 1, "^") & "^" & WALLOAD : GoTo Line_Proj
+        WALLOAD = "WLD" & "^" & NthField(LX, 1, "^") & "^" & WALLOAD : GoTo CHECKWLD
 
-Line_Proj:
+CHECKWLD:
         ' A record needs at least two points, WLD^label^x1^w1^x2^w2^, and x1 must differ from x2.
         ' Otherwise "0" is returned.
         If NthField(WALLOAD, 5, "^") = "" Then WALLOAD = "0"
