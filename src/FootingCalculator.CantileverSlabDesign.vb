@@ -47,19 +47,19 @@ Partial Public Class FootingCalculator
         Dim LEN1 As Single
         Dim WIDTH_SPAN As Single
 
-        Dim aspect As Single = LX / length1
+        Dim slope1 As Single = LX / length1
 
-        Dim aspect2 As Single = WY / width1
+        Dim slope2 As Single = WY / width1
 
-        Dim max_aspect As Single = Math.Max(aspect, aspect2)
+        Dim max_slope As Single = Math.Max(slope1, slope2)
         Dim STYPE As Integer
-        Dim WT As Single
+        Dim LL1 As Single
         Dim PARTI As Single
         Dim FLOOR_F As Single
         ' exstr1 fields are caret-separated: 2 slab number, 4 live load, 5 floor finish, 6
         ' partition, 7 slab type, 8 to 10 facia width, height and unit weight.
         STYPE = NthField(exstr1, 7, "^")
-        WT = NthField(exstr1, 4, "^")
+        LL1 = NthField(exstr1, 4, "^")
         FLOOR_F = NthField(exstr1, 5, "^")
         PARTI = NthField(exstr1, 6, "^")
 
@@ -79,23 +79,23 @@ Partial Public Class FootingCalculator
             Print(3, "SLAB NO:" & "," & NthField(exstr1, 2, "^") & "," & "," & vbLf _
                & "TYPE OF SLAB:" & "CANTILEVER SLAB" & "," & "," & "," & vbLf _
                & "DESIGN SPAN(Lx)=" & "," & Format(LEN1, "#0.00") & "," & "M." & "," & vbLf)
-            Print(2, "LIVE LOAD=" & CONVAL(WT, 5, 2) & "KN/M2" _
+            Print(2, "LIVE LOAD=" & CONVAL(LL1, 5, 2) & "KN/M2" _
                 & "FLOOR FINISH=" & CONVAL(FLOOR_F, 5, 2) & "KN/M2" _
                  & "LIGHT PARTITION=" & CONVAL(PARTI, 5, 2) & "KN/M2" & vbLf)
-            Print(3, "LIVE LOAD=" & "," & Format(WT, "#0.00") & "," & "KN/M2" & "," & vbLf _
+            Print(3, "LIVE LOAD=" & "," & Format(LL1, "#0.00") & "," & "KN/M2" & "," & vbLf _
              & "FLOOR FINISH=" & "," & Format(FLOOR_F, "#0.00") & "," & "KN/M2" & "," & vbLf _
               & "LIGHT PARTITION=" & "," & Format(PARTI, "#0.00") & "," & "KN/M2" & "," & vbLf)
         End If
         Dim FCK1 As Single = pfslabinput.fck
         Dim FY11 As Single = pfslabinput.fy1
         Dim FY12 As Single = pfslabinput.fy2
-        Dim CONCVO1 As Single = pfslabinput.stk
+        Dim MINTHK1 As Single = pfslabinput.stk
         ' The effective depth is measured from the cover plus 5 mm.
         Dim COVER1 As Single = pfslabinput.cover + 5
-        Dim DRD1 As Single = pfslabinput.mrd
+        Dim MRD1 As Single = pfslabinput.mrd
         Dim RSPMIN As Single = pfslabinput.mspmin
         Dim RSPMAX As Single = pfslabinput.mspmax
-        Dim RDD1 As Single = pfslabinput.drd
+        Dim DRD1 As Single = pfslabinput.drd
         Dim DSPMIN As Single = pfslabinput.dspmin
         Dim DSPMAX As Single = pfslabinput.dspmax
         Dim FACIAW1 As Single = NthField(exstr1, 8, "^")
@@ -118,11 +118,11 @@ Partial Public Class FootingCalculator
         Dim d1 As Single
         Dim MUBYD21 As Single
 
-        ' Takes the first THIC entry at or above CONCVO1 and at least span/10 in mm that meets the
+        ' Takes the first THIC entry at or above MINTHK1 and at least span/10 in mm that meets the
         ' Mu/bd2 limit. For a 1.5 m span that minimum is 150 mm. If none meets it, the values from
         ' the last entry tried are kept.
         For I = 0 To 24
-            If THIC(I) >= CONCVO1 Then
+            If THIC(I) >= MINTHK1 Then
 
                 If THIC(I) < LEN1 * 1000# / 10 Then GoTo 10
                 DM1 = THIC(I)
@@ -131,16 +131,16 @@ Partial Public Class FootingCalculator
                 If dm2 < 100 Then dm2 = 100
                 ' The mean of root and edge thickness in metres times 25 kN/m3: 200 and 100 mm
                 ' give 3.75 kN/m2. Only self weight and finish are scaled by the slope ratio.
-                Dim WT1 As Single = ((DM1 + dm2) / 2000# * 25 + FLOOR_F) * max_aspect + PARTI
-                TD1 = WT1 + WT
+                Dim WT1 As Single = ((DM1 + dm2) / 2000# * 25 + FLOOR_F) * max_slope + PARTI
+                TD1 = WT1 + LL1
                 Dim L1 As Single = LEN1
                 ' UDL moment wL^2/2 per metre width, plus the facia weight acting at the tip with
                 ' lever arm L.
                 MOM1 = (TD1 * L1 ^ 2 / 2) + (FACIAW1 * FACIAH1 * FACIAUW1 * L1)
                 ' A factor of 1.5, with kN.m converted to N.mm.
-                Dim MUYKEY As Single = 1.5 * MOM1 * 1000000
+                Dim MU1 As Single = 1.5 * MOM1 * 1000000
                 d1 = DM1 - COVER1
-                MUBYD21 = MUYKEY / (1000 * d1 ^ 2)
+                MUBYD21 = MU1 / (1000 * d1 ^ 2)
                 ' Limiting xu/d from 0.0035 concrete strain and steel strain 0.87fy/200000 +
                 ' 0.002. For fy 415 this is 0.479.
                 Dim XU_MAX_BYD1 As Single = 0.0035 / (0.0055 + (0.87 * FY11 / 200000))
@@ -179,61 +179,61 @@ Partial Public Class FootingCalculator
         slabdesign1 = slabdesign1 & "M^" & Format(MOM1, "#0.00") & "^" & "MUB^" & Format(MUBYD21, "#0.000") & "^"
         slabdesign1 = slabdesign1 & "PT^" & Format(PTREQ, "#0.000") & "^" & "AST^" & Format(ast1, "##")
         Dim SAREA As Single
-        Dim AREA As Single
-        Dim DRDS As Integer
-        Dim AST As Single
-        ' Uses the first bar at or above DRD1 whose spacing, rounded down to 25 mm, reaches
+        Dim MBDIA As Single
+        Dim MSPC As Integer
+        Dim MSST As Single
+        ' Uses the first bar at or above MRD1 whose spacing, rounded down to 25 mm, reaches
         ' RSPMIN. A 10 mm bar with ast 393 gives 199.7, which rounds to 175.
         For J = 0 To 6
-            If RODDIA(J) >= DRD1 Then
-                AREA = RODDIA(J)
-                SAREA = 3.14 * (AREA ^ 2) / 4
-                AST = 1000 / (ast1 / SAREA)
-                DRDS = Int(AST / 25#)
-                DRDS = DRDS * 25
-                If DRDS >= RSPMIN Then Exit For
+            If RODDIA(J) >= MRD1 Then
+                MBDIA = RODDIA(J)
+                SAREA = 3.14 * (MBDIA ^ 2) / 4
+                MSST = 1000 / (ast1 / SAREA)
+                MSPC = Int(MSST / 25#)
+                MSPC = MSPC * 25
+                If MSPC >= RSPMIN Then Exit For
             End If
         Next
-        If DRDS > RSPMAX Then DRDS = RSPMAX
+        If MSPC > RSPMAX Then MSPC = RSPMAX
         Dim ASTDICH As Single
-        Dim DSARE As Single
-        Dim DDIA As Integer
+        Dim DBDIA As Single
+        Dim DSPC As Integer
         Dim DSST As Single
         For J = 0 To 6
-            If RODDIA(J) >= RDD1 Then
+            If RODDIA(J) >= DRD1 Then
                 ' Distribution steel is always 0.15% of 1000 x d1, whatever the main steel.
                 ASTDICH = 0.15 * 1000 * d1 / 100
-                DSARE = RODDIA(J)
-                SAREA = 3.14 * (DSARE ^ 2) / 4
+                DBDIA = RODDIA(J)
+                SAREA = 3.14 * (DBDIA ^ 2) / 4
                 DSST = 1000 / (ASTDICH / SAREA)
-                DDIA = Int(DSST / 25#)
-                DDIA = DDIA * 25
-                If DDIA >= DSPMIN Then Exit For
+                DSPC = Int(DSST / 25#)
+                DSPC = DSPC * 25
+                If DSPC >= DSPMIN Then Exit For
             End If
         Next
-        If DDIA > DSPMAX Then DDIA = DSPMAX
+        If DSPC > DSPMAX Then DSPC = DSPMAX
         Dim MRODD As Integer
         Dim DRRODD As Integer
-        MRODD = Int(AREA)
-        DRRODD = Int(DSARE)
+        MRODD = Int(MBDIA)
+        DRRODD = Int(DBDIA)
         If NP = 1 Then
-            Print(2, "MAIN RODS=#" & MRODD & "@" & DRDS & "(TOP)DIST RODS=#" & DRRODD & "@" & DDIA & "(TOP)" & vbLf)
-            Print(3, "MAIN RODS=" & "," & "#" & MRODD & "@" & DRDS & "(TOP)" & "," & "," & vbLf _
-                & "DIST RODS=" & "," & "#" & DRRODD & "@" & DDIA & "(TOP)" & "," & "," & vbLf)
+            Print(2, "MAIN RODS=#" & MRODD & "@" & MSPC & "(TOP)DIST RODS=#" & DRRODD & "@" & DSPC & "(TOP)" & vbLf)
+            Print(3, "MAIN RODS=" & "," & "#" & MRODD & "@" & MSPC & "(TOP)" & "," & "," & vbLf _
+                & "DIST RODS=" & "," & "#" & DRRODD & "@" & DSPC & "(TOP)" & "," & "," & vbLf)
             FileClose(2)
             FileClose(3)
         End If
 
 
-        Dim MRODS As Single = WIDTH_SPAN * 1000# / DRDS
+        Dim MRODS As Single = WIDTH_SPAN * 1000# / MSPC
         ' 0.00785 kg per mm2 per metre of bar, from 7850 kg/m3 steel. A 10 mm bar weighs 0.616
         ' kg/m.
-        Dim MROAREA As Single = 3.14 * (MRODD ^ 2) / 4 * 0.00785
-        Dim Matqty As Single = MRODS * LEN1 * 1.3 * MROAREA * 1.1 * max_aspect
-        Dim DISRODS As Single = LEN1 * 1000# / DDIA
-        Dim DISROAREA As Single = 3.14 * (DRRODD ^ 2) / 4 * 0.00785
-        Dim Matqty1 As Single = DISRODS * WIDTH_SPAN * 1.0 * DISROAREA * 1.1 * max_aspect
-        slabstr1 = Format(DM1, "####") & "^" + Format(MRODD, "####") & "^" + Format(DRDS, "####") & "^" + Format(DRRODD, "####") & "^" + Format(DDIA, "####") & "^" + Format(MRODD, "####") _
+        Dim MROWT As Single = 3.14 * (MRODD ^ 2) / 4 * 0.00785
+        Dim Matqty As Single = MRODS * LEN1 * 1.3 * MROWT * 1.1 * max_slope
+        Dim DISRODS As Single = LEN1 * 1000# / DSPC
+        Dim DISROWT As Single = 3.14 * (DRRODD ^ 2) / 4 * 0.00785
+        Dim Matqty1 As Single = DISRODS * WIDTH_SPAN * 1.0 * DISROWT * 1.1 * max_slope
+        slabstr1 = Format(DM1, "####") & "^" + Format(MRODD, "####") & "^" + Format(MSPC, "####") & "^" + Format(DRRODD, "####") & "^" + Format(DSPC, "####") & "^" + Format(MRODD, "####") _
          & "^" + Format(Matqty, "#.0") & "^" + Format(DRRODD, "####") & "^" + Format(Matqty1, "#.0") & "^"
         ' The design key pairs follow a semicolon. LX is present only when NP is 1.
         slabstr1 = slabstr1 & ";" & slabdesign1

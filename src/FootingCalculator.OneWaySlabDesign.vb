@@ -12,7 +12,7 @@ Partial Public Class FootingCalculator
         Dim aw(24) As Single
         Dim c As Single, D As Single, E As Single, f As Single, g As Single, h As Single, i As Single, j As Single, K As Single
         Dim L As Single, m As Single, n As Single, q As Single, r As Single, t As Single
-        Dim u As Single, v As Single, w As Single, y As Single, lx As Single, ly As Single, rx As Single, Id As Single, slbn As String
+        Dim u As Single, v As Single, w As Single, y As Single, lx As Single, ly As Single, rx As Single, ry As Single, slbn As String
         Dim s As String
         Dim AM As Single
         Dim AZ As Single
@@ -27,8 +27,8 @@ Partial Public Class FootingCalculator
         Dim xul As Single, mulim As Single, ptmax As Single, xud As Single, pt As Single, dd As Single
         Dim aq As Single, av As Single, area As Single, spc As Single, dd2 As Single
         Dim bb As Integer, bc As Integer, lama As Integer, lamd As Integer
-        Dim Qb As Single, Fctk As Single, Zb As Single, Mcr As Single, Es As Single, Fck As Single, mr As Single
-        Dim A As Single, B As Single, Cc As Single, X As Single, Z As Single, Ig As Single, CMD As Single
+        Dim Igr As Single, Fctk As Single, Zb As Single, Mcr As Single, Es As Single, Ec As Single, mr As Single
+        Dim A As Single, B As Single, Cc As Single, X As Single, Z As Single, Icr As Single, Ie As Single
         Dim DS As Single, FS As Single, Esc As Single, St As Single, Kc As Single, AE As Single, mc As Single, Mdl As Single
         Dim DP As Single, DL As Single, DSA As Single, DST As Single, DLA As Single, DLT As Single
         Dim NMS As Single, WMS As Single, PN As Single, NMD As Single, WMD As Single, PN1 As Single
@@ -68,15 +68,15 @@ Partial Public Class FootingCalculator
             lx = c
             ly = D
             rx = i / c
-            Id = j / D
-            K = Math.Max(rx, Id)
+            ry = j / D
+            K = Math.Max(rx, ry)
 
         Else
             lx = D
             ly = c
             rx = j / D
-            Id = i / c
-            K = Math.Max(rx, Id)
+            ry = i / c
+            K = Math.Max(rx, ry)
 
         End If
 
@@ -194,13 +194,13 @@ SKPDIA5:
         lamd = Int(av) '////VARIOUS DISTRIBUTION BAR DIAMETERS
 
         '///  CHECK FOR SHORT TERM DEFLECTION
-        Qb = 1000 * thk ^ 3 / 12
+        Igr = 1000 * thk ^ 3 / 12
         Fctk = 0.7 * Sqrt(t)
         Zb = thk / 2
-        Mcr = Fctk * Qb / Zb
+        Mcr = Fctk * Igr / Zb
         Es = 200000
-        Fck = 5000 * Sqrt(t)
-        mr = Es / Fck
+        Ec = 5000 * Sqrt(t)
+        mr = Es / Ec
         ' Steel provided by the chosen bar and spacing; 0.785 is π/4.
         dd = 0.785 * lama ^ 2 * (1000 / bb)
 
@@ -211,15 +211,15 @@ SKPDIA5:
         ' depth for a 1000 mm wide strip (b/2 = 500).
         X = (-B + Sqrt(B ^ 2 - (4 * A * Cc))) / (2 * A)
         Z = ed - X / 3
-        Ig = 1000 * X ^ 3 / 3 + mr * dd * (ed - X) ^ 2
-        If Ig > Qb Then Ig = Qb
+        Icr = 1000 * X ^ 3 / 3 + mr * dd * (ed - X) ^ 2
+        If Icr > Igr Then Icr = Igr
         ' Effective inertia uses the unfactored moment dm in N·mm and is capped at the gross value
-        ' Qb.
-        CMD = Ig / (1.2 - (Mcr / (dm * 1000000)) * (Z / ed) * (1 - X / ed))
-        If CMD > Qb Then CMD = Qb
-        ' 0.0130208 is 5/384. tl in kN/m² over a 1 m strip is N/mm, so with the span in mm and Fck
+        ' Igr.
+        Ie = Icr / (1.2 - (Mcr / (dm * 1000000)) * (Z / ed) * (1 - X / ed))
+        If Ie > Igr Then Ie = Igr
+        ' 0.0130208 is 5/384. tl in kN/m² over a 1 m strip is N/mm, so with the span in mm and Ec
         ' in N/mm² the result is in mm.
-        DS = 0.013020833333333334 * tl * (lx * 1000) ^ 4 / (Fck * CMD)
+        DS = 0.013020833333333334 * tl * (lx * 1000) ^ 4 / (Ec * Ie)
         If ai = 1 Or ai = 3 Then DS = DS * 0.4
 
         ' pt is replaced by the percentage actually provided, so the 0.05% steps start from the
@@ -233,20 +233,20 @@ SKPDIA5:
         AE = Kc * St * (lx * 1000) ^ 2
 
         If ai = 1 Or ai = 3 Then AE = AE * 0.4
-        ' Long-term modulus Fck/2.6 for the creep case.
-        mc = Fck / 2.6
+        ' Long-term modulus Ec/2.6 for the creep case.
+        mc = Ec / 2.6
         mr = Es / mc
         A = 500
         B = mr * dd
         Cc = -mr * dd * ed
         X = (-B + Sqrt(B ^ 2 - (4 * A * Cc))) / (2 * A)
         Z = ed - X / 3
-        Ig = 1000 * X ^ 3 / 3 + mr * dd * (ed - X) ^ 2
-        If Ig > Qb Then Ig = Qb
+        Icr = 1000 * X ^ 3 / 3 + mr * dd * (ed - X) ^ 2
+        If Icr > Igr Then Icr = Igr
         Mdl = (dl1 * lx ^ 2 / 8) * 1000000
-        CMD = Ig / (1.2 - (Mcr / Mdl) * (Z / ed) * (1 - X / ed))
-        If CMD > Qb Then CMD = Qb
-        DP = 0.013020833333333334 * dl1 * (lx * 1000) ^ 4 / (Fck * CMD)
+        Ie = Icr / (1.2 - (Mcr / Mdl) * (Z / ed) * (1 - X / ed))
+        If Ie > Igr Then Ie = Igr
+        DP = 0.013020833333333334 * dl1 * (lx * 1000) ^ 4 / (Ec * Ie)
         DL = DP * 1.6
         If ai = 1 Or ai = 3 Then
             DP = DP * 0.4

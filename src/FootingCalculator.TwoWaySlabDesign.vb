@@ -216,18 +216,18 @@ Partial Public Class FootingCalculator
 
         'SLAB SPECS
 
-        Dim LO As Single, L1 As Single, L2 As Single, L3 As Single, LSD As Single, LLD As Single, NLOOP3 As Single
+        Dim L0 As Single, L1 As Single, L2 As Single, L3 As Single, LSD As Single, LLD As Single, FRAC As Single
         Dim MX1 As Single, MY1 As Single, TLOAD As Single
         Dim P1 As Single, P2 As Single
         Dim ER As Single, NLOOP1 As Integer, NLOOP2 As Integer, NC As Integer
-        Dim BWID As Integer, BHIGH As Integer, I As Integer
-        Dim BL As Single, BND As Single, BSP As Single, BNOBARS As Integer
+        Dim SDIA As Integer, LDIA As Integer, I As Integer
+        Dim BL As Single, BND As Single, BSP As Single, LSPACING As Integer
         Dim LNTP As Single, LLDA As Single
-        Dim MX1P As Single, MY1P As Single, DMN As Single, DM1A As Single, EDG As Single, PDEST4 As Single, EPS As Single, PDEST6 As Single, AST1 As Single
+        Dim MX1P As Single, MY1P As Single, DMN As Single, DM1A As Single, EDG As Single, PDEST4 As Single, XUL As Single, PDEST6 As Single, PTMAX As Single
         Dim XUR As Single, PSTEEL As Single, ACRR As Single, AL As Single, SPACING As Integer, BAR As Single
-        Dim ILG As Single, FCR As Single, YC As Single, MCR As Single, M3 As Single, FCM As Single, MM3 As Single, EB As Single
+        Dim ILG As Single, FCR As Single, YC As Single, MCR As Single, ES As Single, EC As Single, MM3 As Single, EB As Single
         Dim PM1 As Single, QM1 As Single, XUIT1 As Single, XUIT3 As Single, ICR As Single, Ie As Single
-        Dim DISPL1 As Single, SH As Single, CUR2 As Single, DELFS6 As Single, DISPL2 As Single, CON3 As Single, Mcrac As Single, DISPL3 As Single, DISPL4 As Single
+        Dim DISPL1 As Single, SH As Single, CUR2 As Single, DELFS6 As Single, DISPL2 As Single, CON3 As Single, MDL As Single, DISPL3 As Single, DISPL4 As Single
         Dim DCHK As Single, TINSP As Single, DCHK1 As Single, LLNPR As Single
 
         ' Channels 2 and 3 are opened and later closed only when NP = 1. The CSV name is
@@ -240,27 +240,27 @@ Partial Public Class FootingCalculator
         Dim STR As String
         ' The sides are paired as opposites, so the points must go around the slab in order.
         ' The longer side of each pair is taken.
-        LO = Dist3d(pt1, pt2)
+        L0 = Dist3d(pt1, pt2)
         L1 = Dist3d(pt2, pt3)
         L2 = Dist3d(pt3, pt4)
         L3 = Dist3d(pt4, pt1)
-        LSD = Math.Max(LO, L2)
+        LSD = Math.Max(L0, L2)
         LLD = Math.Max(L1, L3)
         LNTP = Min(LSD, LLD)
         LLDA = Math.Max(LSD, LLD)
-        LO = Dist2d(pt1, pt2)
+        L0 = Dist2d(pt1, pt2)
         L1 = Dist2d(pt2, pt3)
         L2 = Dist2d(pt3, pt4)
         L3 = Dist2d(pt4, pt1)
-        LSD = Math.Max(LO, L2)
+        LSD = Math.Max(L0, L2)
         LLD = Math.Max(L1, L3)
-        LO = Min(LSD, LLD)
+        L0 = Min(LSD, LLD)
         L1 = Math.Max(LSD, LLD)
         Dim LX, LY, P5, TL1, TL2 As Single
         Dim I21 As Integer, AOR As Single
-        LX = LO
+        LX = L0
         LY = L1
-        P5 = LNTP / LO
+        P5 = LNTP / L0
         TL1 = LLDA / L1
         ' Each ratio is a span's Dist3d length over its Dist2d length, for example 4.12/4.00 =
         ' 1.03. AOR, the larger one, scales dead load and bar weights.
@@ -331,7 +331,7 @@ LABSTL:
 BOX3:
                 ' LX is the shorter span, so BND is at least 1 and on this branch at most 2. A
                 ' bracket is therefore always found with I ≤ 7. For example, BND = 1.15 gives
-                ' I = 2 and NLOOP3 = 0.5, and case 1 gives MX1 = 0.037 + 0.5·0.006 = 0.040.
+                ' I = 2 and FRAC = 0.5, and case 1 gives MX1 = 0.037 + 0.5·0.006 = 0.040.
                 If BND >= SFSC(I) And BND <= SFSC(I + 1) Then GoTo BOX4
                 I += 1
                 If I <= 7 Then GoTo BOX3
@@ -340,9 +340,9 @@ BOX4:
                 NLOOP2 = I + 1
 
                 'Linear Interpolation
-                NLOOP3 = (BND - SFSC(NLOOP1)) / (SFSC(NLOOP2) - SFSC(NLOOP1))
-                MX1 = XLYKBYLX(I21, NLOOP1) + NLOOP3 * (XLYKBYLX(I21, NLOOP2) - XLYKBYLX(I21, NLOOP1))
-                MY1 = XLYKBYLX(NC, NLOOP1) + NLOOP3 * (XLYKBYLX(NC, NLOOP2) - XLYKBYLX(NC, NLOOP1))
+                FRAC = (BND - SFSC(NLOOP1)) / (SFSC(NLOOP2) - SFSC(NLOOP1))
+                MX1 = XLYKBYLX(I21, NLOOP1) + FRAC * (XLYKBYLX(I21, NLOOP2) - XLYKBYLX(I21, NLOOP1))
+                MY1 = XLYKBYLX(NC, NLOOP1) + FRAC * (XLYKBYLX(NC, NLOOP2) - XLYKBYLX(NC, NLOOP1))
                 P1 = XLYKBYLX(I21, 9)
                 P2 = XLYKBYLX(NC, 9)
 
@@ -367,11 +367,11 @@ BOX4:
             EDG = TN - cover
             PDEST4 = DMN / (1000 * Pow(EDG, 2))
             ' Limiting xu/d uses concrete strain 0.0035 and steel strain 0.002 + 0.87fy/Es; fy
-            ' = 415 gives EPS = 0.479. PDEST6 is then the limiting Mu/bd², about 0.138·fck.
-            ' AST1 is the matching steel percentage, 0.955% at fck = 20.
-            EPS = 0.0035 / (0.0055 + 0.87 * fy1 / 200000)
-            PDEST6 = 0.36 * EPS * (1 - 0.416 * EPS) * fck
-            AST1 = PDEST6 * 100 / (0.87 * fy1 * (1 - 0.416 * EPS))
+            ' = 415 gives XUL = 0.479. PDEST6 is then the limiting Mu/bd², about 0.138·fck.
+            ' PTMAX is the matching steel percentage, 0.955% at fck = 20.
+            XUL = 0.0035 / (0.0055 + 0.87 * fy1 / 200000)
+            PDEST6 = 0.36 * XUL * (1 - 0.416 * XUL) * fck
+            PTMAX = PDEST6 * 100 / (0.87 * fy1 * (1 - 0.416 * XUL))
             ' A section needing more than the limiting moment is rejected and the next
             ' thickness is tried. If no entry passes, the loop ends and later steps use the TN
             ' and PDEST4 last assigned.
@@ -411,9 +411,9 @@ NEXTJ:
         FCR = 0.7 * Sqrt(fck)
         YC = TN / 2
         MCR = FCR * ILG / YC
-        M3 = 200000 '   MODULUS OF ELASTICITY OF STEEL
-        FCM = 5000 * Sqrt(fck)
-        MM3 = M3 / FCM
+        ES = 200000 '   MODULUS OF ELASTICITY OF STEEL
+        EC = 5000 * Sqrt(fck)
+        MM3 = ES / EC
         ' The area of the bars provided replaces the required area for all deflection work; 8
         ' mm bars at 250 give 0.785·64·4 = 201 mm².
         ACRR = 0.785 * Pow(BL, 2) * (1000.0 / SPACING)
@@ -432,7 +432,7 @@ NEXTJ:
         If Ie > ILG Then Ie = ILG ' Take lower MIN Value Effective Moment of inertia
 
         'INSTANTHIC EXCLUDING SHRINK'
-        DISPL1 = 0.013020833333333334 * (MX1 / 0.125) * TLOAD * Pow((LX * 1000#), 4) / (FCM * Ie)
+        DISPL1 = 0.013020833333333334 * (MX1 / 0.125) * TLOAD * Pow((LX * 1000#), 4) / (EC * Ie)
         If Not (N = 9 Or N = 6) Then DISPL1 = DISPL1 * 0.3
 
         'DEFLECTION DUE TO SHRINK'
@@ -446,8 +446,8 @@ NEXTJ:
         If Not (N = 9 Or N = 6) Then DISPL2 = DISPL2 * 0.3
 
         'LONG TERM CHK DEFL FOR LOAD
-        CON3 = FCM / 2.6
-        MM3 = M3 / CON3
+        CON3 = EC / 2.6
+        MM3 = ES / CON3
         EB = 500
         PM1 = MM3 * ACRR
         QM1 = -MM3 * ACRR * EDG
@@ -457,12 +457,12 @@ NEXTJ:
         If ICR > ILG Then ICR = ILG
         ' TL1 now holds the dead load set in the thickness loop, no longer a span ratio. So
         ' this is the moment without live load.
-        Mcrac = (MX1P * TL1 / TLOAD) * 1000000.0
-        Ie = ICR / (1.2 - (MCR / Mcrac) * ((XUIT3 / EDG)) * (1 - XUIT1 / EDG))
+        MDL = (MX1P * TL1 / TLOAD) * 1000000.0
+        Ie = ICR / (1.2 - (MCR / MDL) * ((XUIT3 / EDG)) * (1 - XUIT1 / EDG))
         If Ie > ILG Then Ie = ILG ' Take lower MIN Value effective Moment of inertia
 
         'INSTANTHIC OF LL AND DEAD'
-        DISPL3 = 0.013020833333333334 * (MX1 / 0.125) * TL1 * Pow((LX * 1000#), 4) / (FCM * Ie)
+        DISPL3 = 0.013020833333333334 * (MX1 / 0.125) * TL1 * Pow((LX * 1000#), 4) / (EC * Ie)
 
         'CREEP OF CONCRETE FOR TOTAL LOAD'
         DISPL4 = DISPL3 * 1.6
@@ -486,10 +486,10 @@ NEXTJ:
         If Not (TINSP > DCHK Or LLNPR > DCHK1) Then GoTo BOXHGH
         ' At the largest listed thickness, where no thicker one is left, the design ends with the
         ' steel provided.
-        If TN >= SD(24) And CSng(PSTEEL + 0.05) > AST1 Then GoTo BOXHGH
+        If TN >= SD(24) And CSng(PSTEEL + 0.05) > PTMAX Then GoTo BOXHGH
         NLOOP = NLOOP + 1
         PSTEEL = PSTEEL + 0.05
-        If PSTEEL > AST1 Then
+        If PSTEEL > PTMAX Then
             stk = TN + 5
             GoTo LABSTL
         End If
@@ -514,7 +514,7 @@ BOXHGH:
 
         MY1P = MX1P
         BAR = BL
-        BNOBARS = SPACING
+        LSPACING = SPACING
         GoTo BOXHGH3
 
 BOXHGH2:
@@ -533,15 +533,15 @@ BOXHGH2:
             BAR = STARR(I)
             AL = 3.14 * Pow(BAR, 2) / 4
             BSP = 1000 / (ACRR / AL)
-            ' BNOBARS holds a spacing in mm, rounded down to 25.
-            BNOBARS = Int(BSP / 25.0)
-            BNOBARS = BNOBARS * 25
-            If BNOBARS < dspmin Then GoTo NEXTO3
+            ' The long-span spacing is rounded down to a multiple of 25 mm.
+            LSPACING = Int(BSP / 25.0)
+            LSPACING = LSPACING * 25
+            If LSPACING < dspmin Then GoTo NEXTO3
             Exit For
 NEXTO3:
         Next
 
-        If BNOBARS > dspmax Then BNOBARS = dspmax
+        If LSPACING > dspmax Then LSPACING = dspmax
 
 BOXHGH3:
         If NP = 1 Then
@@ -554,11 +554,11 @@ BOXHGH3:
         STR = STR & "MY^" & Format(MY1P, "#0.00") & "^" & "MUY^" & Format(PDEST4, "#0.000") & "^"
         STR = STR & "PT^" & Format(PSTEEL, "#0.000") & "^" & "AST^" & Format(ACRR, "##")
 
-        BWID = Int(BL)
-        BHIGH = Int(BAR)
+        SDIA = Int(BL)
+        LDIA = Int(BAR)
         If NP = 1 Then
-            Print(2, "SHORT SPAN RODS=" & "#" & BWID & "@" & SPACING & "LONG SPAN RODS=" & "#" & BHIGH & "@" & BNOBARS & vbLf)
-            Print(3, "SHORT SPAN RODS=,#" & BWID & "@" & SPACING & ",," & vbLf & "LONG SPAN RODS=,#" & BHIGH & "@" & BNOBARS & ",," & vbLf)
+            Print(2, "SHORT SPAN RODS=" & "#" & SDIA & "@" & SPACING & "LONG SPAN RODS=" & "#" & LDIA & "@" & LSPACING & vbLf)
+            Print(3, "SHORT SPAN RODS=,#" & SDIA & "@" & SPACING & ",," & vbLf & "LONG SPAN RODS=,#" & LDIA & "@" & LSPACING & ",," & vbLf)
             If NLOOP > 0 Then Print(2, "Reinforcement increased due to delection check" & vbLf)
             FileClose(2)
             FileClose(3)
@@ -567,7 +567,7 @@ BOXHGH3:
         Dim BCL, BOL, PSB, PSB1 As Single
         BCL = LY * 1000# / SPACING
         ' Area in mm² times 0.00785 gives kg per metre; 8 mm gives 0.394 kg/m.
-        BOL = 3.14 * Pow(BWID, 2) / 4 * 0.00785        'weight of one metre length
+        BOL = 3.14 * Pow(SDIA, 2) / 4 * 0.00785        'weight of one metre length
         PSB = BCL * LX * 1.3 * BOL * 1.1 * AOR
 
 
@@ -576,8 +576,8 @@ BOXHGH3:
         BCL = LY * 0.5 * 1000 / 200
         PSB = PSB + BCL * LX * BOL * AOR
 
-        BCL = LX * 1000# / BNOBARS
-        BOL = 3.14 * Pow(BHIGH, 2) / 4 * 0.00785        'weight of one metre length
+        BCL = LX * 1000# / LSPACING
+        BOL = 3.14 * Pow(LDIA, 2) / 4 * 0.00785        'weight of one metre length
         PSB1 = BCL * LY * 1.3 * BOL * 1.1 * AOR
 
 
@@ -586,11 +586,11 @@ BOXHGH3:
 
         ' Field order is TN, short bar, spacing, long bar, spacing, short bar, its weight,
         ' long bar, its weight, then ";" and STR.
-        slabstr1 = Format(TN, "####") & "^" & Format(BWID, "####") & "^" & Format(SPACING, "####") & "^" &
-            Format(BHIGH, "####") & "^" & Format(BNOBARS, "####") & "^" &
-            Format(BWID, "####") & "^" &
+        slabstr1 = Format(TN, "####") & "^" & Format(SDIA, "####") & "^" & Format(SPACING, "####") & "^" &
+            Format(LDIA, "####") & "^" & Format(LSPACING, "####") & "^" &
+            Format(SDIA, "####") & "^" &
             Format(PSB, "#.0") & "^" &
-            Format(BHIGH, "####") & "^" &
+            Format(LDIA, "####") & "^" &
             Format(PSB1, "#.0") & "^"
 
         slabstr1 = slabstr1 & ";" & STR
