@@ -90,7 +90,7 @@ Partial Public Class FootingCalculator
         BeamForm.Show()
         Dim P0, P1, [OR], OR1, LR, SSC, EEC As String
         Dim LUP1, LUP2 As Single
-        Dim BNID1, newORs As String
+        Dim HALVE1, TAG1 As String
         Dim DIR1 As Boolean = False
         Dim doc1 As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db1 As Database = doc1.Database
@@ -107,7 +107,7 @@ Partial Public Class FootingCalculator
         PPRES = doc1.Editor.GetPoint(ppor)
         If PPRES.Status = PromptStatus.Cancel Then Return
         Dim P2 As Point3d = PPRES.Value
-        OR1 = BeamForm.LRNAME.ToString
+        OR1 = BeamForm.LRNAME
         ' The layer is made current before the line is created, so SetDatabaseDefaults places the
         ' line on it.
         SetLayer(OR1)
@@ -128,7 +128,7 @@ Partial Public Class FootingCalculator
         P1 = BeamForm.DBM.ToString
         If BeamForm.SPS = True Then SSC = 1 Else SSC = 0
         If BeamForm.EPS = True Then EEC = 1 Else EEC = 0
-        If BeamForm.SSC = True Then BNID1 = 1 Else BNID1 = 0
+        If BeamForm.SSC = True Then HALVE1 = 1 Else HALVE1 = 0
         ' Whenever the start support flag is 0, the line is drawn from the picked end to the
         ' picked start and the flags are stored as 1 and 0, whatever the end flag was. A stored
         ' beam therefore always has its supported end at StartPoint.
@@ -138,7 +138,7 @@ Partial Public Class FootingCalculator
         End If
         ' The tag is "BEAM^width^depth^startflag^endflag^flag^" with a trailing caret, for example
         ' "BEAM^230^450^1^0^0^". BMCH relies on width and depth being fields 2 and 3.
-        newORs = "BEAM" & "^" & P0 & "^" & P1 & "^" & SSC & "^" & EEC & "^" & BNID1 & "^"
+        TAG1 = "BEAM" & "^" & P0 & "^" & P1 & "^" & SSC & "^" & EEC & "^" & HALVE1 & "^"
         Dim acTrans1 As Autodesk.AutoCAD.DatabaseServices.Transaction
         Dim acline As Autodesk.AutoCAD.DatabaseServices.Line
         acTrans1 = db1.TransactionManager.StartTransaction()
@@ -163,7 +163,7 @@ Partial Public Class FootingCalculator
         LINEREF = acTrans1.GetObject(acline.ObjectId, OpenMode.ForWrite)
 
         resbb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
-        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, newORs))
+        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, TAG1))
         LINEREF.XData = resbb
         acTrans1.Commit()
 
@@ -172,9 +172,9 @@ Partial Public Class FootingCalculator
     Sub COLUMN()
         ColumnForm.Show()
         Dim P0, P1, [OR], OR1, LR As String
-        Dim LUP1, LUP2, SE1, SE2, lup3, ang1 As Single
+        Dim LUP1, LUP2, SE1, SE2, DIA1, ang1 As Single
         Dim newORs As String
-        Dim BNID1, newORs1 As String
+        Dim SHAPE1, TAG1 As String
 
         Dim doc1 As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim db1 As Database = doc1.Database
@@ -191,12 +191,12 @@ Partial Public Class FootingCalculator
         LUP2 = ColumnForm.Elev2
 
         If ColumnForm.Panel1 = True Then
-            BNID1 = "R"
+            SHAPE1 = "R"
             SE1 = ColumnForm.DCX.ToString
             SE2 = ColumnForm.DCY.ToString
         Else
-            BNID1 = "C"
-            lup3 = ColumnForm.DCD.ToString
+            SHAPE1 = "C"
+            DIA1 = ColumnForm.DCD.ToString
         End If
         SetLayer(OR1)
         RegApp("VALLETRO")
@@ -207,11 +207,11 @@ Partial Public Class FootingCalculator
         Dim p22 As New Point3d(p11.X, p11.Y, LUP2)
         ' A rectangular tag has one more field than a circular one, so field 2 ("R" or "C") must
         ' be read before the size fields are indexed.
-        If BNID1 = "R" Then
-            newORs1 = "COLUMN" & "^" & "R" & "^" & SE1 & "^" & SE2 & "^" & ang1 & "^"
+        If SHAPE1 = "R" Then
+            TAG1 = "COLUMN" & "^" & "R" & "^" & SE1 & "^" & SE2 & "^" & ang1 & "^"
         Else
 
-            newORs1 = "COLUMN" & "^" & "C" & "^" & lup3 & "^" & ang1 & "^"
+            TAG1 = "COLUMN" & "^" & "C" & "^" & DIA1 & "^" & ang1 & "^"
         End If
         Dim acTrans1 As Autodesk.AutoCAD.DatabaseServices.Transaction
         Dim acline As Autodesk.AutoCAD.DatabaseServices.Line
@@ -233,7 +233,7 @@ Partial Public Class FootingCalculator
         acTrans1 = db1.TransactionManager.StartTransaction()
         LINEREF = acTrans1.GetObject(acline.ObjectId, OpenMode.ForWrite)
         resbb.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))
-        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, newORs1))
+        resbb.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, TAG1))
         LINEREF.XData = resbb
         acTrans1.Commit()
     End Sub

@@ -19,7 +19,7 @@ Partial Public Class FootingCalculator
     <CommandMethod("RESLAB")>
     Public Sub RESLAB()
         pfslabinput.Show()
-        Dim DXFNAME, MSG1, room, typ As String, KL, LN, BC As Integer, LX, LY, PLX, PLY, RATIO As Single
+        Dim DXFNAME, MSG1, OUTFILE, typ As String, KL, LN, BC As Integer, LX, LY, PLX, PLY, RATIO As Single
         Dim P1, P2, P3, P4 As Point3d
         Dim MSG As String = ""
         Dim ACADDOC As Document = Core.Application.DocumentManager.MdiActiveDocument
@@ -28,7 +28,7 @@ Partial Public Class FootingCalculator
         ' The output name is the drawing name up to and including its last dot, plus OUT. For
         ' example, plan.dwg gives plan.OUT, and a name without a dot gives just OUT.
         LN = InStrRev(MSG1, ".", -1, CompareMethod.Text)
-        room = Left(MSG1, LN) & "OUT"
+        OUTFILE = Left(MSG1, LN) & "OUT"
         Dim userSelection As PromptSelectionResult = ACADDOC.Editor.GetSelection()        ' request for objects to be selected in the drawing area
         If userSelection.Status <> PromptStatus.OK Then Exit Sub
         Dim selectionSet As SelectionSet = userSelection.Value
@@ -36,7 +36,7 @@ Partial Public Class FootingCalculator
         ssCount = selectionSet.Count
         Dim KAL As Integer, AN As DBObject
         Dim sSet(ssCount) As SelectedObject
-        Dim rbRead(1) As Object, rbWrite(1) As Object
+        Dim rbName(1) As Object, rbData(1) As Object
         Dim acTrans1 As Transaction = acCurDb1.TransactionManager.StartTransaction()
         For KAL = 0 To ssCount - 1
             sSet(KAL) = selectionSet.Item(KAL)
@@ -44,10 +44,10 @@ Partial Public Class FootingCalculator
             If DXFNAME = "3DFACE" Then
                 AN = acTrans1.GetObject(sSet(KAL).ObjectId, OpenMode.ForRead)
                 Dim Face1 As Face = AN
-                GETEXTDATA(AN, rbRead, rbWrite, "VALLETRO")
+                GETEXTDATA(AN, rbName, rbData, "VALLETRO")
                 ' Only faces whose VALLETRO record starts with SLAB are reclassed. Other faces
                 ' are left untouched.
-                If NthField(rbWrite(1), 1, "^") = "SLAB" Then
+                If NthField(rbData(1), 1, "^") = "SLAB" Then
                     P1 = Face1.GetVertexAt(0)
                     P2 = Face1.GetVertexAt(1)
                     P3 = Face1.GetVertexAt(2)
@@ -60,8 +60,8 @@ Partial Public Class FootingCalculator
                     P4 = New Point3d(Format(P4.X, "#.000"), Format(P4.Y, "#.000"), Format(P4.Z, "#.000"))
                     ' Only the part before ';' is kept. MSG starts as the slab's own design
                     ' results, which a redesign below replaces; a cantilever keeps them.
-                    typ = NthField(rbWrite(1), 1, ";")
-                    MSG = Mid(rbWrite(1), Len(typ) + 2)
+                    typ = NthField(rbData(1), 1, ";")
+                    MSG = Mid(rbData(1), Len(typ) + 2)
                     ' Spans use the longer of each pair of opposite edges. An out-of-square
                     ' panel with edge 1-2 = 4.0 and edge 3-4 = 4.2 gets LX = 4.2.
                     LX = Dist2d(P1, P2)
@@ -78,7 +78,7 @@ Partial Public Class FootingCalculator
                         If RATIO > 2.0 Then
                             DXFNAME = NthField(typ, 3, "^")
                             If DXFNAME = "O" Then
-                                OSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                OSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                             If DXFNAME = "T" Then
                                 ' Rebuilds the record as one-way: field 3 becomes O, and the
@@ -94,12 +94,12 @@ Partial Public Class FootingCalculator
                                 ' Cuts the record after field 6 and writes the new boundary
                                 ' code as field 7.
                                 typ = NthFieldPrefix(typ, 6, "^") & BC & "^"
-                                OSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                OSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                         Else
                             DXFNAME = NthField(typ, 3, "^")
                             If DXFNAME = "T" Then
-                                TSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                TSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                             If DXFNAME = "O" Then
                                 ' Rebuilds the record as two-way, keeping the slab number and
@@ -111,7 +111,7 @@ Partial Public Class FootingCalculator
                                 ' to 4 (two adjacent edges discontinuous).
                                 If KL = 2 Then BC = 9 Else BC = 4
                                 typ = NthFieldPrefix(typ, 6, "^") & BC & "^"
-                                TSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                TSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                         End If
                     Else
@@ -119,7 +119,7 @@ Partial Public Class FootingCalculator
                         If RATIO > 2.0 Then
                             DXFNAME = NthField(typ, 3, "^")
                             If DXFNAME = "O" Then
-                                OSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                OSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                             If DXFNAME = "T" Then
                                 ' Same code mapping as the matching branch above.
@@ -128,18 +128,18 @@ Partial Public Class FootingCalculator
                                 If KL = 9 Then BC = 2
                                 If KL < 9 Then BC = 1
                                 typ = NthFieldPrefix(typ, 6, "^") & BC & "^"
-                                OSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                OSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                         Else
                             DXFNAME = NthField(typ, 3, "^")
-                            If DXFNAME = "T" Then TSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                            If DXFNAME = "T" Then TSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             If DXFNAME = "O" Then
                                 ' Same code mapping as the matching branch above.
                                 typ = "SLAB^" & NthField(typ, 2, "^") & "^T^" & NthFieldRemainder(typ, 4, "^")
                                 KL = NthField(typ, 7, "^")
                                 If KL = 2 Then BC = 9 Else BC = 4
                                 typ = NthFieldPrefix(typ, 6, "^") & BC & "^"
-                                TSLAB(P1, P2, P3, P4, typ, 1, room, MSG)
+                                TSLAB(P1, P2, P3, P4, typ, 1, OUTFILE, MSG)
                             End If
                         End If
                     End If
@@ -168,17 +168,17 @@ Partial Public Class FootingCalculator
     <CommandMethod("SLAB")>
     Public Sub SLAB()
         pfslabinput.Show() '' showing the  slab input form
-        Dim R, DX, DY As Single, C As String = ""
+        Dim LP1, LL1, FF1 As Single, C As String = ""
         Dim ACADDOC As Document = Core.Application.DocumentManager.MdiActiveDocument
         Dim acCurDb1 As Database = ACADDOC.Database
         Dim acTrans As Transaction
         Dim acBlkTbl As BlockTable, acBlkTblRec As BlockTableRecord
         Dim S2 As String
-        Dim Rm, MSG1, MSG, B1 As String, LN, M As Int32
+        Dim OUTFILE, MSG1, MSG, B1 As String, LN, M As Int32
         MSG = ""
         MSG1 = ACADDOC.Name
         LN = InStrRev(MSG1, ".", -1, CompareMethod.Text)
-        Rm = Left(MSG1, LN) & "OUT"
+        OUTFILE = Left(MSG1, LN) & "OUT"
         Dim ptA As PromptPointResult, ptB As PromptPointResult, ptC As PromptPointResult, ptD As PromptPointResult
         ' Corner order matters. RESLAB measures edges 1-2 and 3-4 as one span and 2-3 and 4-1
         ' as the other, and the cantilever boundary codes name edges by these point pairs.
@@ -209,10 +209,10 @@ Partial Public Class FootingCalculator
         If ps1.Status = PromptStatus.Cancel Then Exit Sub
         S2 = UCase(ps1.StringResult)
         ' The values ll, ff and lp from the input form become fields 4, 5 and 6 of the record.
-        B1 = pfslabinput.LRNAME.ToString
-        DX = pfslabinput.ll
-        DY = pfslabinput.ff
-        R = pfslabinput.lp
+        B1 = pfslabinput.LRNAME
+        LL1 = pfslabinput.ll
+        FF1 = pfslabinput.ff
+        LP1 = pfslabinput.lp
         SetLayer(B1)   '''SETTING LAYER PRESENT IN B1 VARIABLE(INTERIOR SEPERATE LAYER
         ' The XData below is written under this application name, which must be registered in
         ' the drawing before use.
@@ -288,18 +288,18 @@ Partial Public Class FootingCalculator
         acTrans.Commit()
         If S2 = "O" Then           ' for oneway or cantilever slab call suitable subroutine
             ' For example, slab 12, one-way, boundary code 1 gives SLAB^12^O^ll^ff^lp^1^.
-            C = "SLAB" & "^" & M & "^" & S2 & "^" & DX & "^" & DY & "^" & R & "^" & c9 & "^" ' build the expression to wirte in databse
-            OSLAB(A1, B11, C1, D1, C, 1, Rm, MSG)
+            C = "SLAB" & "^" & M & "^" & S2 & "^" & LL1 & "^" & FF1 & "^" & LP1 & "^" & c9 & "^" ' build the expression to wirte in databse
+            OSLAB(A1, B11, C1, D1, C, 1, OUTFILE, MSG)
             C = C & ";" & MSG
         End If
         If S2 = "T" Then
-            C = "SLAB" & "^" & M & "^" & S2 & "^" & DX & "^" & DY & "^" & R & "^" & c9 & "^"
-            TSLAB(A1, B11, C1, D1, C, 1, Rm, MSG)
+            C = "SLAB" & "^" & M & "^" & S2 & "^" & LL1 & "^" & FF1 & "^" & LP1 & "^" & c9 & "^"
+            TSLAB(A1, B11, C1, D1, C, 1, OUTFILE, MSG)
             C = C & ";" & MSG
         End If
         If S2 = "C" Then
-            C = "SLAB" & "^" & M & "^" & S2 & "^" & DX & "^" & DY & "^" & R & "^" & c9 & "^" & D2 & "^" & D3 & "^" & D4 & "^"
-            CSLAB(A1, B11, C1, D1, C, 1, Rm, MSG)
+            C = "SLAB" & "^" & M & "^" & S2 & "^" & LL1 & "^" & FF1 & "^" & LP1 & "^" & c9 & "^" & D2 & "^" & D3 & "^" & D4 & "^"
+            CSLAB(A1, B11, C1, D1, C, 1, OUTFILE, MSG)
             C = C & ";" & MSG
         End If
         Dim xDscrptr As New ResultBuffer()
@@ -324,7 +324,7 @@ Partial Public Class FootingCalculator
         ssCount = selectionSet.Count
         Dim KAL As Integer, AN As DBObject, DXFNAME As String, S1 As String
         Dim sSet(ssCount) As SelectedObject
-        Dim rbRead(1) As Object, rbWrite(1) As Object, P1, P2 As Point3d
+        Dim rbName(1) As Object, rbData(1) As Object, P1, P2 As Point3d
         S1 = InputBox("Enter new Column type" & vbLf & "<R>ectangular/<C>ircular" & vbLf)
         Dim S2 As String
         S2 = UCase(S1)
@@ -356,14 +356,14 @@ Partial Public Class FootingCalculator
                 P1 = New Point3d(Format(PP.X, "#0.000"), Format(PP.Y, "#0.000"), Format(PP.Z, "#0.000"))
                 P2 = New Point3d(Format(PP1.X, "#0.000"), Format(PP1.Y, "#0.000"), Format(PP1.Z, "#0.000"))
 
-                GETEXTDATA(AN, rbRead, rbWrite, "VALLETRO")
-                If NthField(rbWrite(1), 1, "^") = "COLUMN" Then
+                GETEXTDATA(AN, rbName, rbData, "VALLETRO")
+                If NthField(rbData(1), 1, "^") = "COLUMN" Then
                     ' The old size takes fields 3-4 for rectangular and field 3 for circular,
                     ' so only the fields after it are copied behind the new prefix. For
                     ' example, COLUMN^R^300^450^rest changed to circular 400 becomes
                     ' COLUMN^C^400^rest.
-                    If NthField(rbWrite(1), 2, "^") = "R" Then H2 = H1 & NthFieldRemainder(rbWrite(1), 5, "^")
-                    If NthField(rbWrite(1), 2, "^") = "C" Then H2 = H1 & NthFieldRemainder(rbWrite(1), 4, "^")
+                    If NthField(rbData(1), 2, "^") = "R" Then H2 = H1 & NthFieldRemainder(rbData(1), 5, "^")
+                    If NthField(rbData(1), 2, "^") = "C" Then H2 = H1 & NthFieldRemainder(rbData(1), 4, "^")
                     AN.UpgradeOpen()
                     Dim xDscrptr1 As New ResultBuffer()
                     xDscrptr1.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "VALLETRO"))

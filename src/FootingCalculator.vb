@@ -54,7 +54,7 @@ Partial Public Class FootingCalculator
         hw1 = pffacia.hw1.ToString
         hw2 = pffacia.hw2.ToString
         ww = pffacia.ww.ToString
-        Dim LRNAME As String = pffacia.LRNAME.ToString
+        Dim LRNAME As String = pffacia.LRNAME
         SetLayer(LRNAME)
         ' The application name must be registered before a 1001 group naming it can be attached.
         RegApp("VALLETRO")
