@@ -83,9 +83,8 @@ Partial Public Class FootingCalculator
                 ' and the 0.001 tolerances below compare rounded values.
                 Dim zz1 As New Point3d(Format(z1.X, "#0.000"), Format(z1.Y, "#0.000"), Format(z1.Z, "#0.000"))
                 Dim zz2 As New Point3d(Format(z2.X, "#0.000"), Format(z2.Y, "#0.000"), Format(z2.Z, "#0.000"))
-                Dim CKX As String = "VALLETRO"
 
-                GETEXTDATA(Obj, Entx, Enty, CKX)
+                GETEXTDATA(Obj, Entx, Enty, "VALLETRO")
                 If NthField(Enty(1), 1, "^") = "BEAM" Then
                     ' Both ends must lie between lzv and uzv inclusive.
                     If zz1.Z >= lzv And zz2.Z >= lzv And zz1.Z <= uzv And zz2.Z <= uzv Then
@@ -122,10 +121,9 @@ Partial Public Class FootingCalculator
                         GRPDISTB(x) = T2x & "^" & jz & "^"
 
                         'Check Connectivity
-                        Dim eb As String = "CADMAX3"
                         ' This read replaces Enty, so for a beam inside the height range the
                         ' COLUMN test below sees the CADMAX3 string, not the CADMAX one.
-                        GETEXTDATA(Obj, Entx, Enty, eb)
+                        GETEXTDATA(Obj, Entx, Enty, "CADMAX3")
                         GRPNOJT(x) = Enty(1)
                     End If
                 End If

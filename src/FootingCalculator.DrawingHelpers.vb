@@ -30,8 +30,6 @@ Partial Public Class FootingCalculator
         End If
 
         Dim acLine As Line
-        acLine = New Line()
-
         acLine = New Line(p5, p6)
         acLine.SetDatabaseDefaults()
         acLine.ColorIndex = colorno
@@ -47,8 +45,6 @@ Partial Public Class FootingCalculator
     End Sub
     Public Sub acline1(ByRef p5, ByRef p6, ByRef colorno, ByRef acBlkTblRec, ByRef acTrans)
         Dim acLine As Line
-        acLine = New Line()
-
         acLine = New Line(p5, p6)
         acLine.SetDatabaseDefaults()
         acLine.ColorIndex = colorno

@@ -16,8 +16,6 @@ Partial Public Class FootingCalculator
         Dim ptx, pty As Single
         Dim ax(100), by(100) As Single
         Dim sax, sby, bvx(100) As String
-        Dim eto As String
-        eto = ""
         sax = ""
         sby = ""
         ptx = NthField(PX, 1, "^")
@@ -64,8 +62,7 @@ Partial Public Class FootingCalculator
                 End If
             Next ix
         End If
-        eto = sax & sby
-        GRIDP = eto
+        GRIDP = sax & sby
     End Function
 
     <CommandMethod("DFOOT")>
@@ -91,7 +88,7 @@ Partial Public Class FootingCalculator
         Dim itld, ise4 As Integer
 
         Dim y1(5000), y2(5000), yp(5000), ytdp(5000) As Point3d
-        Dim fi(5000), a, x2, y2t, xp, yp1, fia As Single
+        Dim fi(5000), a, x2, y2t, xp, yp1 As Single
         Dim colst(5000), tldst(5000), loadst(5000), footrec(5000) As String
         Dim elst(5000) As String
         Dim wlst(5000), sttxt As String
@@ -224,8 +221,7 @@ Partial Public Class FootingCalculator
                     st3 = st3 + 1
                     ytdp(st3) = yp(st2)
                     footrec(st3) = sttxt
-                    fia = DegreesToRadians(y2t)
-                    fi(st3) = fia
+                    fi(st3) = DegreesToRadians(y2t)
                 End If
 
             Next st2

@@ -76,12 +76,10 @@ Partial Public Class FootingCalculator
         Dim point1 As Point2d
         Dim point2 As Point2d
         Dim vect As Vector2d
-        Dim Angle As Double
         point1 = New Point2d(pt1.X, pt1.Y)
         point2 = New Point2d(pt2.X, pt2.Y)
         vect = point1.GetVectorTo(point2)
-        Angle = vect.Angle
-        Return Angle
+        Return vect.Angle
     End Function
 
     ''' <summary>
@@ -105,10 +103,8 @@ k1:     Do While NthField(str1, inums, sep) <> str
     End Function
 
     Public Function DIST(ByVal X1 As Single, ByVal Y1 As Single, ByVal Z1 As Single, ByVal X2 As Single, ByVal Y2 As Single, ByVal Z2 As Single) As Single
-        Dim D1 As Double
-        D1 = Math.Sqrt((X2 - X1) ^ 2 + (Y2 - Y1) ^ 2 + (Z2 - Z1) ^ 2)
         ' Rounded to three decimals, so (0,0,0) to (3,4,0) gives 5.
-        DIST = Format(D1, "#0.000")
+        DIST = Format(Math.Sqrt((X2 - X1) ^ 2 + (Y2 - Y1) ^ 2 + (Z2 - Z1) ^ 2), "#0.000")
     End Function
 
 
