@@ -87,7 +87,7 @@ Partial Public Class FootingCalculator
     End Sub
     <CommandMethod("BEAM")>
     Sub BEAM()
-        BeamForm.Show()
+        ActiveBeamForm.Show()
         Dim P0, P1, [OR], OR1, LR, SSC, EEC As String
         Dim LUP1, LUP2 As Single
         Dim HALVE1, TAG1 As String
@@ -107,15 +107,15 @@ Partial Public Class FootingCalculator
         PPRES = doc1.Editor.GetPoint(ppor)
         If PPRES.Status = PromptStatus.Cancel Then Return
         Dim P2 As Point3d = PPRES.Value
-        OR1 = BeamForm.LRNAME
+        OR1 = ActiveBeamForm.LRNAME
         ' The layer is made current before the line is created, so SetDatabaseDefaults places the
         ' line on it.
         SetLayer(OR1)
         ' The application name must be registered before XData using it as a 1001 group can be
         ' attached.
         RegApp("VALLETRO")
-        LUP1 = BeamForm.Elev1.ToString
-        LUP2 = BeamForm.Elev2.ToString
+        LUP1 = ActiveBeamForm.Elev1.ToString
+        LUP2 = ActiveBeamForm.Elev2.ToString
 
         ' The elevations from the form replace the Z of the picked points. The start gets Elev1
         ' and the end gets Elev2, before any reversal.
@@ -124,11 +124,11 @@ Partial Public Class FootingCalculator
         P1n = New Point3d(Format(P1n.X, "#0.000"), Format(P1n.Y, "#0.000"), Format(P1n.Z, "#0.000"))
         P2 = New Point3d(Format(P2.X, "#0.000"), Format(P2.Y, "#0.000"), Format(P2.Z, "#0.000"))
 
-        P0 = BeamForm.WBM.ToString
-        P1 = BeamForm.DBM.ToString
-        If BeamForm.SPS = True Then SSC = 1 Else SSC = 0
-        If BeamForm.EPS = True Then EEC = 1 Else EEC = 0
-        If BeamForm.SSC = True Then HALVE1 = 1 Else HALVE1 = 0
+        P0 = ActiveBeamForm.WBM.ToString
+        P1 = ActiveBeamForm.DBM.ToString
+        If ActiveBeamForm.SPS = True Then SSC = 1 Else SSC = 0
+        If ActiveBeamForm.EPS = True Then EEC = 1 Else EEC = 0
+        If ActiveBeamForm.SSC = True Then HALVE1 = 1 Else HALVE1 = 0
         ' Whenever the start support flag is 0, the line is drawn from the picked end to the
         ' picked start and the flags are stored as 1 and 0, whatever the end flag was. A stored
         ' beam therefore always has its supported end at StartPoint.
@@ -170,7 +170,7 @@ Partial Public Class FootingCalculator
     End Sub
     <CommandMethod("COLUMN")>
     Sub COLUMN()
-        ColumnForm.Show()
+        ActiveColumnForm.Show()
         Dim P0, P1, [OR], OR1, LR As String
         Dim LUP1, LUP2, SE1, SE2, DIA1, ang1 As Single
         Dim newORs As String
@@ -186,17 +186,17 @@ Partial Public Class FootingCalculator
         ppor.Message = ControlChars.Lf & "Specify Insertion point: "
         PPRES = doc1.Editor.GetPoint(ppor)
         If PPRES.Status = PromptStatus.Cancel Then Return
-        OR1 = ColumnForm.LRNAME
-        LUP1 = ColumnForm.Elev1
-        LUP2 = ColumnForm.Elev2
+        OR1 = ActiveColumnForm.LRNAME
+        LUP1 = ActiveColumnForm.Elev1
+        LUP2 = ActiveColumnForm.Elev2
 
-        If ColumnForm.Panel1 = True Then
+        If ActiveColumnForm.Panel1 = True Then
             SHAPE1 = "R"
-            SE1 = ColumnForm.DCX.ToString
-            SE2 = ColumnForm.DCY.ToString
+            SE1 = ActiveColumnForm.DCX.ToString
+            SE2 = ActiveColumnForm.DCY.ToString
         Else
             SHAPE1 = "C"
-            DIA1 = ColumnForm.DCD.ToString
+            DIA1 = ActiveColumnForm.DCD.ToString
         End If
         SetLayer(OR1)
         RegApp("VALLETRO")

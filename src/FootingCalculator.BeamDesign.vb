@@ -157,7 +157,7 @@ Partial Public Class FootingCalculator
         Dim MX, BDMIN As Single
         Dim BD(26) As Single
         Dim RET2(1) As Object
-        Dim POS2, II As Integer
+        Dim LEN2, II As Integer
         Dim BDCH, DMIN, DTRY As Single
         Dim SB1, SB2, SBM, LX1, STX1 As String
         Dim T1, C1, T2, C2, TM, CM As String
@@ -179,10 +179,10 @@ Partial Public Class FootingCalculator
         DTRY = DMIN
         JOIND = NthField(EXDB, 4, "^")
         KOIND = NthField(EXDB, 5, "^")
-        POS2 = InStr(1, EXDB1, "KFL", CompareMethod.Text)
-        ' POS2 + 4 skips the three-letter key and the separator after it. The first field after
+        LEN2 = InStr(1, EXDB1, "KFL", CompareMethod.Text)
+        ' LEN2 + 4 skips the three-letter key and the separator after it. The first field after
         ' KFL is passed over, and the second is IFTXT.
-        RET2 = NEXTSTR(EXDB1, POS2 + 4, "^")
+        RET2 = NEXTSTR(EXDB1, LEN2 + 4, "^")
         RET2 = NEXTSTR(EXDB1, RET2(0), "^")
         IFTXT = RET2(1)
         ' LENY and LENX are read only when IFTXT is non-zero.
@@ -195,34 +195,34 @@ Partial Public Class FootingCalculator
         SB1 = "" : SB2 = "" : LX1 = "" : STX1 = "" : T1 = "" : C1 = "" : T2 = "" : C2 = "" : TM = "" : CM = "" : SBM = ""
         MFIX1 = 0 : MFIY1 = 0 : SFIX1 = 0 : SFIY1 = 0 : MFIX2 = 0 : MFIY2 = 0 : SFIX2 = 0 : SFIY2 = 0
 
-        POS2 = InStr(1, EXDB1, "FMD", CompareMethod.Text)
-        RET2 = NEXTSTR(EXDB1, POS2 + 4, "^")
+        LEN2 = InStr(1, EXDB1, "FMD", CompareMethod.Text)
+        RET2 = NEXTSTR(EXDB1, LEN2 + 4, "^")
         ' The first value after FMD is the X moment and the second is the Y moment. The same order
         ' holds for SFD, FML and SFL.
         MFIX1 = MFIX1 + CSng(RET2(1))
         RET2 = NEXTSTR(EXDB1, RET2(0), "^")
         MFIY1 = MFIY1 + CSng(RET2(1))
 
-        POS2 = InStr(1, EXDB1, "SFD", CompareMethod.Text)
-        RET2 = NEXTSTR(EXDB1, POS2 + 4, "^")
+        LEN2 = InStr(1, EXDB1, "SFD", CompareMethod.Text)
+        RET2 = NEXTSTR(EXDB1, LEN2 + 4, "^")
         SFIX1 = SFIX1 + CSng(RET2(1))
         RET2 = NEXTSTR(EXDB1, RET2(0), "^")
         SFIY1 = SFIY1 + CSng(RET2(1))
 
-        POS2 = InStr(1, EXDB1, "FML", CompareMethod.Text)
-        RET2 = NEXTSTR(EXDB1, POS2 + 4, "^")
+        LEN2 = InStr(1, EXDB1, "FML", CompareMethod.Text)
+        RET2 = NEXTSTR(EXDB1, LEN2 + 4, "^")
         MFIX2 = MFIX2 + CSng(RET2(1))
         RET2 = NEXTSTR(EXDB1, RET2(0), "^")
         MFIY2 = MFIY2 + CSng(RET2(1))
 
-        POS2 = InStr(1, EXDB1, "SFL", CompareMethod.Text)
-        RET2 = NEXTSTR(EXDB1, POS2 + 4, "^")
+        LEN2 = InStr(1, EXDB1, "SFL", CompareMethod.Text)
+        RET2 = NEXTSTR(EXDB1, LEN2 + 4, "^")
         SFIX2 = SFIX2 + CSng(RET2(1))
         RET2 = NEXTSTR(EXDB1, RET2(0), "^")
         SFIY2 = SFIY2 + CSng(RET2(1))
 
-        POS2 = InStr(1, EXDB1, "FMM", CompareMethod.Text)
-        RET2 = NEXTSTR(EXDB1, POS2 + 4, "^")
+        LEN2 = InStr(1, EXDB1, "FMM", CompareMethod.Text)
+        RET2 = NEXTSTR(EXDB1, LEN2 + 4, "^")
         MFIXX = RET2(1)
         RET2 = NEXTSTR(EXDB1, RET2(0), "^")
         MXMIN = RET2(1)
@@ -272,17 +272,17 @@ Partial Public Class FootingCalculator
         Else
 
             If EXDBW <> "" Then
-                POS2 = InStr(1, EXDBW, "FMW", CompareMethod.Text)
-                If POS2 <> 0 Then
-                    RET2 = NEXTSTR(EXDBW, POS2 + 4, "^")
+                LEN2 = InStr(1, EXDBW, "FMW", CompareMethod.Text)
+                If LEN2 <> 0 Then
+                    RET2 = NEXTSTR(EXDBW, LEN2 + 4, "^")
                     MFIW1 = Math.Abs(CSng(RET2(1)))
                     RET2 = NEXTSTR(EXDBW, RET2(0), "^")
                     MFIW2 = Math.Abs(CSng(RET2(1)))
 
                 End If
-                POS2 = InStr(1, EXDBW, "SFW", CompareMethod.Text)
-                If POS2 <> 0 Then
-                    RET2 = NEXTSTR(EXDBW, POS2 + 4, "^")
+                LEN2 = InStr(1, EXDBW, "SFW", CompareMethod.Text)
+                If LEN2 <> 0 Then
+                    RET2 = NEXTSTR(EXDBW, LEN2 + 4, "^")
                     SFIW1 = Math.Abs(CSng(RET2(1)))
                     RET2 = NEXTSTR(EXDBW, RET2(0), "^")
                     SFIW2 = Math.Abs(CSng(RET2(1)))
@@ -294,17 +294,17 @@ Partial Public Class FootingCalculator
             End If
 
             If EXDBQ <> "" Then
-                POS2 = InStr(1, EXDBQ, "FMQ", CompareMethod.Text)
-                If POS2 <> 0 Then
-                    RET2 = NEXTSTR(EXDBQ, POS2 + 4, "^")
+                LEN2 = InStr(1, EXDBQ, "FMQ", CompareMethod.Text)
+                If LEN2 <> 0 Then
+                    RET2 = NEXTSTR(EXDBQ, LEN2 + 4, "^")
                     MFIQ1 = Math.Abs(CSng(RET2(1)))
                     RET2 = NEXTSTR(EXDBQ, RET2(0), "^")
                     MFIQ2 = Math.Abs(CSng(RET2(1)))
 
                 End If
-                POS2 = InStr(1, EXDBQ, "SFQ", CompareMethod.Text)
-                If POS2 <> 0 Then
-                    RET2 = NEXTSTR(EXDBQ, POS2 + 4, "^")
+                LEN2 = InStr(1, EXDBQ, "SFQ", CompareMethod.Text)
+                If LEN2 <> 0 Then
+                    RET2 = NEXTSTR(EXDBQ, LEN2 + 4, "^")
                     SFIQ1 = Math.Abs(CSng(RET2(1)))
                     RET2 = NEXTSTR(EXDBQ, RET2(0), "^")
                     SFIQ2 = Math.Abs(CSng(RET2(1)))

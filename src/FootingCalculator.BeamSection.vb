@@ -26,7 +26,7 @@ Partial Public Class FootingCalculator
         Dim ellps1, ellps2 As Point3d
         Dim psk2 As Point3d
         Dim dst1, dx1, ndst1, ndst2 As Single
-        Dim ibar As Single
+        Dim len1 As Single
 
         '###################################################################################################################
         'TOP SECTION OF BEAM
@@ -105,8 +105,8 @@ Partial Public Class FootingCalculator
                 ellps2 = New Point3d(beamp14.X - 0.02, beamp14.Y - 0.02, beamp14.Z)
                 dst1 = Dist2d(ellps1, ellps2)
                 dx1 = dst1 / (nt1 - 1)
-                For ibar = 1 To nt1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To nt1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -119,16 +119,16 @@ Partial Public Class FootingCalculator
                 ndst1 = 3
                 ndst2 = 2
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ' The second top row drops 0.04, one bar diameter, so the two rows touch. Its bars
                 ' are spread over the same full span.
                 ellps1 = polar3d(ellps1, 270, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -142,14 +142,14 @@ Partial Public Class FootingCalculator
                 ' 6 gives 4 + 2.
                 ndst2 = nt1 - 4
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ellps1 = polar3d(ellps1, 270, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -161,8 +161,8 @@ Partial Public Class FootingCalculator
                 ellps2 = New Point3d(beamp16.X - 0.02, beamp16.Y + 0.02, beamp16.Z)
                 dst1 = Dist2d(ellps1, ellps2)
                 dx1 = dst1 / (nc1 - 1)
-                For ibar = 1 To nc1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1.0) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To nc1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1.0) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -174,15 +174,15 @@ Partial Public Class FootingCalculator
                 ndst1 = 3
                 ndst2 = 2
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ' The second bottom row stacks upward, keeping it inside the section.
                 ellps1 = polar3d(ellps1, 90, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -194,14 +194,14 @@ Partial Public Class FootingCalculator
                 ndst1 = 4
                 ndst2 = nc1 - 4
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ellps1 = polar3d(ellps1, 90, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -214,8 +214,8 @@ Partial Public Class FootingCalculator
                 ellps2 = New Point3d(beamp14.X - 0.02, beamp14.Y - 0.02, beamp14.Z)
                 dst1 = Dist2d(ellps1, ellps2)
                 dx1 = dst1 / (nt1 - 1)
-                For ibar = 1 To nt1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To nt1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -228,14 +228,14 @@ Partial Public Class FootingCalculator
                 ndst1 = 5
                 ndst2 = 2
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ellps1 = polar3d(ellps1, 270, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -248,14 +248,14 @@ Partial Public Class FootingCalculator
                 ' The first row keeps 6 bars and the remaining nt1 - 6 go to the second row.
                 ndst2 = nt1 - 6
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ellps1 = polar3d(ellps1, 270, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -266,8 +266,8 @@ Partial Public Class FootingCalculator
                 ' dst1 still holds the top-row span. The upper and lower corners share the same X
                 ' positions, so this span equals the bottom span.
                 dx1 = dst1 / (nc1 - 1)
-                For ibar = 1 To nc1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To nc1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -279,14 +279,14 @@ Partial Public Class FootingCalculator
                 ndst1 = 5
                 ndst2 = 2
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ellps1 = polar3d(ellps1, 90, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If
@@ -298,14 +298,14 @@ Partial Public Class FootingCalculator
                 ndst1 = 6
                 ndst2 = nc1 - 6
                 dx1 = dst1 / (ndst1 - 1)
-                For ibar = 1 To ndst1
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst1
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
                 ellps1 = polar3d(ellps1, 90, 0.04)
                 dx1 = dst1 / (ndst2 - 1)
-                For ibar = 1 To ndst2
-                    psk2 = New Point3d(ellps1.X + (ibar - 1) * dx1, ellps1.Y, ellps1.Z)
+                For len1 = 1 To ndst2
+                    psk2 = New Point3d(ellps1.X + (len1 - 1) * dx1, ellps1.Y, ellps1.Z)
                     DrawCircle(psk2, 0.02, 1, acBlkTblRec, acTrans)
                 Next
             End If

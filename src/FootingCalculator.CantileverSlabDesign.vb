@@ -47,11 +47,11 @@ Partial Public Class FootingCalculator
         Dim LEN1 As Single
         Dim WIDTH_SPAN As Single
 
-        Dim slope1 As Single = LX / length1
+        Dim aspect As Single = LX / length1
 
-        Dim slope2 As Single = WY / width1
+        Dim aspect2 As Single = WY / width1
 
-        Dim max_slope As Single = Math.Max(slope1, slope2)
+        Dim max_aspect As Single = Math.Max(aspect, aspect2)
         Dim STYPE As Integer
         Dim LL1 As Single
         Dim PARTI As Single
@@ -89,7 +89,7 @@ Partial Public Class FootingCalculator
         Dim FCK1 As Single = pfslabinput.fck
         Dim FY11 As Single = pfslabinput.fy1
         Dim FY12 As Single = pfslabinput.fy2
-        Dim MINTHK1 As Single = pfslabinput.stk
+        Dim CONCVO1 As Single = pfslabinput.stk
         ' The effective depth is measured from the cover plus 5 mm.
         Dim COVER1 As Single = pfslabinput.cover + 5
         Dim MRD1 As Single = pfslabinput.mrd
@@ -118,11 +118,11 @@ Partial Public Class FootingCalculator
         Dim d1 As Single
         Dim MUBYD21 As Single
 
-        ' Takes the first THIC entry at or above MINTHK1 and at least span/10 in mm that meets the
+        ' Takes the first THIC entry at or above CONCVO1 and at least span/10 in mm that meets the
         ' Mu/bd2 limit. For a 1.5 m span that minimum is 150 mm. If none meets it, the values from
         ' the last entry tried are kept.
         For I = 0 To 24
-            If THIC(I) >= MINTHK1 Then
+            If THIC(I) >= CONCVO1 Then
 
                 If THIC(I) < LEN1 * 1000# / 10 Then GoTo 10
                 DM1 = THIC(I)
@@ -131,16 +131,16 @@ Partial Public Class FootingCalculator
                 If dm2 < 100 Then dm2 = 100
                 ' The mean of root and edge thickness in metres times 25 kN/m3: 200 and 100 mm
                 ' give 3.75 kN/m2. Only self weight and finish are scaled by the slope ratio.
-                Dim WT1 As Single = ((DM1 + dm2) / 2000# * 25 + FLOOR_F) * max_slope + PARTI
+                Dim WT1 As Single = ((DM1 + dm2) / 2000# * 25 + FLOOR_F) * max_aspect + PARTI
                 TD1 = WT1 + LL1
                 Dim L1 As Single = LEN1
                 ' UDL moment wL^2/2 per metre width, plus the facia weight acting at the tip with
                 ' lever arm L.
                 MOM1 = (TD1 * L1 ^ 2 / 2) + (FACIAW1 * FACIAH1 * FACIAUW1 * L1)
                 ' A factor of 1.5, with kN.m converted to N.mm.
-                Dim MU1 As Single = 1.5 * MOM1 * 1000000
+                Dim MUYKEY As Single = 1.5 * MOM1 * 1000000
                 d1 = DM1 - COVER1
-                MUBYD21 = MU1 / (1000 * d1 ^ 2)
+                MUBYD21 = MUYKEY / (1000 * d1 ^ 2)
                 ' Limiting xu/d from 0.0035 concrete strain and steel strain 0.87fy/200000 +
                 ' 0.002. For fy 415 this is 0.479.
                 Dim XU_MAX_BYD1 As Single = 0.0035 / (0.0055 + (0.87 * FY11 / 200000))
@@ -229,10 +229,10 @@ Partial Public Class FootingCalculator
         ' 0.00785 kg per mm2 per metre of bar, from 7850 kg/m3 steel. A 10 mm bar weighs 0.616
         ' kg/m.
         Dim MROWT As Single = 3.14 * (MRODD ^ 2) / 4 * 0.00785
-        Dim Matqty As Single = MRODS * LEN1 * 1.3 * MROWT * 1.1 * max_slope
+        Dim Matqty As Single = MRODS * LEN1 * 1.3 * MROWT * 1.1 * max_aspect
         Dim DISRODS As Single = LEN1 * 1000# / DSPC
         Dim DISROWT As Single = 3.14 * (DRRODD ^ 2) / 4 * 0.00785
-        Dim Matqty1 As Single = DISRODS * WIDTH_SPAN * 1.0 * DISROWT * 1.1 * max_slope
+        Dim Matqty1 As Single = DISRODS * WIDTH_SPAN * 1.0 * DISROWT * 1.1 * max_aspect
         slabstr1 = Format(DM1, "####") & "^" + Format(MRODD, "####") & "^" + Format(MSPC, "####") & "^" + Format(DRRODD, "####") & "^" + Format(DSPC, "####") & "^" + Format(MRODD, "####") _
          & "^" + Format(Matqty, "#.0") & "^" + Format(DRRODD, "####") & "^" + Format(Matqty1, "#.0") & "^"
         ' The design key pairs follow a semicolon. LX is present only when NP is 1.

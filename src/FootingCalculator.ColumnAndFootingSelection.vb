@@ -34,12 +34,12 @@ Partial Public Class FootingCalculator
             Dim ptlab1(cnt) As Point3d
             Dim collayer(cnt), labellayer(cnt), labelstr(cnt) As String
             Dim buffer1(1), buffer2(1), buffer3(1) As Object
-            Dim colnumber, labelnumber As Integer
+            Dim colnumberr, labelnumber As Integer
             Dim matchlab(cnt) As Integer
             Dim trans As Transaction
             Dim dbobj As DBObject
             trans = db.TransactionManager.StartTransaction()
-            colnumber = 0
+            colnumberr = 0
             labelnumber = 0
             Dim objName As String
             Dim cnt1 As Integer
@@ -60,10 +60,10 @@ Partial Public Class FootingCalculator
                         lp2 = New Point3d(Format(lp2.X, "#0.000"), Format(lp2.Y, "#0.000"), Format(lp2.Z, "#0.000"))
                         GETEXTDATA(dbobj, buffer1, buffer2, "VALLETRO")
                         If Left(buffer2(1), 6) = "COLUMN" Then
-                            colnumber = colnumber + 1
-                            ptcol1(colnumber) = lp1
-                            ptcol2(colnumber) = lp2
-                            collayer(colnumber) = buffer2(1)
+                            colnumberr = colnumberr + 1
+                            ptcol1(colnumberr) = lp1
+                            ptcol2(colnumberr) = lp2
+                            collayer(colnumberr) = buffer2(1)
                         End If
                     Case "POINT"
                         Dim p As DBPoint
@@ -89,7 +89,7 @@ Partial Public Class FootingCalculator
             selSet.Dispose()
             trans.Commit()
             Dim lineno As Integer
-            lineno = colnumber
+            lineno = colnumberr
 
             Dim lineno1, brk1, i, j, l1, l As Integer
             Dim barlab As String
@@ -377,7 +377,7 @@ SK2:
 
         Dim nofoot, brk1, flag(5000), i, j, brk2 As Integer
         nofoot = brk
-        Dim footxy(5000), foottext(5000), footkind(5000) As String
+        Dim footair(5000), footfloor(5000), house(5000) As String
         Dim footload(5000), footelx(5000), flag1(5000) As Single
         Dim grpload(5000), footfloorl1(5000), footely(5000) As Single
         Dim grplabels(5000), grptext(5000) As String
@@ -386,49 +386,49 @@ SK2:
             flag(i) = 0
         Next
         For i = 1 To nofoot
-            footxy(i) = Format(foot1(i).X, "#0.000") & "^" & Format(foot1(i).Y, "#0.000") & "^"
-            foottext(i) = footlayer(i)
+            footair(i) = Format(foot1(i).X, "#0.000") & "^" & Format(foot1(i).Y, "#0.000") & "^"
+            footfloor(i) = footlayer(i)
         Next
 
         brk1 = 0
         For i = 1 To nofoot
             If flag(i) <> 0 Then GoTo SK2
             brk1 = brk1 + 1
-            grplabels(brk1) = GRIDP(footxy(i))
-            footkind(i) = Mid(foottext(i), 1, 6)
+            grplabels(brk1) = GRIDP(footair(i))
+            house(i) = Mid(footfloor(i), 1, 6)
 
-            foot = InStr(1, foottext(i), "LFT", 1)
-            buffer3 = NEXTSTR(foottext(i), foot + 4, "^")
+            foot = InStr(1, footfloor(i), "LFT", 1)
+            buffer3 = NEXTSTR(footfloor(i), foot + 4, "^")
             footload(i) = buffer3(1)
             ' The layer text keeps its first six characters and everything from LFT onward.
-            foottext(i) = footkind(i) & Mid(foottext(i), foot)
+            footfloor(i) = house(i) & Mid(footfloor(i), foot)
             grpload(brk1) = footload(i)
-            grptext(brk1) = foottext(i)
+            grptext(brk1) = footfloor(i)
 
             ' ELX and ELY are looked for in the shortened text, so they are found only when they
             ' come after LFT in the layer text.
-            foot = InStr(1, foottext(i), "ELX", 1)
-            buffer3 = NEXTSTR(foottext(i), foot + 4, "^")
+            foot = InStr(1, footfloor(i), "ELX", 1)
+            buffer3 = NEXTSTR(footfloor(i), foot + 4, "^")
             footelx(i) = buffer3(1)
-            foot = InStr(1, foottext(i), "ELY", 1)
-            buffer3 = NEXTSTR(foottext(i), foot + 4, "^")
+            foot = InStr(1, footfloor(i), "ELY", 1)
+            buffer3 = NEXTSTR(footfloor(i), foot + 4, "^")
             footely(i) = buffer3(1)
             flag(i) = 1
             For j = i + 1 To nofoot
                 brk2 = 0
                 If flag(j) = 0 Then
-                    footkind(j) = Mid(foottext(j), 1, 6)
-                    If footkind(i) <> footkind(j) Then brk2 = 1
+                    house(j) = Mid(footfloor(j), 1, 6)
+                    If house(i) <> house(j) Then brk2 = 1
                     If brk2 = 0 Then
-                        foot = InStr(1, foottext(j), "LFT", 1)
-                        buffer3 = NEXTSTR(foottext(j), foot + 4, "^")
+                        foot = InStr(1, footfloor(j), "LFT", 1)
+                        buffer3 = NEXTSTR(footfloor(j), foot + 4, "^")
                         footload(j) = buffer3(1)
-                        foottext(j) = footkind(j) & Mid(foottext(j), foot)
-                        foot = InStr(1, foottext(j), "ELX", 1)
-                        buffer3 = NEXTSTR(foottext(j), foot + 4, "^")
+                        footfloor(j) = house(j) & Mid(footfloor(j), foot)
+                        foot = InStr(1, footfloor(j), "ELX", 1)
+                        buffer3 = NEXTSTR(footfloor(j), foot + 4, "^")
                         footelx(j) = buffer3(1)
-                        foot = InStr(1, foottext(j), "ELY", 1)
-                        buffer3 = NEXTSTR(foottext(j), foot + 4, "^")
+                        foot = InStr(1, footfloor(j), "ELY", 1)
+                        buffer3 = NEXTSTR(footfloor(j), foot + 4, "^")
                         footely(j) = buffer3(1)
 
                         ' And binds tighter than Or, so this reads as equal (ELX, ELY) pairs Or
@@ -444,10 +444,10 @@ SK2:
                         ' earlier footing stays.
                         If footload(j) > grpload(brk1) Then
                             grpload(brk1) = footload(j)
-                            grptext(brk1) = foottext(j)
+                            grptext(brk1) = footfloor(j)
                         End If
                         flag(j) = 1
-                        grplabels(brk1) = grplabels(brk1) & "," & GRIDP(footxy(j))
+                        grplabels(brk1) = grplabels(brk1) & "," & GRIDP(footair(j))
                     End If
                 End If
             Next j

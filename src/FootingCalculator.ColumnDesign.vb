@@ -44,7 +44,7 @@ Partial Public Class FootingCalculator
         Dim strw(ss_count) As String
         Dim strq(ss_count) As String
         Dim strtot(ss_count) As String
-        Dim streq(ss_count) As String
+        Dim typtd(ss_count) As String
         j = 0
         l = 0
         'SELECT BLOCKS
@@ -101,9 +101,9 @@ Partial Public Class FootingCalculator
                         m = InStr(1, strq(l), ";EL", CompareMethod.Text)
                         If m Then
                             GETEXTDATA(ent, rbpline, rbpoint, "CADMAXQ")
-                            streq(l) = rbpoint(1)
+                            typtd(l) = rbpoint(1)
                         Else
-                            streq(l) = ""
+                            typtd(l) = ""
                         End If
                     End If
             End Select
@@ -118,19 +118,19 @@ Partial Public Class FootingCalculator
         Next
         Dim strtyp(ss_count) As String
         Dim pointer(ss_count) As Integer
-        Dim govcase(ss_count) As Integer
-        Dim govp(ss_count) As Single
-        Dim govmx(ss_count) As Single
-        Dim govmy(ss_count) As Single
+        Dim line_type_id(ss_count) As Integer
+        Dim mxfemd(ss_count) As Single
+        Dim mxfwmd(ss_count) As Single
+        Dim mxfwmu(ss_count) As Single
         Dim mxq(ss_count) As Single
         Dim myq(ss_count) As Single
         Dim mzq(ss_count) As Single
-        Dim nbar1(ss_count) As Single
-        Dim dbar1(ss_count) As Single
-        Dim nbar2(ss_count) As Single
-        Dim dbar2(ss_count) As Single
-        Dim dtie(ss_count) As Single
-        Dim stie(ss_count) As Single
+        Dim mxw(ss_count) As Single
+        Dim myw(ss_count) As Single
+        Dim mzw(ss_count) As Single
+        Dim mxb(ss_count) As Single
+        Dim myb(ss_count) As Single
+        Dim mzb(ss_count) As Single
         Dim datall As String
         Dim dataalpha As String
         Dim datanum As String
@@ -153,7 +153,7 @@ Partial Public Class FootingCalculator
         Dim elmx, elmy, elmxu, elmyu As Single
         Dim qmx1, qmy1, qmx2, qmy2, qmx3, qmy3, qmx4, qmy4, qmx5, qmy5, qmx6, qmy6 As Single
         Dim xtot, ytot As Single
-        Dim qcase0, qcase1, qcase2, qcase3, qcase4, qcase5, qcase6, qcase7, qcase8, qcase9 As Single
+        Dim xtot0, xtot1, xtot2, xtot3, xtot4, xtot5, xtot6, xtot7, xtot8, xtot9 As Single
         Dim xmin, ymin, qmin As Single
         Dim xmx, ymx As Single
         Dim ichg As Integer
@@ -217,8 +217,8 @@ Partial Public Class FootingCalculator
                 Else
                     wlp = 0.0
                 End If
-                If streq(pointer(j)) <> "" Then
-                    elp = Abs(CSng(NthField(streq(pointer(j)), 2, "^")))
+                If typtd(pointer(j)) <> "" Then
+                    elp = Abs(CSng(NthField(typtd(pointer(j)), 2, "^")))
                 Else
                     elp = 0.0
                 End If
@@ -325,14 +325,14 @@ Partial Public Class FootingCalculator
                     wlmxu = 0.0
                     wlmyu = 0.0
                 End If
-                If streq(pointer(j)) <> "" Then
-                    n = InStr(1, streq(pointer(j)), "FMD", CompareMethod.Text)
+                If typtd(pointer(j)) <> "" Then
+                    n = InStr(1, typtd(pointer(j)), "FMD", CompareMethod.Text)
                     If n Then
-                        ddd = NEXTSTR(streq(pointer(j)), n + 4, "^")
-                        ddd = NEXTSTR(streq(pointer(j)), ddd(0), "^")
+                        ddd = NEXTSTR(typtd(pointer(j)), n + 4, "^")
+                        ddd = NEXTSTR(typtd(pointer(j)), ddd(0), "^")
                         elmx = Abs(CSng(ddd(1)))
-                        ddd = NEXTSTR(streq(pointer(j)), ddd(0), "^")
-                        ddd = NEXTSTR(streq(pointer(j)), ddd(0), "^")
+                        ddd = NEXTSTR(typtd(pointer(j)), ddd(0), "^")
+                        ddd = NEXTSTR(typtd(pointer(j)), ddd(0), "^")
                         elmy = Abs(CSng(ddd(1)))
                     Else
                         elmx = 0.0
@@ -342,14 +342,14 @@ Partial Public Class FootingCalculator
                     elmx = 0.0
                     elmy = 0.0
                 End If
-                If streq(pointer(j - 1)) <> "" Then
-                    n = InStr(1, streq(pointer(j - 1)), "FMU", CompareMethod.Text)
+                If typtd(pointer(j - 1)) <> "" Then
+                    n = InStr(1, typtd(pointer(j - 1)), "FMU", CompareMethod.Text)
                     If n Then
-                        ddd = NEXTSTR(streq(pointer(j - 1)), n + 4, "^")
-                        ddd = NEXTSTR(streq(pointer(j - 1)), ddd(0), "^")
+                        ddd = NEXTSTR(typtd(pointer(j - 1)), n + 4, "^")
+                        ddd = NEXTSTR(typtd(pointer(j - 1)), ddd(0), "^")
                         elmxu = Abs(CSng(ddd(1)))
-                        ddd = NEXTSTR(streq(pointer(j - 1)), ddd(0), "^")
-                        ddd = NEXTSTR(streq(pointer(j - 1)), ddd(0), "^")
+                        ddd = NEXTSTR(typtd(pointer(j - 1)), ddd(0), "^")
+                        ddd = NEXTSTR(typtd(pointer(j - 1)), ddd(0), "^")
                         elmyu = Abs(CSng(ddd(1)))
                     Else
                         elmxu = 0.0
@@ -417,104 +417,104 @@ Partial Public Class FootingCalculator
                     ' strictly larger than every earlier case's qcol. It therefore ends as the
                     ' number of the first case that reaches the highest qcol, and ties keep the
                     ' earlier case.
-                    govcase(pointer(j)) = 1
-                    DCOL(strtyp(i), xtot, ytot, qz, qmx1, qmy1, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                    line_type_id(pointer(j)) = 1
+                    DCOL(strtyp(i), xtot, ytot, qz, qmx1, qmy1, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                     If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                         mxq(pointer(j)) = xtot
                         myq(pointer(j)) = ytot
                     Else
-                        ' qcase0 to qcase9 hold the qcol result of one case each.
-                        qcase0 = qcol
+                        ' xtot0 to xtot9 hold the qcol result of one case each, not x sizes.
+                        xtot0 = qcol
                         'ESSAI TYPE1
-                        DCOL(strtyp(i), xtot, ytot, qz2, qmx2, qmy2, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                        DCOL(strtyp(i), xtot, ytot, qz2, qmx2, qmy2, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                         If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                             'REPARER
                             mxq(pointer(j)) = xtot
                             myq(pointer(j)) = ytot
                         Else
-                            qcase1 = qcol
-                            If qcase1 > qcase0 Then
-                                govcase(pointer(j)) = 2
+                            xtot1 = qcol
+                            If xtot1 > xtot0 Then
+                                line_type_id(pointer(j)) = 2
                             End If
                             'ESSAI TYPE2
-                            DCOL(strtyp(i), xtot, ytot, qz3, qmx2, qmy2, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                            DCOL(strtyp(i), xtot, ytot, qz3, qmx2, qmy2, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                             If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                 'REPARER
                                 mxq(pointer(j)) = xtot
                                 myq(pointer(j)) = ytot
                             Else
-                                qcase2 = qcol
-                                If qcase2 > qcase0 And qcase2 > qcase1 Then
-                                    govcase(pointer(j)) = 3
+                                xtot2 = qcol
+                                If xtot2 > xtot0 And xtot2 > xtot1 Then
+                                    line_type_id(pointer(j)) = 3
                                 End If
                                 'ESSAI TYPE3
-                                DCOL(strtyp(i), xtot, ytot, qz4, qmx3, qmy3, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                DCOL(strtyp(i), xtot, ytot, qz4, qmx3, qmy3, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                 If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                     'REPARER
                                     mxq(pointer(j)) = xtot
                                     myq(pointer(j)) = ytot
                                 Else
-                                    qcase3 = qcol
-                                    If qcase3 > qcase0 And qcase3 > qcase1 And qcase3 > qcase2 Then
-                                        govcase(pointer(j)) = 4
+                                    xtot3 = qcol
+                                    If xtot3 > xtot0 And xtot3 > xtot1 And xtot3 > xtot2 Then
+                                        line_type_id(pointer(j)) = 4
                                     End If
                                     'ESSAI TYPE4
-                                    DCOL(strtyp(i), xtot, ytot, qz5, qmx3, qmy3, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                    DCOL(strtyp(i), xtot, ytot, qz5, qmx3, qmy3, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                     If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                         'REPARER
                                         mxq(pointer(j)) = xtot
                                         myq(pointer(j)) = ytot
                                     Else
-                                        qcase4 = qcol
-                                        If qcase4 > qcase0 And qcase4 > qcase1 And qcase4 > qcase2 And qcase4 > qcase3 Then
-                                            govcase(pointer(j)) = 5
+                                        xtot4 = qcol
+                                        If xtot4 > xtot0 And xtot4 > xtot1 And xtot4 > xtot2 And xtot4 > xtot3 Then
+                                            line_type_id(pointer(j)) = 5
                                         End If
                                         'ESSAI TYPE5
-                                        DCOL(strtyp(i), xtot, ytot, qw, qmx4, qmy4, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                        DCOL(strtyp(i), xtot, ytot, qw, qmx4, qmy4, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                         If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                             'REPARER
                                             mxq(pointer(j)) = xtot
                                             myq(pointer(j)) = ytot
                                         Else
-                                            qcase5 = qcol
-                                            If qcase5 > qcase0 And qcase5 > qcase1 And qcase5 > qcase2 And qcase5 > qcase3 And qcase5 > qcase4 Then
-                                                govcase(pointer(j)) = 6
+                                            xtot5 = qcol
+                                            If xtot5 > xtot0 And xtot5 > xtot1 And xtot5 > xtot2 And xtot5 > xtot3 And xtot5 > xtot4 Then
+                                                line_type_id(pointer(j)) = 6
                                             End If
                                             'ESSAI TYPE6
-                                            DCOL(strtyp(i), xtot, ytot, qw2, qmx4, qmy4, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                            DCOL(strtyp(i), xtot, ytot, qw2, qmx4, qmy4, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                             If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                 'REPARER
                                                 mxq(pointer(j)) = xtot
                                                 myq(pointer(j)) = ytot
                                             Else
-                                                qcase6 = qcol
-                                                If qcase6 > qcase0 And qcase6 > qcase1 And qcase6 > qcase2 And qcase6 > qcase3 And qcase6 > qcase4 And qcase6 > qcase5 Then
-                                                    govcase(pointer(j)) = 7
+                                                xtot6 = qcol
+                                                If xtot6 > xtot0 And xtot6 > xtot1 And xtot6 > xtot2 And xtot6 > xtot3 And xtot6 > xtot4 And xtot6 > xtot5 Then
+                                                    line_type_id(pointer(j)) = 7
                                                 End If
                                                 'ESSAI TYPE7
-                                                DCOL(strtyp(i), xtot, ytot, qw3, qmx5, qmy5, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                                DCOL(strtyp(i), xtot, ytot, qw3, qmx5, qmy5, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                                 If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                     'REPARER
                                                     mxq(pointer(j)) = xtot
                                                     myq(pointer(j)) = ytot
                                                 Else
-                                                    qcase7 = qcol
-                                                    If qcase7 > qcase0 And qcase7 > qcase1 And qcase7 > qcase2 And qcase7 > qcase3 And qcase7 > qcase4 And qcase7 > qcase5 And qcase7 > qcase6 Then
-                                                        govcase(pointer(j)) = 8
+                                                    xtot7 = qcol
+                                                    If xtot7 > xtot0 And xtot7 > xtot1 And xtot7 > xtot2 And xtot7 > xtot3 And xtot7 > xtot4 And xtot7 > xtot5 And xtot7 > xtot6 Then
+                                                        line_type_id(pointer(j)) = 8
                                                     End If
                                                     'ESSAI TYPE8
-                                                    DCOL(strtyp(i), xtot, ytot, qw4, qmx5, qmy5, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                                    DCOL(strtyp(i), xtot, ytot, qw4, qmx5, qmy5, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                                     If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                         'REPARER
                                                         mxq(pointer(j)) = xtot
                                                         myq(pointer(j)) = ytot
                                                     Else
-                                                        qcase8 = qcol
-                                                        If qcase8 > qcase0 And qcase8 > qcase1 And qcase8 > qcase2 And qcase8 > qcase3 And qcase8 > qcase4 And qcase8 > qcase5 And qcase8 > qcase6 And qcase8 > qcase7 Then
-                                                            govcase(pointer(j)) = 9
+                                                        xtot8 = qcol
+                                                        If xtot8 > xtot0 And xtot8 > xtot1 And xtot8 > xtot2 And xtot8 > xtot3 And xtot8 > xtot4 And xtot8 > xtot5 And xtot8 > xtot6 And xtot8 > xtot7 Then
+                                                            line_type_id(pointer(j)) = 9
                                                         End If
                                                         'ESSAI TYPE9
-                                                        DCOL(strtyp(i), xtot, ytot, qw5, qmx6, qmy6, qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                                                        DCOL(strtyp(i), xtot, ytot, qw5, qmx6, qmy6, qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                                                         If xtot > mxq(pointer(j)) Or ytot > myq(pointer(j)) Then
                                                             'REPARER
                                                             mxq(pointer(j)) = xtot
@@ -534,67 +534,67 @@ Partial Public Class FootingCalculator
                 Loop
                 ' The tenth case's qcol is read here because the loop exits only after that case
                 ' has passed.
-                qcase9 = qcol
-                If qcase9 > qcase0 And qcase9 > qcase1 And qcase9 > qcase2 And qcase9 > qcase3 And qcase9 > qcase4 And qcase9 > qcase5 And qcase9 > qcase6 And qcase9 > qcase7 And qcase9 > qcase8 Then
-                    govcase(pointer(j)) = 10
+                xtot9 = qcol
+                If xtot9 > xtot0 And xtot9 > xtot1 And xtot9 > xtot2 And xtot9 > xtot3 And xtot9 > xtot4 And xtot9 > xtot5 And xtot9 > xtot6 And xtot9 > xtot7 And xtot9 > xtot8 Then
+                    line_type_id(pointer(j)) = 10
                 End If
                 ' The loads of the governing case are kept for the consistency pass below. Cases 2
                 ' and 3, 4 and 5, 6 and 7, and 8 and 9 share their moment pairs.
-                If govcase(pointer(j)) = 1 Then
-                    govp(pointer(j)) = qz
-                    govmx(pointer(j)) = qmx1
-                    govmy(pointer(j)) = qmy1
+                If line_type_id(pointer(j)) = 1 Then
+                    mxfemd(pointer(j)) = qz
+                    mxfwmd(pointer(j)) = qmx1
+                    mxfwmu(pointer(j)) = qmy1
                 End If
-                If govcase(pointer(j)) = 2 Then
-                    govp(pointer(j)) = qz2
-                    govmx(pointer(j)) = qmx2
-                    govmy(pointer(j)) = qmy2
+                If line_type_id(pointer(j)) = 2 Then
+                    mxfemd(pointer(j)) = qz2
+                    mxfwmd(pointer(j)) = qmx2
+                    mxfwmu(pointer(j)) = qmy2
                 End If
-                If govcase(pointer(j)) = 3 Then
-                    govp(pointer(j)) = qz3
-                    govmx(pointer(j)) = qmx2
-                    govmy(pointer(j)) = qmy2
+                If line_type_id(pointer(j)) = 3 Then
+                    mxfemd(pointer(j)) = qz3
+                    mxfwmd(pointer(j)) = qmx2
+                    mxfwmu(pointer(j)) = qmy2
                 End If
-                If govcase(pointer(j)) = 4 Then
-                    govp(pointer(j)) = qz4
-                    govmx(pointer(j)) = qmx3
-                    govmy(pointer(j)) = qmy3
+                If line_type_id(pointer(j)) = 4 Then
+                    mxfemd(pointer(j)) = qz4
+                    mxfwmd(pointer(j)) = qmx3
+                    mxfwmu(pointer(j)) = qmy3
                 End If
-                If govcase(pointer(j)) = 5 Then
-                    govp(pointer(j)) = qz5
-                    govmx(pointer(j)) = qmx3
-                    govmy(pointer(j)) = qmy3
+                If line_type_id(pointer(j)) = 5 Then
+                    mxfemd(pointer(j)) = qz5
+                    mxfwmd(pointer(j)) = qmx3
+                    mxfwmu(pointer(j)) = qmy3
                 End If
-                If govcase(pointer(j)) = 6 Then
-                    govp(pointer(j)) = qw
-                    govmx(pointer(j)) = qmx4
-                    govmy(pointer(j)) = qmy4
+                If line_type_id(pointer(j)) = 6 Then
+                    mxfemd(pointer(j)) = qw
+                    mxfwmd(pointer(j)) = qmx4
+                    mxfwmu(pointer(j)) = qmy4
                 End If
-                If govcase(pointer(j)) = 7 Then
-                    govp(pointer(j)) = qw2
-                    govmx(pointer(j)) = qmx4
-                    govmy(pointer(j)) = qmy4
+                If line_type_id(pointer(j)) = 7 Then
+                    mxfemd(pointer(j)) = qw2
+                    mxfwmd(pointer(j)) = qmx4
+                    mxfwmu(pointer(j)) = qmy4
                 End If
-                If govcase(pointer(j)) = 8 Then
-                    govp(pointer(j)) = qw3
-                    govmx(pointer(j)) = qmx5
-                    govmy(pointer(j)) = qmy5
+                If line_type_id(pointer(j)) = 8 Then
+                    mxfemd(pointer(j)) = qw3
+                    mxfwmd(pointer(j)) = qmx5
+                    mxfwmu(pointer(j)) = qmy5
                 End If
-                If govcase(pointer(j)) = 9 Then
-                    govp(pointer(j)) = qw4
-                    govmx(pointer(j)) = qmx5
-                    govmy(pointer(j)) = qmy5
+                If line_type_id(pointer(j)) = 9 Then
+                    mxfemd(pointer(j)) = qw4
+                    mxfwmd(pointer(j)) = qmx5
+                    mxfwmu(pointer(j)) = qmy5
                 End If
-                If govcase(pointer(j)) = 10 Then
-                    govp(pointer(j)) = qw5
-                    govmx(pointer(j)) = qmx6
-                    govmy(pointer(j)) = qmy6
+                If line_type_id(pointer(j)) = 10 Then
+                    mxfemd(pointer(j)) = qw5
+                    mxfwmd(pointer(j)) = qmx6
+                    mxfwmu(pointer(j)) = qmy6
                 End If
             Next
             ' This is the second pass, from the top storey down. A storey is never smaller in x or
             ' y than the storey above it (xmin, ymin), and its qcol never drops below the one
             ' above it (qmin). When qcol would drop, the storey takes the upper value and also
-            ' copies the six nbar1 to stie results from pointer(j + 1), so the saved figures stay
+            ' copies the six mxw to mzb results from pointer(j + 1), so the saved figures stay
             ' consistent with that qcol.
             Do
                 xmin = 0.0
@@ -610,7 +610,7 @@ Partial Public Class FootingCalculator
                     If myq(pointer(j)) < ymin Then
                         myq(pointer(j)) = ymin
                     End If
-                    DCOL(strtyp(i), mxq(pointer(j)), myq(pointer(j)), govp(pointer(j)), govmx(pointer(j)), govmy(pointer(j)), qcol, nbar1(pointer(j)), dbar1(pointer(j)), nbar2(pointer(j)), dbar2(pointer(j)), dtie(pointer(j)), stie(pointer(j)), delz, data11(pointer(j)))
+                    DCOL(strtyp(i), mxq(pointer(j)), myq(pointer(j)), mxfemd(pointer(j)), mxfwmd(pointer(j)), mxfwmu(pointer(j)), qcol, mxw(pointer(j)), myw(pointer(j)), mzw(pointer(j)), mxb(pointer(j)), myb(pointer(j)), mzb(pointer(j)), delz, data11(pointer(j)))
                     xmin = mxq(pointer(j))
                     ymin = myq(pointer(j))
                     If qcol >= qmin Then
@@ -619,12 +619,12 @@ Partial Public Class FootingCalculator
                     Else
                         qcol = qmin
                         mzq(pointer(j)) = qcol
-                        nbar1(pointer(j)) = nbar1(pointer(j + 1))
-                        dbar1(pointer(j)) = dbar1(pointer(j + 1))
-                        nbar2(pointer(j)) = nbar2(pointer(j + 1))
-                        dbar2(pointer(j)) = dbar2(pointer(j + 1))
-                        dtie(pointer(j)) = dtie(pointer(j + 1))
-                        stie(pointer(j)) = stie(pointer(j + 1))
+                        mxw(pointer(j)) = mxw(pointer(j + 1))
+                        myw(pointer(j)) = myw(pointer(j + 1))
+                        mzw(pointer(j)) = mzw(pointer(j + 1))
+                        mxb(pointer(j)) = mxb(pointer(j + 1))
+                        myb(pointer(j)) = myb(pointer(j + 1))
+                        mzb(pointer(j)) = mzb(pointer(j + 1))
                     End If
                 Next
                 ' With two or more levels, any size difference between neighbouring levels sets
@@ -648,10 +648,10 @@ Partial Public Class FootingCalculator
                 Next
             Loop
             For j = nlev To 2 Step -1
-                'SET Z HTS TYP MIN nbar1 dbar1
-                datall = CStr(govcase(pointer(j))) + "^DS1^" + Format(govp(pointer(j)), "#0.00") + "^" + Format(govmx(pointer(j)), "#0.00") + "^" + Format(govmy(pointer(j)), "#0.00") + "^"
+                'SET Z HTS TYP MIN MXW MYW
+                datall = CStr(line_type_id(pointer(j))) + "^DS1^" + Format(mxfemd(pointer(j)), "#0.00") + "^" + Format(mxfwmd(pointer(j)), "#0.00") + "^" + Format(mxfwmu(pointer(j)), "#0.00") + "^"
                 dataalpha = "DS2^" + data11(pointer(j))
-                datanum = "DS3^" + Format(mxq(pointer(j)), "####") + "^" + Format(myq(pointer(j)), "####") + "^" + Format(mzq(pointer(j)), "#####") + "^" + Format(nbar1(pointer(j)), "##") + "^" + Format(dbar1(pointer(j)), "##") + "^" + Format(nbar2(pointer(j)), "##") + "^" + Format(dbar2(pointer(j)), "##") + "^" + Format(dtie(pointer(j)), "##") + "^" + Format(stie(pointer(j)), "##") + "^"
+                datanum = "DS3^" + Format(mxq(pointer(j)), "####") + "^" + Format(myq(pointer(j)), "####") + "^" + Format(mzq(pointer(j)), "#####") + "^" + Format(mxw(pointer(j)), "##") + "^" + Format(myw(pointer(j)), "##") + "^" + Format(mzw(pointer(j)), "##") + "^" + Format(mxb(pointer(j)), "##") + "^" + Format(myb(pointer(j)), "##") + "^" + Format(mzb(pointer(j)), "##") + "^"
                 strtot(pointer(j)) = datall + dataalpha + datanum
             Next
             ' The bottom level gets the same saved data as the storey above it, since no storey

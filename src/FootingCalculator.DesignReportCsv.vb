@@ -62,11 +62,11 @@ Partial Public Class FootingCalculator
         Dim PSTY(1) As Object
         Dim DATAA(1) As Object
         'CSV method----------------------------------------------------------
-        Dim DWGNAME As String = doc.Name
+        Dim ImportFileName As String = doc.Name
         ' The report path is the drawing name up to and including its last dot, plus CSV, so
-        ' plan.dwg becomes plan.CSV. A name with no dot gives DOTPOS 0 and the path CSV.
-        Dim DOTPOS As Integer = InStrRev(DWGNAME, ".", -1, CompareMethod.Text)
-        Dim CSVFILE As String = Microsoft.VisualBasic.Left(DWGNAME, DOTPOS) & "CSV"
+        ' plan.dwg becomes plan.CSV. A name with no dot gives Countt 0 and the path CSV.
+        Dim Countt As Integer = InStrRev(ImportFileName, ".", -1, CompareMethod.Text)
+        Dim importfilename1 As String = Microsoft.VisualBasic.Left(ImportFileName, Countt) & "CSV"
         'CSV method end ----------------------------------------------------------
         MEMB = pfdespro.memb
         ' LZV and UZV bound the Z level of the beams, column lines and nodes taken into the
@@ -128,7 +128,7 @@ Partial Public Class FootingCalculator
             IG = IFOOT
             ' Append mode adds each run to the end of an existing report. Channel 12 stays open
             ' until FileClose.
-            FileOpen(12, CSVFILE, Microsoft.VisualBasic.OpenMode.Append)
+            FileOpen(12, importfilename1, Microsoft.VisualBasic.OpenMode.Append)
             For I = 1 To IG
                 Print(12, """DESIGN OF FOOTING:""" & ",""" & GRIDP(FOOT1(I)) & Chr(34) & ",," & vbLf)
                 Print(12, """TYPE OF FOOTING:""" & ",,," & vbLf)
@@ -250,9 +250,9 @@ Partial Public Class FootingCalculator
                 classm = oid.ObjectClass.DxfName
                 If classm = "LINE" Then
                     Dim DBOG As DBObject = tr.GetObject(SKEY(CEKOUNT).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    Dim LINEOBJ As Line = DBOG
-                    Pv1 = LINEOBJ.StartPoint
-                    Pv2 = LINEOBJ.EndPoint
+                    Dim PersonalLine As Line = DBOG
+                    Pv1 = PersonalLine.StartPoint
+                    Pv2 = PersonalLine.EndPoint
                     Pv1 = New Point3D(Format((Pv1.X), "#0.000"), Format(Pv1.Y, "#0.000"), Format(Pv1.Z, "#0.000"))
                     Pv2 = New Point3D(Format(Pv2.X, "#0.000"), Format(Pv2.Y, "#0.000"), Format(Pv2.Z, "#0.000"))
                     'check for xdata------------
@@ -286,7 +286,7 @@ Partial Public Class FootingCalculator
                             STELBV(IBEAM) = PSTY(1)
                             ' Each beam is written by PROBEAM as soon as it is read. This block
                             ' never opens channel 12 itself.
-                            Call PROBEAM(CSVFILE, TLTX(IBEAM), TLTY(IBEAM), STELB(IBEAM), STELBT1(IBEAM), STELBW(IBEAM), STELBQ(IBEAM), STELBT(IBEAM), STELBV(IBEAM), 2)
+                            Call PROBEAM(importfilename1, TLTX(IBEAM), TLTY(IBEAM), STELB(IBEAM), STELBT1(IBEAM), STELBW(IBEAM), STELBQ(IBEAM), STELBT(IBEAM), STELBV(IBEAM), 2)
                         End If
                     End If
                 End If
@@ -301,9 +301,9 @@ Partial Public Class FootingCalculator
                 classm = oid.ObjectClass.DxfName
                 If classm = "LINE" Then
                     Dim DBOG As DBObject = tr.GetObject(SKEY(CEKOUNT).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    Dim LINEOBJ As Line = DBOG
-                    Pv1 = LINEOBJ.StartPoint
-                    Pv2 = LINEOBJ.EndPoint
+                    Dim PersonalLine As Line = DBOG
+                    Pv1 = PersonalLine.StartPoint
+                    Pv2 = PersonalLine.EndPoint
                     Pv1 = New Point3D(Format((Pv1.X), "#0.000"), Format(Pv1.Y, "#0.000"), Format(Pv1.Z, "#0.000"))
                     Pv2 = New Point3D(Format(Pv2.X, "#0.000"), Format(Pv2.Y, "#0.000"), Format(Pv2.Z, "#0.000"))
                     'check for xdata------------
@@ -322,8 +322,8 @@ Partial Public Class FootingCalculator
                 ' Points with TLD data are analysis nodes that carry the loads and design results.
                 If classm = "POINT" Then
                     Dim DBOG As DBObject = tr.GetObject(SKEY(CEKOUNT).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    Dim PTOBJ As DBPoint = DBOG
-                    Pv1 = PTOBJ.Position
+                    Dim PersonalPoint As DBPoint = DBOG
+                    Pv1 = PersonalPoint.Position
                     Pv1 = New Point3D(Format((Pv1.X), "#0.000"), Format(Pv1.Y, "#0.000"), Format(Pv1.Z, "#0.000"))
                     GETEXTDATA(DBOG, DATA, PSTY, "VALLETRO")
                     INOD = InStr(1, PSTY(1), "TLD", CompareMethod.Text)
@@ -355,7 +355,7 @@ Partial Public Class FootingCalculator
             Next
             IG = IBEAM
             IG6 = ICOLUMN
-            FileOpen(12, CSVFILE, Microsoft.VisualBasic.OpenMode.Append)
+            FileOpen(12, importfilename1, Microsoft.VisualBasic.OpenMode.Append)
             For I = 1 To IG
                 LCCOL = 0
                 For J = 1 To IG6

@@ -47,16 +47,16 @@ Partial Public Class FootingCalculator
         Dim bpost(1) As Object
         Dim apost(1) As Object
         Dim hpost(1) As Object
-        Dim memb As String
-        Dim dwgname As String = doc.Name
-        Dim pos As Integer = InStrRev(dwgname, ".", -1, vbTextCompare)
+        Dim function1 As String
+        Dim imofile As String = doc.Name
+        Dim pos As Integer = InStrRev(imofile, ".", -1, vbTextCompare)
         ' The output name is the drawing path up to and including the last dot, plus OUT. For
         ' example, C:\proj\plan.dwg gives C:\proj\plan.OUT.
-        Dim outfile As String = Left(dwgname, pos) + "OUT"
-        memb = pfdespro.memb
+        Dim outfile As String = Left(imofile, pos) + "OUT"
+        function1 = pfdespro.memb
         lzv = pfdespro.lzv
         uzv = pfdespro.uzv
-        Dim dbobj As DBObject
+        Dim acspacedel As DBObject
         Dim tr As Transaction = db.TransactionManager.StartTransaction
         Try
         Dim pline As Polyline
@@ -68,16 +68,16 @@ Partial Public Class FootingCalculator
         n01 = 0
         m01 = 0
 
-        ' memb must be exactly FOOT, BEAM or COLUMN. Any other value produces no report,
+        ' function1 must be exactly FOOT, BEAM or COLUMN. Any other value produces no report,
         ' but the selection is still disposed and the transaction committed.
-        If memb = "FOOT" Then
+        If function1 = "FOOT" Then
             For X = 0 To NumSelected - 1
                 ent_r(X) = AcadSelectionSet(X)
                 entType = ent_r(X).ObjectId.ObjectClass.DxfName
                 If entType = "LWPOLYLINE" Then
-                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
-                    pline = dbobj
-                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
+                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    pline = acspacedel
+                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
                     ' InStr returns 0 when the text is absent, and If treats any other
                     ' position as true.
                     If InStr(1, apost(1), "FOOT", vbTextCompare) Then
@@ -189,21 +189,21 @@ Partial Public Class FootingCalculator
             Next
             FileClose(12)
         End If
-        If memb = "BEAM" Then
+        If function1 = "BEAM" Then
             For X = 0 To NumSelected - 1
                 ent_r(X) = AcadSelectionSet(X)
                 entType = ent_r(X).ObjectId.ObjectClass.DxfName
                 If entType = "LINE" Then
-                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     Dim linexd As Line
-                    linexd = dbobj
+                    linexd = acspacedel
                     Dim stpt As New Point3d
                     Dim endpt As New Point3d
                     stpt = linexd.StartPoint
                     endpt = linexd.EndPoint
                     stpt = New Point3d(Format(stpt.X, "#0.000"), Format(stpt.Y, "#0.000"), Format(stpt.Z, "#0.000"))
                     endpt = New Point3d(Format(endpt.X, "#0.000"), Format(endpt.Y, "#0.000"), Format(endpt.Z, "#0.000"))
-                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
+                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
                     If InStr(1, apost(1), "BEAM", vbTextCompare) Then
                         ' Both end levels must lie within lzv..uzv inclusive; a beam crossing
                         ' either limit is left out.
@@ -214,28 +214,28 @@ Partial Public Class FootingCalculator
                             ' Saved before the next GETEXTDATA call, which overwrites apost
                             ' with another application's data.
                             ent6(n01) = apost(1)
-                            GETEXTDATA(dbobj, bpost, apost, "ELTAVIO")
+                            GETEXTDATA(acspacedel, bpost, apost, "ELTAVIO")
                             ent7(n01) = apost(1)
                             ' Wind and earthquake data are read only when the VALLETRO record
                             ' contains the ;WL^ or ;EL^ tags. Otherwise empty strings are
                             ' stored, and those entries are skipped later.
                             k = InStr(1, ent6(n01), ";WL^", vbTextCompare)
                             If k Then
-                                GETEXTDATA(dbobj, bpost, apost, "CADMAXW")
+                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXW")
                                 ent8(n01) = apost(1)
                             Else
                                 ent8(n01) = ""
                             End If
                             k = InStr(1, ent6(n01), ";EL^", vbTextCompare)
                             If k Then
-                                GETEXTDATA(dbobj, bpost, apost, "CADMAXQ")
+                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXQ")
                                 ent9(n01) = apost(1)
                             Else
                                 ent9(n01) = ""
                             End If
-                            GETEXTDATA(dbobj, bpost, apost, "CADMAX2")
+                            GETEXTDATA(acspacedel, bpost, apost, "CADMAX2")
                             ent10(n01) = apost(1)
-                            GETEXTDATA(dbobj, bpost, apost, "CADMAX3")
+                            GETEXTDATA(acspacedel, bpost, apost, "CADMAX3")
                             ent11(n01) = apost(1)
                             ' Each beam is passed to PROBEAM with the output path as soon as
                             ' it passes the level filter. No file is opened in this method for
@@ -246,21 +246,21 @@ Partial Public Class FootingCalculator
                 End If
             Next
         End If
-        If memb = "COLUMN" Then
+        If function1 = "COLUMN" Then
             For X = 0 To NumSelected - 1
                 ent_r(X) = AcadSelectionSet(X)
                 entType = ent_r(X).ObjectId.ObjectClass.DxfName
                 If entType = "LINE" Then
-                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     Dim linexd As Line
-                    linexd = dbobj
+                    linexd = acspacedel
                     Dim stpt As New Point3d
                     Dim endpt As New Point3d
                     stpt = linexd.StartPoint
                     endpt = linexd.EndPoint
                     stpt = New Point3d(Format(stpt.X, "#0.000"), Format(stpt.Y, "#0.000"), Format(stpt.Z, "#0.000"))
                     endpt = New Point3d(Format(endpt.X, "#0.000"), Format(endpt.Y, "#0.000"), Format(endpt.Z, "#0.000"))
-                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
+                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
                     If InStr(1, apost(1), "COLUMN", vbTextCompare) Then
                         If lzv <= stpt.Z And uzv >= stpt.Z And lzv <= endpt.Z And uzv >= endpt.Z Then
                             n01 = n01 + 1
@@ -273,13 +273,13 @@ Partial Public Class FootingCalculator
                 ' Points tagged TLD carry the analysis results at each column level. They are
                 ' collected separately and matched to column lines afterwards.
                 If entType = "POINT" Then
-                    dbobj = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
+                    acspacedel = tr.GetObject(ent_r(X).ObjectId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
                     Dim point2 As DBPoint
-                    point2 = dbobj
+                    point2 = acspacedel
                     Dim ptpt As New Point3d
                     ptpt = point2.Position
                     ptpt = New Point3d(Format(ptpt.X, "#0.000"), Format(ptpt.Y, "#0.000"), Format(ptpt.Z, "#0.000"))
-                    GETEXTDATA(dbobj, bpost, apost, "VALLETRO")
+                    GETEXTDATA(acspacedel, bpost, apost, "VALLETRO")
                     k = InStr(1, apost(1), "TLD", vbTextCompare)
                     If k Then
                         ' Only the point's own Z is checked against the level range.
@@ -289,19 +289,19 @@ Partial Public Class FootingCalculator
                             ent1(m01) = apost(1)
                             k = InStr(1, ent1(m01), ";WL", vbTextCompare)
                             If k Then
-                                GETEXTDATA(dbobj, bpost, apost, "CADMAXW")
+                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXW")
                                 ent2(m01) = apost(1)
                             Else
                                 ent2(m01) = ""
                             End If
                             k = InStr(1, ent1(m01), ";EL", vbTextCompare)
                             If k Then
-                                GETEXTDATA(dbobj, bpost, apost, "CADMAXQ")
+                                GETEXTDATA(acspacedel, bpost, apost, "CADMAXQ")
                                 ent3(m01) = apost(1)
                             Else
                                 ent3(m01) = ""
                             End If
-                            GETEXTDATA(dbobj, bpost, apost, "ELTAVIO")
+                            GETEXTDATA(acspacedel, bpost, apost, "ELTAVIO")
                             ent4(m01) = apost(1)
                         End If
                     End If

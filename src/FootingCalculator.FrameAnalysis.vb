@@ -50,8 +50,8 @@ Partial Public Class FootingCalculator
         n = 0   'n is counter for no. of selected beams
         o = 0   'o is counter for no. of selected columns
 
-        Dim colseglen, stiffk, stiffkv, memberangle As Single
-        Dim femstart1, femend1, femstart2, femend2, shstart1, shend1, shstart2, shend2 As Single
+        Dim colseglen, fixity_k, fixity_kv, memberangle As Single
+        Dim mombeamsw, momcolumnsw, mombeamss, momcolumnss, shbeamsw, shcolumnsw, shbeamss, shcolumnss As Single
         Dim sbeamln, cbeamln, lengthratio, kmbo, beambreadth, beamheight, coldepth, colwidth As Single
         Dim effwidth, secmoment, centroid, kflvalue, b1, ixx, iyy As Single
         Dim evalue, ssf, ix, npoints, nslabs, ncombined, found, jj, tmpnode, prevslab As Integer
@@ -61,7 +61,7 @@ Partial Public Class FootingCalculator
         Dim flangewidth, flangedepth, ppload, ppload2 As Single
         Dim kfmsum, distfactor1, distfactor2, lend, rend, distfactor As Single
         Dim kmo, iter As Integer
-        Dim unbalmoment, distmoment1, distmoment2 As Single
+        Dim sum2, kfmsum1, kfmsum2 As Single
         Dim startnode, endnode, lowernode, uppernode, bothendsfixed As Integer
         Dim tempstring1, tempstring2, tempstring3 As String
         Dim maxvd, maxvl, maxvi, maxv As Single
@@ -135,19 +135,19 @@ Partial Public Class FootingCalculator
             If evalue = 0 Then kmbo = 1
 
             'Self weight of beam
-            femstart1 = beambreadth * beamheight * 25 * lengthratio * kmbo * cbeamln ^ 2 / 12
+            mombeamsw = beambreadth * beamheight * 25 * lengthratio * kmbo * cbeamln ^ 2 / 12
             ' The self-weight fixed-end moment w·L²/12 is equal at both ends. A 0.5 by 0.3 section
             ' at ratio 1 and kmbo 1 gives w = 3.75 per metre. Over 6 m that is a moment of 11.25,
             ' and a shear of w·L/2 = 11.25.
-            femend1 = femstart1
-            shstart1 = beambreadth * beamheight * 25 * lengthratio * kmbo * cbeamln / 2
-            shend1 = shstart1
-            ' The second load set (the ...2 values) receives only the second slab load and the
+            momcolumnsw = mombeamsw
+            shbeamsw = beambreadth * beamheight * 25 * lengthratio * kmbo * cbeamln / 2
+            shcolumnsw = shbeamsw
+            ' The second load set (the ss values) receives only the second slab load and the
             ' second point load. Self weight, wall and floor loads go into the first set only.
-            femstart2 = 0
-            femend2 = 0
-            shstart2 = 0
-            shend2 = 0
+            mombeamss = 0
+            momcolumnss = 0
+            shbeamss = 0
+            shcolumnss = 0
 
             ' The second ";" section of the beam tag holds the load records, each a three-letter
             ' code followed by "^"-separated values.
@@ -225,10 +225,10 @@ Partial Public Class FootingCalculator
 
                 ' The integrals are in ordinate units, and loadfactor turns them into moments and
                 ' shears. The load acting at x is therefore the ordinate times loadfactor.
-                femstart1 = femstart1 + mleft * loadfactor / span ^ 2
-                femend1 = femend1 + mright * loadfactor / span ^ 2
-                shstart1 = shstart1 + vleft * loadfactor / span
-                shend1 = shend1 + vright * loadfactor / span
+                mombeamsw = mombeamsw + mleft * loadfactor / span ^ 2
+                momcolumnsw = momcolumnsw + mright * loadfactor / span ^ 2
+                shbeamsw = shbeamsw + vleft * loadfactor / span
+                shcolumnsw = shcolumnsw + vright * loadfactor / span
 
                 ' Searching again from just after the last field read keeps the same record from
                 ' being found twice.
@@ -290,10 +290,10 @@ Partial Public Class FootingCalculator
                 mright = term1 - term2
                 vright = term3 - term4
 
-                femstart1 = femstart1 + mleft * loadfactor / span ^ 2
-                femend1 = femend1 + mright * loadfactor / span ^ 2
-                shstart1 = shstart1 + vleft * loadfactor / span
-                shend1 = shend1 + vright * loadfactor / span
+                mombeamsw = mombeamsw + mleft * loadfactor / span ^ 2
+                momcolumnsw = momcolumnsw + mright * loadfactor / span ^ 2
+                shbeamsw = shbeamsw + vleft * loadfactor / span
+                shcolumnsw = shcolumnsw + vright * loadfactor / span
 
                 ssf = parts(0)
                 ssf = InStr(ssf, ZF1, "FLD", CompareMethod.Text)
@@ -394,14 +394,14 @@ Partial Public Class FootingCalculator
                     mright = term1 - term2
                     vright = term3 - term4
 
-                    femstart1 = femstart1 + mleft * loadfactor / span ^ 2
-                    femend1 = femend1 + mright * loadfactor / span ^ 2
-                    femstart2 = femstart2 + mleft * loadfactor2 / span ^ 2
-                    femend2 = femend2 + mright * loadfactor2 / span ^ 2
-                    shstart1 = shstart1 + vleft * loadfactor / span
-                    shend1 = shend1 + vright * loadfactor / span
-                    shstart2 = shstart2 + vleft * loadfactor2 / span
-                    shend2 = shend2 + vright * loadfactor2 / span
+                    mombeamsw = mombeamsw + mleft * loadfactor / span ^ 2
+                    momcolumnsw = momcolumnsw + mright * loadfactor / span ^ 2
+                    mombeamss = mombeamss + mleft * loadfactor2 / span ^ 2
+                    momcolumnss = momcolumnss + mright * loadfactor2 / span ^ 2
+                    shbeamsw = shbeamsw + vleft * loadfactor / span
+                    shcolumnsw = shcolumnsw + vright * loadfactor / span
+                    shbeamss = shbeamss + vleft * loadfactor2 / span
+                    shcolumnss = shcolumnss + vright * loadfactor2 / span
                 Next
 
                 ssf = parts(0)
@@ -512,14 +512,14 @@ Partial Public Class FootingCalculator
                 ' The fixed-end moments are P·a·b²/L² and P·a²·b/L², and the reactions are P·b/L
                 ' and P·a/L. For P = 10 at 2 m on a 6 m span, the moments are 8.89 and 4.44 and
                 ' the shears 6.67 and 3.33.
-                femstart1 = femstart1 + ppload * pa * pb ^ 2 / span ^ 2
-                femend1 = femend1 + ppload * pb * pa ^ 2 / span ^ 2
-                femstart2 = femstart2 + ppload2 * pa * pb ^ 2 / span ^ 2
-                femend2 = femend2 + ppload2 * pb * pa ^ 2 / span ^ 2
-                shstart1 = shstart1 + ppload * pb / span
-                shend1 = shend1 + ppload * pa / span
-                shstart2 = shstart2 + ppload2 * pb / span
-                shend2 = shend2 + ppload2 * pa / span
+                mombeamsw = mombeamsw + ppload * pa * pb ^ 2 / span ^ 2
+                momcolumnsw = momcolumnsw + ppload * pb * pa ^ 2 / span ^ 2
+                mombeamss = mombeamss + ppload2 * pa * pb ^ 2 / span ^ 2
+                momcolumnss = momcolumnss + ppload2 * pb * pa ^ 2 / span ^ 2
+                shbeamsw = shbeamsw + ppload * pb / span
+                shcolumnsw = shcolumnsw + ppload * pa / span
+                shbeamss = shbeamss + ppload2 * pb / span
+                shcolumnss = shcolumnss + ppload2 * pa / span
 
                 ssf = parts(0)
                 ssf = InStr(ssf, ZF1, "PPL", CompareMethod.Text)
@@ -534,32 +534,32 @@ Partial Public Class FootingCalculator
             ' span, the far end gets 40 and both shears. Fields 4 and 5 of the beam tag flag the
             ' ends, and 0 means released. If both are 0, only this start-released branch runs.
             If is1(k) = 0 Then         'start end released
-                femend1 = shstart1 * cbeamln
-                femend2 = shstart2 * cbeamln
-                shend1 = shstart1 + shend1
-                shend2 = shstart2 + shend2
-                femstart1 = 0
-                femstart2 = 0
-                shstart1 = 0
-                shstart2 = 0
+                momcolumnsw = shbeamsw * cbeamln
+                momcolumnss = shbeamss * cbeamln
+                shcolumnsw = shbeamsw + shcolumnsw
+                shcolumnss = shbeamss + shcolumnss
+                mombeamsw = 0
+                mombeamss = 0
+                shbeamsw = 0
+                shbeamss = 0
             ElseIf is2(k) = 0 Then     'far end released
-                femstart1 = shend1 * cbeamln
-                femstart2 = shend2 * cbeamln
-                shstart1 = shend1 + shstart1
-                shstart2 = shend2 + shstart2
-                femend1 = 0
-                femend2 = 0
-                shend1 = 0
-                shend2 = 0
+                mombeamsw = shcolumnsw * cbeamln
+                mombeamss = shcolumnss * cbeamln
+                shbeamsw = shcolumnsw + shbeamsw
+                shbeamss = shcolumnss + shbeamss
+                momcolumnsw = 0
+                momcolumnss = 0
+                shcolumnsw = 0
+                shcolumnss = 0
             End If
 
             ' Moment distribution reads these four values in this order: case 1 start, case 1 end,
             ' case 2 start, case 2 end.
-            zf5 = "FEM^" + Format(femstart1, "#0.00") + "^" + Format(femend1, "#0.00") + "^" +
-                  Format(femstart2, "#0.00") + "^" + Format(femend2, "#0.00") + "^"
+            zf5 = "FEM^" + Format(mombeamsw, "#0.00") + "^" + Format(momcolumnsw, "#0.00") + "^" +
+                  Format(mombeamss, "#0.00") + "^" + Format(momcolumnss, "#0.00") + "^"
 
-            zf6 = "SFS^" + Format(shstart1, "#0.00") + "^" + Format(shend1, "#0.00") + "^" +
-                  Format(shstart2, "#0.00") + "^" + Format(shend2, "#0.00") + "^"
+            zf6 = "SFS^" + Format(shbeamsw, "#0.00") + "^" + Format(shcolumnsw, "#0.00") + "^" +
+                  Format(shbeamss, "#0.00") + "^" + Format(shcolumnss, "#0.00") + "^"
 
             'Fixed end moments acting at either end of each member
             mbeamdata(k) = zf4 + zf5 + zf6
@@ -567,7 +567,7 @@ Partial Public Class FootingCalculator
 
         '===================================================================================
 
-        Dim nodestiffness(5000), nodemoments(5000) As String
+        Dim mbeamstart(5000), mbeamend(5000) As String
 
         'identify all member nodes. Create a list of all nodes (mnodes(l)) in table
         l = 0
@@ -648,8 +648,8 @@ Partial Public Class FootingCalculator
         'initialize values
         For k = 1 To m
             ' The per-node strings are appended to below, so they must start empty.
-            nodestiffness(k) = ""
-            nodemoments(k) = ""
+            mbeamstart(k) = ""
+            mbeamend(k) = ""
             noderesults(k) = ""
         Next
 
@@ -680,9 +680,9 @@ Partial Public Class FootingCalculator
                     If is1(k) = 1 And is2(k) = 1 Then
                         b1 = CSng(NthField(mbeamdata(k), 2, "^"))
                     End If
-                    ' nodestiffness holds each node's stiffness records for both ends of a beam,
-                    ' while member end moments go into nodemoments.
-                    nodestiffness(l) = nodestiffness(l) + "KFB^" + Format(a1(k), "#0") + "^" +
+                    ' mbeamstart holds each node's stiffness records for both ends of a beam,
+                    ' while member end moments go into mbeamend.
+                    mbeamstart(l) = mbeamstart(l) + "KFB^" + Format(a1(k), "#0") + "^" +
                         Format(b1, "#0") + "^"
                 End If
 
@@ -694,7 +694,7 @@ Partial Public Class FootingCalculator
                     If is1(k) = 1 And is2(k) = 1 Then
                         b1 = CSng(NthField(mbeamdata(k), 2, "^"))
                     End If
-                    nodestiffness(l) = nodestiffness(l) + "KFB^" + Format(bangle1(k), "#0") + "^" +
+                    mbeamstart(l) = mbeamstart(l) + "KFB^" + Format(bangle1(k), "#0") + "^" +
                         Format(b1, "#0") + "^"
                 End If
             Next
@@ -760,12 +760,12 @@ Partial Public Class FootingCalculator
             ' axes. An ixx of 540000 over 3 m gives 1800.
             For l = 2 To ix
                 colseglen = Dist3d(mnodes(colnodes(l)), mnodes(colnodes(l - 1)))
-                stiffk = ixx / (colseglen * 100)
-                stiffkv = iyy / (colseglen * 100)
-                nodestiffness(colnodes(l - 1)) = nodestiffness(colnodes(l - 1)) + "KFU^" + Format(a2(k), "#0") + "^" + Format(stiffk, "#0") + "^" +
-                    Format(bangle2(k), "#0") + "^" + Format(stiffkv, "#0") + "^"
-                nodestiffness(colnodes(l)) = nodestiffness(colnodes(l)) + "KFD^" + Format(a2(k), "#0") + "^" + Format(stiffk, "#0") + "^" +
-                    Format(bangle2(k), "#0") + "^" + Format(stiffkv, "#0") + "^"
+                fixity_k = ixx / (colseglen * 100)
+                fixity_kv = iyy / (colseglen * 100)
+                mbeamstart(colnodes(l - 1)) = mbeamstart(colnodes(l - 1)) + "KFU^" + Format(a2(k), "#0") + "^" + Format(fixity_k, "#0") + "^" +
+                    Format(bangle2(k), "#0") + "^" + Format(fixity_kv, "#0") + "^"
+                mbeamstart(colnodes(l)) = mbeamstart(colnodes(l)) + "KFD^" + Format(a2(k), "#0") + "^" + Format(fixity_k, "#0") + "^" +
+                    Format(bangle2(k), "#0") + "^" + Format(fixity_kv, "#0") + "^"
             Next
         Next
 
@@ -780,109 +780,109 @@ Partial Public Class FootingCalculator
         For k = 1 To m
             mdistfact(k) = ""
 
-            ssf = InStr(1, nodestiffness(k), "KFB", CompareMethod.Text)
+            ssf = InStr(1, mbeamstart(k), "KFB", CompareMethod.Text)
             Do While ssf <> 0
-                parts = NEXTSTR(nodestiffness(k), ssf + 4, "^")
+                parts = NEXTSTR(mbeamstart(k), ssf + 4, "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
-                stiffk = CSng(parts(1))
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                fixity_k = CSng(parts(1))
                 ' ssf is moved past this record before the call, so the next search starts after
                 ' it.
                 ssf = parts(0)
-                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
                 'calculate k/∑k
                 If kfmsum = 0 Then
                     distfactor1 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor1 = stiffk / kfmsum
+                    distfactor1 = fixity_k / kfmsum
                 End If
                 mdistfact(k) = mdistfact(k) + "DFB^" + Format(memberangle, "#0") + "^" +
                     Format(distfactor1, "#0.000") + "^"
                 'find next stage
-                ssf = InStr(ssf, nodestiffness(k), "KFB", CompareMethod.Text)
+                ssf = InStr(ssf, mbeamstart(k), "KFB", CompareMethod.Text)
             Loop
 
-            ssf = InStr(1, nodestiffness(k), "KFD", CompareMethod.Text)
+            ssf = InStr(1, mbeamstart(k), "KFD", CompareMethod.Text)
             Do While ssf <> 0
 
-                parts = NEXTSTR(nodestiffness(k), ssf + 4, "^")
+                parts = NEXTSTR(mbeamstart(k), ssf + 4, "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
-                stiffk = CSng(parts(1))
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                fixity_k = CSng(parts(1))
 
-                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 'k/∑k
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = stiffk / kfmsum
+                    distfactor2 = fixity_k / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + "DFD^" + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
-                stiffk = CSng(parts(1))
-                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                fixity_k = CSng(parts(1))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = stiffk / kfmsum
+                    distfactor2 = fixity_k / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
                 ssf = parts(0)
-                ssf = InStr(ssf, nodestiffness(k), "KFD", CompareMethod.Text)
+                ssf = InStr(ssf, mbeamstart(k), "KFD", CompareMethod.Text)
 
             Loop
 
-            ssf = InStr(1, nodestiffness(k), "KFU", CompareMethod.Text)
+            ssf = InStr(1, mbeamstart(k), "KFU", CompareMethod.Text)
             Do While ssf <> 0
 
-                parts = NEXTSTR(nodestiffness(k), ssf + 4, "^")
+                parts = NEXTSTR(mbeamstart(k), ssf + 4, "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
-                stiffk = CSng(parts(1))
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                fixity_k = CSng(parts(1))
 
-                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = stiffk / kfmsum
+                    distfactor2 = fixity_k / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + "DFU^" + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
                 memberangle = CSng(parts(1))
-                parts = NEXTSTR(nodestiffness(k), parts(0), "^")
-                stiffk = CSng(parts(1))
-                kfmsum = SumKfStiffness(memberangle, nodestiffness(k))
+                parts = NEXTSTR(mbeamstart(k), parts(0), "^")
+                fixity_k = CSng(parts(1))
+                kfmsum = SumKfStiffness(memberangle, mbeamstart(k))
 
                 If kfmsum = 0 Then
                     distfactor2 = 0
                 End If
                 If kfmsum <> 0 Then
-                    distfactor2 = stiffk / kfmsum
+                    distfactor2 = fixity_k / kfmsum
                 End If
 
                 mdistfact(k) = mdistfact(k) + Format(memberangle, "#0") + "^" +
                     Format(distfactor2, "#0.000") + "^"
 
                 ssf = parts(0)
-                ssf = InStr(ssf, nodestiffness(k), "KFU", CompareMethod.Text)
+                ssf = InStr(ssf, mbeamstart(k), "KFU", CompareMethod.Text)
 
             Loop
         Next
@@ -896,7 +896,7 @@ Partial Public Class FootingCalculator
         ' rebuilt from empty for each case.
         Do
             For l = 1 To m
-                nodemoments(l) = ""
+                mbeamend(l) = ""
             Next
 
             'Fixed end moments at each node
@@ -924,19 +924,19 @@ Partial Public Class FootingCalculator
 
                 For l = 1 To m
                     If mnodes(l) = x1(k) Then
-                        nodemoments(l) = nodemoments(l) + "CFB^" + Format(a1(k), "#0") + "^" + Format(lend, "#0.00") + "^"
+                        mbeamend(l) = mbeamend(l) + "CFB^" + Format(a1(k), "#0") + "^" + Format(lend, "#0.00") + "^"
                     End If
                     If mnodes(l) = y1(k) Then
-                        nodemoments(l) = nodemoments(l) + "CFB^" + Format(bangle1(k), "#0") + "^" + Format(rend, "#0.00") + "^"
+                        mbeamend(l) = mbeamend(l) + "CFB^" + Format(bangle1(k), "#0") + "^" + Format(rend, "#0.00") + "^"
                     End If
                 Next
             Next
 
-            Dim distmoments(5000) As String
+            Dim tempstring6(5000) As String
             iter = 0
             Do
                 For k = 1 To m
-                    distmoments(k) = ""
+                    tempstring6(k) = ""
 
                     ssf = InStr(1, mdistfact(k), "DFB", CompareMethod.Text)
                     Do While ssf <> 0
@@ -948,13 +948,13 @@ Partial Public Class FootingCalculator
 
                         ' The distributed moment is −factor × SumCosineContributions for that
                         ' angle at the node. FORADD then adds it to the node's end moments.
-                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
+                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
 
                         'DMB
-                        distmoment1 = distfactor * unbalmoment * -1
+                        kfmsum1 = distfactor * sum2 * -1
 
-                        distmoments(k) = distmoments(k) + "DMB^" + Format(memberangle, "#0") + "^" +
-                            Format(distmoment1, "#0.00") + "^"
+                        tempstring6(k) = tempstring6(k) + "DMB^" + Format(memberangle, "#0") + "^" +
+                            Format(kfmsum1, "#0.00") + "^"
 
                         'find next statement
                         ssf = InStr(ssf, mdistfact(k), "DFB", CompareMethod.Text)
@@ -967,12 +967,12 @@ Partial Public Class FootingCalculator
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         distfactor = CSng(parts(1))
 
-                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
-                        distmoment2 = distfactor * unbalmoment * -1
+                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
+                        kfmsum2 = distfactor * sum2 * -1
 
-                        distmoments(k) = distmoments(k) + "DMD^" +
+                        tempstring6(k) = tempstring6(k) + "DMD^" +
                             Format(memberangle, "#0") + "^" +
-                            Format(distmoment2, "#0.00") + "^"
+                            Format(kfmsum2, "#0.00") + "^"
 
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         memberangle = CSng(parts(1))
@@ -980,11 +980,11 @@ Partial Public Class FootingCalculator
                         distfactor = CSng(parts(1))
                         ssf = parts(0)
 
-                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
-                        distmoment2 = distfactor * unbalmoment * -1
+                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
+                        kfmsum2 = distfactor * sum2 * -1
 
-                        distmoments(k) = distmoments(k) + Format(memberangle, "#0") + "^" +
-                            Format(distmoment2, "#0.00") + "^"
+                        tempstring6(k) = tempstring6(k) + Format(memberangle, "#0") + "^" +
+                            Format(kfmsum2, "#0.00") + "^"
                         'find next statement
                         ssf = InStr(ssf, mdistfact(k), "DFD", CompareMethod.Text)
                     Loop
@@ -996,11 +996,11 @@ Partial Public Class FootingCalculator
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         distfactor = CSng(parts(1))
 
-                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
-                        distmoment2 = distfactor * unbalmoment * -1
+                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
+                        kfmsum2 = distfactor * sum2 * -1
 
-                        distmoments(k) = distmoments(k) + "DMU^" + Format(memberangle, "##0") + "^" +
-                            Format(distmoment2, "#0.00") + "^"
+                        tempstring6(k) = tempstring6(k) + "DMU^" + Format(memberangle, "##0") + "^" +
+                            Format(kfmsum2, "#0.00") + "^"
 
                         parts = NEXTSTR(mdistfact(k), parts(0), "^")
                         memberangle = CSng(parts(1))
@@ -1008,16 +1008,16 @@ Partial Public Class FootingCalculator
                         distfactor = CSng(parts(1))
                         ssf = parts(0)
 
-                        unbalmoment = SumCosineContributions(memberangle, nodemoments(k))
-                        distmoment2 = distfactor * unbalmoment * -1
+                        sum2 = SumCosineContributions(memberangle, mbeamend(k))
+                        kfmsum2 = distfactor * sum2 * -1
 
-                        distmoments(k) = distmoments(k) + Format(memberangle, "#0") + "^" +
-                            Format(distmoment2, "#0.00") + "^"
+                        tempstring6(k) = tempstring6(k) + Format(memberangle, "#0") + "^" +
+                            Format(kfmsum2, "#0.00") + "^"
                         ssf = InStr(ssf, mdistfact(k), "DFU", CompareMethod.Text)
                     Loop
 
                     '++ Transfer distributed moments to the end forces ++
-                    FORADD(distmoments(k), nodemoments(k))
+                    FORADD(tempstring6(k), mbeamend(k))
                 Next
 
                 iter = iter + 1
@@ -1027,7 +1027,7 @@ Partial Public Class FootingCalculator
 
                 'Carry over along the beams
                 For k = 1 To nbeams
-                    ' The carry-over uses this pass's distributed moments (distmoments) at both
+                    ' The carry-over uses this pass's distributed moments (tempstring6) at both
                     ' end nodes of the beam.
                     For l = 1 To m
                         If x1(k) = mnodes(l) Then
@@ -1037,7 +1037,7 @@ Partial Public Class FootingCalculator
                             endnode = l
                         End If
                     Next
-                    CARADD1(a1(k), bangle1(k), distmoments(startnode), distmoments(endnode), nodemoments(startnode), nodemoments(endnode))
+                    CARADD1(a1(k), bangle1(k), tempstring6(startnode), tempstring6(endnode), mbeamend(startnode), mbeamend(endnode))
                 Next
 
                 'Carry over along the columns
@@ -1066,7 +1066,7 @@ Partial Public Class FootingCalculator
                         For l = 2 To ix
                             lowernode = colnodes(l - 1)
                             uppernode = colnodes(l)
-                            CARADD2(a2(k), bangle2(k), distmoments(lowernode), distmoments(uppernode), nodemoments(lowernode), nodemoments(uppernode))
+                            CARADD2(a2(k), bangle2(k), tempstring6(lowernode), tempstring6(uppernode), mbeamend(lowernode), mbeamend(uppernode))
                         Next
                     Next
                 End If
@@ -1091,7 +1091,7 @@ Partial Public Class FootingCalculator
                 Else
                     bothendsfixed = 1
                 End If
-                CARADD3(a1(k), bangle1(k), mbeamdata(k), nodemoments(startnode), nodemoments(endnode), kmo, cbeamln, bothendsfixed, 1)
+                CARADD3(a1(k), bangle1(k), mbeamdata(k), mbeamend(startnode), mbeamend(endnode), kmo, cbeamln, bothendsfixed, 1)
             Next
 
             tempstring1 = ""
@@ -1102,7 +1102,7 @@ Partial Public Class FootingCalculator
                 For l = 1 To m
                     tempstring1 = ""
                     ' Node results of both load cases are appended in order, case 1 first.
-                    FORADD5(nodemoments(l), tempstring1, kmo)
+                    FORADD5(mbeamend(l), tempstring1, kmo)
                     noderesults(l) = noderesults(l) + tempstring1
                 Next
             End If

@@ -132,55 +132,55 @@ k1:     Do While NthField(str1, inums, sep) <> str
     ''' count returns just "^".
     ''' </summary>
     Function SLABLOAD(ByVal SL1 As String, ByVal DL As Single, ByVal LL As Single) As String
-        Dim D1, DW1, LW1, D2, DW2, LW2, LW3, D3, D4, DW3, DW4, LW4 As Single
+        Dim X1, X03, X04, Y1, Z1, Z03, Z04, X2, Y2, Z2, X05, X06 As Single
         Dim S1, S2 As String
         S1 = ""
         S2 = ""
         If CInt(NthField(SL1, 2, "^")) = 4 Then
-            D1 = NthField(SL1, 3, "^")
-            DW1 = CSng(NthField(SL1, 4, "^")) * DL
-            LW1 = CSng(NthField(SL1, 4, "^")) * LL
-            D2 = NthField(SL1, 5, "^")
-            DW2 = CSng(NthField(SL1, 6, "^")) * DL
-            LW2 = CSng(NthField(SL1, 6, "^")) * LL
-            D3 = NthField(SL1, 7, "^")
-            DW3 = CSng(NthField(SL1, 8, "^")) * DL
-            LW3 = CSng(NthField(SL1, 8, "^")) * LL
-            D4 = NthField(SL1, 9, "^")
-            DW4 = CSng(NthField(SL1, 10, "^")) * DL
-            LW4 = CSng(NthField(SL1, 10, "^")) * LL
-            ' With intensities 2 and 3 and DL 1.5, this writes "TRAP GY -3.0 -4.5 D1 D2/".
-            S1 = S1 & "TRAP GY -" & Format(DW1, "#0.0#") & " -" & Format(DW2, "#0.0#") & " " & D1 & " " & D2 & "/"
-            S1 = S1 & "TRAP GY -" & Format(DW2, "#0.0#") & " -" & Format(DW3, "#0.0#") & " " & D2 & " " & D3 & "/"
-            S1 = S1 & "TRAP GY -" & Format(DW3, "#0.0#") & " -" & Format(DW4, "#0.0#") & " " & D3 & " " & D4 & "/"
-            S2 = S2 & "TRAP GY -" & Format(LW1, "#0.0#") & " -" & Format(LW2, "#0.0#") & " " & D1 & " " & D2 & "/"
-            S2 = S2 & "TRAP GY -" & Format(LW2, "#0.0#") & " -" & Format(LW3, "#0.0#") & " " & D2 & " " & D3 & "/"
-            S2 = S2 & "TRAP GY -" & Format(LW3, "#0.0#") & " -" & Format(LW4, "#0.0#") & " " & D3 & " " & D4 & "/"
+            X1 = NthField(SL1, 3, "^")
+            X03 = CSng(NthField(SL1, 4, "^")) * DL
+            X04 = CSng(NthField(SL1, 4, "^")) * LL
+            Y1 = NthField(SL1, 5, "^")
+            Z1 = CSng(NthField(SL1, 6, "^")) * DL
+            Z03 = CSng(NthField(SL1, 6, "^")) * LL
+            X2 = NthField(SL1, 7, "^")
+            Z2 = CSng(NthField(SL1, 8, "^")) * DL
+            Z04 = CSng(NthField(SL1, 8, "^")) * LL
+            Y2 = NthField(SL1, 9, "^")
+            X05 = CSng(NthField(SL1, 10, "^")) * DL
+            X06 = CSng(NthField(SL1, 10, "^")) * LL
+            ' With intensities 2 and 3 and DL 1.5, this writes "TRAP GY -3.0 -4.5 x1 y1/".
+            S1 = S1 & "TRAP GY -" & Format(X03, "#0.0#") & " -" & Format(Z1, "#0.0#") & " " & X1 & " " & Y1 & "/"
+            S1 = S1 & "TRAP GY -" & Format(Z1, "#0.0#") & " -" & Format(Z2, "#0.0#") & " " & Y1 & " " & X2 & "/"
+            S1 = S1 & "TRAP GY -" & Format(Z2, "#0.0#") & " -" & Format(X05, "#0.0#") & " " & X2 & " " & Y2 & "/"
+            S2 = S2 & "TRAP GY -" & Format(X04, "#0.0#") & " -" & Format(Z03, "#0.0#") & " " & X1 & " " & Y1 & "/"
+            S2 = S2 & "TRAP GY -" & Format(Z03, "#0.0#") & " -" & Format(Z04, "#0.0#") & " " & Y1 & " " & X2 & "/"
+            S2 = S2 & "TRAP GY -" & Format(Z04, "#0.0#") & " -" & Format(X06, "#0.0#") & " " & X2 & " " & Y2 & "/"
         End If
         If CInt(NthField(SL1, 2, "^")) = 3 Then
-            D1 = NthField(SL1, 3, "^")
-            DW1 = CSng(NthField(SL1, 4, "^")) * DL
-            LW1 = CSng(NthField(SL1, 4, "^")) * LL
-            D2 = NthField(SL1, 5, "^")
-            DW2 = CSng(NthField(SL1, 6, "^")) * DL
-            LW2 = CSng(NthField(SL1, 6, "^")) * LL
-            D3 = NthField(SL1, 7, "^")
-            DW3 = CSng(NthField(SL1, 8, "^")) * DL
-            LW3 = CSng(NthField(SL1, 8, "^")) * LL
-            S1 = S1 & "TRAP GY -" & Format(DW1, "#0.0#") & " -" & Format(DW2, "#0.0#") & " " & D1 & " " & D2 & "/"
-            S1 = S1 & "TRAP GY -" & Format(DW2, "#0.0#") & " -" & Format(DW3, "#0.0#") & " " & D2 & " " & D3 & "/"
-            S2 = S2 & "TRAP GY -" & Format(LW1, "#0.0#") & " -" & Format(LW2, "#0.0#") & " " & D1 & " " & D2 & "/"
-            S2 = S2 & "TRAP GY -" & Format(LW2, "#0.0#") & " -" & Format(LW3, "#0.0#") & " " & D2 & " " & D3 & "/"
+            X1 = NthField(SL1, 3, "^")
+            X03 = CSng(NthField(SL1, 4, "^")) * DL
+            X04 = CSng(NthField(SL1, 4, "^")) * LL
+            Y1 = NthField(SL1, 5, "^")
+            Z1 = CSng(NthField(SL1, 6, "^")) * DL
+            Z03 = CSng(NthField(SL1, 6, "^")) * LL
+            X2 = NthField(SL1, 7, "^")
+            Z2 = CSng(NthField(SL1, 8, "^")) * DL
+            Z04 = CSng(NthField(SL1, 8, "^")) * LL
+            S1 = S1 & "TRAP GY -" & Format(X03, "#0.0#") & " -" & Format(Z1, "#0.0#") & " " & X1 & " " & Y1 & "/"
+            S1 = S1 & "TRAP GY -" & Format(Z1, "#0.0#") & " -" & Format(Z2, "#0.0#") & " " & Y1 & " " & X2 & "/"
+            S2 = S2 & "TRAP GY -" & Format(X04, "#0.0#") & " -" & Format(Z03, "#0.0#") & " " & X1 & " " & Y1 & "/"
+            S2 = S2 & "TRAP GY -" & Format(Z03, "#0.0#") & " -" & Format(Z04, "#0.0#") & " " & Y1 & " " & X2 & "/"
         End If
         If CInt(NthField(SL1, 2, "^")) = 2 Then
-            D1 = NthField(SL1, 3, "^")
-            DW1 = CSng(NthField(SL1, 4, "^")) * DL
-            LW1 = CSng(NthField(SL1, 4, "^")) * LL
-            D2 = NthField(SL1, 5, "^")
-            DW2 = CSng(NthField(SL1, 6, "^")) * DL
-            LW2 = CSng(NthField(SL1, 6, "^")) * LL
-            S1 = S1 & "TRAP GY -" & Format(DW1, "#0.0#") & " -" & Format(DW2, "#0.0#") & " " & D1 & " " & D2 & "/"
-            S2 = S2 & "TRAP GY -" & Format(LW1, "#0.0#") & " -" & Format(LW2, "#0.0#") & " " & D1 & " " & D2 & "/"
+            X1 = NthField(SL1, 3, "^")
+            X03 = CSng(NthField(SL1, 4, "^")) * DL
+            X04 = CSng(NthField(SL1, 4, "^")) * LL
+            Y1 = NthField(SL1, 5, "^")
+            Z1 = CSng(NthField(SL1, 6, "^")) * DL
+            Z03 = CSng(NthField(SL1, 6, "^")) * LL
+            S1 = S1 & "TRAP GY -" & Format(X03, "#0.0#") & " -" & Format(Z1, "#0.0#") & " " & X1 & " " & Y1 & "/"
+            S2 = S2 & "TRAP GY -" & Format(X04, "#0.0#") & " -" & Format(Z03, "#0.0#") & " " & X1 & " " & Y1 & "/"
         End If
         Return S1 & "^" & S2
     End Function

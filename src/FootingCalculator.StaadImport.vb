@@ -22,36 +22,36 @@ Partial Public Class FootingCalculator
         End If
         ss = rts.Value
         Dim howMany As Integer = ss.Count
-        Dim Lines_No, NTH_NO, SlashPos As Integer
-        Dim LineCount, NTH_i, i As Integer
+        Dim Lines_No, NTH_NO, MidVal As Integer
+        Dim interation, NTH_i, i As Integer
         Dim entity As DBObject
         Dim SelObj(howMany) As SelectedObject
         Dim p1(0 To 1), p2(0 To 1) As Object
-        Dim MembRecs(5000) As String
+        Dim SubCommand(5000) As String
         Dim line1 As String
-        Dim NodeRecs(5000) As String
+        Dim SubCommand1(5000) As String
         Dim xx1(5000), yy1(5000), zz1(5000) As Single
         Dim xx2(5000), yy2(5000), zz2(5000) As Single
         Dim gx(5000), gy(5000), gz(5000) As Single
-        LineCount = 0
+        interation = 0
         ' The relative path resolves against the current directory.
         FileOpen(1, "STAADOUT_MEMB.TXT", Microsoft.VisualBasic.OpenMode.Input)
         While Not EOF(1)
             ' Entries start at index 1, and the arrays grow to the file's length.
-            LineCount = LineCount + 1
-            ReDim Preserve MembRecs(LineCount)
-            MembRecs(LineCount) = LineInput(1)
+            interation = interation + 1
+            ReDim Preserve SubCommand(interation)
+            SubCommand(interation) = LineInput(1)
         End While
         FileClose(1)
-        Lines_No = LineCount
+        Lines_No = interation
         ReDim xx1(Lines_No), yy1(Lines_No), zz1(Lines_No), xx2(Lines_No), yy2(Lines_No), zz2(Lines_No)
         For NTH_i = 1 To Lines_No
             ' Text before the first "/" holds comma-separated fields, where fields 2 to 7 are the
             ' start and end X, Y, Z. The text after it becomes the member's data.
-            SlashPos = InStr(1, MembRecs(NTH_i), "/", CompareMethod.Text)
-            If SlashPos <> 0 Then
-                line1 = Mid(MembRecs(NTH_i), 1, SlashPos - 1)
-                MembRecs(NTH_i) = Mid(MembRecs(NTH_i), SlashPos + 1)
+            MidVal = InStr(1, SubCommand(NTH_i), "/", CompareMethod.Text)
+            If MidVal <> 0 Then
+                line1 = Mid(SubCommand(NTH_i), 1, MidVal - 1)
+                SubCommand(NTH_i) = Mid(SubCommand(NTH_i), MidVal + 1)
                 xx1(NTH_i) = NthField(line1, 2, ",")
                 yy1(NTH_i) = NthField(line1, 3, ",")
                 zz1(NTH_i) = NthField(line1, 4, ",")
@@ -78,7 +78,7 @@ Partial Public Class FootingCalculator
                 End If
 
                 For NTH_NO = 1 To Lines_No
-                    If MembRecs(NTH_NO) = Nothing Or MembRecs(NTH_NO) = "" Then
+                    If SubCommand(NTH_NO) = Nothing Or SubCommand(NTH_NO) = "" Then
                         Continue For
                     End If
                     ' This skips records whose ends share X and Y. A line without "/" keeps
@@ -96,7 +96,7 @@ Partial Public Class FootingCalculator
                         ' A 1001 group must name an application registered in the drawing.
                         RegApp("ELTAVIO")
                         xdata.Add(New TypedValue(DxfCode.ExtendedDataRegAppName, "ELTAVIO")) ' Registered application name
-                        xdata.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, MembRecs(NTH_NO)))
+                        xdata.Add(New TypedValue(DxfCode.ExtendedDataAsciiString, SubCommand(NTH_NO)))
                         entity.XData = xdata
                         Exit For
                     End If
@@ -109,15 +109,15 @@ Partial Public Class FootingCalculator
 
         ' Node lines use the same "/" layout, with fields 2 to 4 as X, Y, Z.
         FileOpen(1, "STAADOUT_NODE.TXT", Microsoft.VisualBasic.OpenMode.Input)
-        LineCount = 0
+        interation = 0
 
         While Not EOF(1)
-            LineCount = LineCount + 1
-            ReDim Preserve NodeRecs(LineCount)
-            NodeRecs(LineCount) = LineInput(1)
+            interation = interation + 1
+            ReDim Preserve SubCommand1(interation)
+            SubCommand1(interation) = LineInput(1)
         End While
         FileClose(1)
-        Lines_No = LineCount
+        Lines_No = interation
         ReDim gx(Lines_No), gy(Lines_No), gz(Lines_No)
 
         Dim BlockTable1 As Autodesk.AutoCAD.DatabaseServices.BlockTable
@@ -126,10 +126,10 @@ Partial Public Class FootingCalculator
         BlockTable1 = Trx.GetObject(db.BlockTableId, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)
         ModelSpaceRecord = Trx.GetObject(BlockTable1(BlockTableRecord.ModelSpace), Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
         For NTH_LINE = 1 To Lines_No
-            SlashPos = InStr(1, NodeRecs(NTH_LINE), "/", CompareMethod.Text)
-            If SlashPos <> 0 Then
-                strlinen = Mid(NodeRecs(NTH_LINE), 1, SlashPos - 1)
-                NodeRecs(NTH_LINE) = Mid(NodeRecs(NTH_LINE), SlashPos + 1)
+            MidVal = InStr(1, SubCommand1(NTH_LINE), "/", CompareMethod.Text)
+            If MidVal <> 0 Then
+                strlinen = Mid(SubCommand1(NTH_LINE), 1, MidVal - 1)
+                SubCommand1(NTH_LINE) = Mid(SubCommand1(NTH_LINE), MidVal + 1)
 
                 gx(NTH_LINE) = NthField(strlinen, 2, ",")
                 gy(NTH_LINE) = NthField(strlinen, 3, ",")
@@ -140,7 +140,7 @@ Partial Public Class FootingCalculator
                 gx(NTH_LINE) = Format(gx(NTH_LINE), "#.000")
                 gy(NTH_LINE) = Format(gy(NTH_LINE), "#.000")
                 gz(NTH_LINE) = Format(gz(NTH_LINE), "#.000")
-                JOINTX(gx(NTH_LINE), gy(NTH_LINE), gz(NTH_LINE), NodeRecs(NTH_LINE), ModelSpaceRecord, Trx)
+                JOINTX(gx(NTH_LINE), gy(NTH_LINE), gz(NTH_LINE), SubCommand1(NTH_LINE), ModelSpaceRecord, Trx)
             End If
         Next
         ' The XData changes and the node markers are committed together.

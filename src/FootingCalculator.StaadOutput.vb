@@ -19,8 +19,8 @@ Partial Public Class FootingCalculator
         Dim Mno1(5000), Mno2(5000) As Integer
         Dim DMU(5), DML(5), SFU(5), SFL(5) As Single
         Dim j, n, m, nn, mm, sfs, ss, S2, a As Integer
-        Dim Sfx, ffrow3, ffrow2, lmrow2, ffrow4, kfilx1, lmrow1, line2 As String
-        Dim fmm, fmd, sfdtag, fmltag, sfltag As String
+        Dim Sfx, linxt, linprev, linln, lind, kfilx1, Ll1, line2 As String
+        Dim fmm, fmd, sll, fll, slr As String
 
         Dim doc As Document = AcadApp.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
@@ -151,17 +151,17 @@ Partial Public Class FootingCalculator
             ' and DML, and the last two as SFU and SFL. Field 3 of the first and second rows gives
             ' the two end nodes.
             line2 = LineInput(1)
-            ffrow2 = LineInput(1)
-            ffrow3 = LineInput(1)
-            ffrow4 = LineInput(1)
+            linprev = LineInput(1)
+            linxt = LineInput(1)
+            lind = LineInput(1)
             ' LMM holds two rows per member. The first row is read only to keep file 4 in step,
             ' and the second row is the one used.
-            lmrow1 = LineInput(4)
-            lmrow2 = LineInput(4)
+            Ll1 = LineInput(4)
+            linln = LineInput(4)
 
             m = NthField(line2, 1, ",")
             n = NthField(line2, 3, ",")
-            nn = NthField(ffrow2, 3, ",")
+            nn = NthField(linprev, 3, ",")
 
             ' Ends sharing X and Y differ only in Z, so the member is treated as a column and
             ' feeds the node file. Any other member goes to the member file instead.
@@ -186,26 +186,26 @@ Partial Public Class FootingCalculator
                 DMU(4) = NthField(line2, 8, ",")
                 DMU(5) = NthField(line2, 9, ",")
 
-                DML(0) = Math.Abs(CSng(NthField(ffrow2, 4, ",")))
-                DML(1) = NthField(ffrow2, 5, ",")
-                DML(2) = NthField(ffrow2, 6, ",")
-                DML(3) = NthField(ffrow2, 7, ",")
-                DML(4) = NthField(ffrow2, 8, ",")
-                DML(5) = NthField(ffrow2, 9, ",")
+                DML(0) = Math.Abs(CSng(NthField(linprev, 4, ",")))
+                DML(1) = NthField(linprev, 5, ",")
+                DML(2) = NthField(linprev, 6, ",")
+                DML(3) = NthField(linprev, 7, ",")
+                DML(4) = NthField(linprev, 8, ",")
+                DML(5) = NthField(linprev, 9, ",")
 
-                SFU(0) = Math.Abs(CSng(NthField(ffrow3, 4, ",")))
-                SFU(1) = NthField(ffrow3, 5, ",")
-                SFU(2) = NthField(ffrow3, 6, ",")
-                SFU(3) = NthField(ffrow3, 7, ",")
-                SFU(4) = NthField(ffrow3, 8, ",")
-                SFU(5) = NthField(ffrow3, 9, ",")
+                SFU(0) = Math.Abs(CSng(NthField(linxt, 4, ",")))
+                SFU(1) = NthField(linxt, 5, ",")
+                SFU(2) = NthField(linxt, 6, ",")
+                SFU(3) = NthField(linxt, 7, ",")
+                SFU(4) = NthField(linxt, 8, ",")
+                SFU(5) = NthField(linxt, 9, ",")
 
-                SFL(0) = Math.Abs(CSng(NthField(ffrow4, 4, ",")))
-                SFL(1) = NthField(ffrow4, 5, ",")
-                SFL(2) = NthField(ffrow4, 6, ",")
-                SFL(3) = NthField(ffrow4, 7, ",")
-                SFL(4) = NthField(ffrow4, 8, ",")
-                SFL(5) = NthField(ffrow4, 9, ",")
+                SFL(0) = Math.Abs(CSng(NthField(lind, 4, ",")))
+                SFL(1) = NthField(lind, 5, ",")
+                SFL(2) = NthField(lind, 6, ",")
+                SFL(3) = NthField(lind, 7, ",")
+                SFL(4) = NthField(lind, 8, ",")
+                SFL(5) = NthField(lind, 9, ",")
 
                 ' If this node already has a TLD block from an earlier member, only the DMU and
                 ' LMU moments are appended. The node keeps the first axial pair it received.
@@ -241,42 +241,42 @@ Partial Public Class FootingCalculator
                 DMU(4) = NthField(line2, 8, ",")
                 DMU(5) = NthField(line2, 9, ",")
 
-                DML(0) = NthField(ffrow2, 4, ",")
-                DML(1) = NthField(ffrow2, 5, ",")
-                DML(2) = NthField(ffrow2, 6, ",")
-                DML(3) = NthField(ffrow2, 7, ",")
-                DML(4) = NthField(ffrow2, 8, ",")
-                DML(5) = NthField(ffrow2, 9, ",")
+                DML(0) = NthField(linprev, 4, ",")
+                DML(1) = NthField(linprev, 5, ",")
+                DML(2) = NthField(linprev, 6, ",")
+                DML(3) = NthField(linprev, 7, ",")
+                DML(4) = NthField(linprev, 8, ",")
+                DML(5) = NthField(linprev, 9, ",")
 
-                SFU(0) = NthField(ffrow3, 4, ",")
-                SFU(1) = NthField(ffrow3, 5, ",")
-                SFU(2) = NthField(ffrow3, 6, ",")
-                SFU(3) = NthField(ffrow3, 7, ",")
-                SFU(4) = NthField(ffrow3, 8, ",")
-                SFU(5) = NthField(ffrow3, 9, ",")
+                SFU(0) = NthField(linxt, 4, ",")
+                SFU(1) = NthField(linxt, 5, ",")
+                SFU(2) = NthField(linxt, 6, ",")
+                SFU(3) = NthField(linxt, 7, ",")
+                SFU(4) = NthField(linxt, 8, ",")
+                SFU(5) = NthField(linxt, 9, ",")
 
-                SFL(0) = NthField(ffrow4, 4, ",")
-                SFL(1) = NthField(ffrow4, 5, ",")
-                SFL(2) = NthField(ffrow4, 6, ",")
-                SFL(3) = NthField(ffrow4, 7, ",")
-                SFL(4) = NthField(ffrow4, 8, ",")
-                SFL(5) = NthField(ffrow4, 9, ",")
+                SFL(0) = NthField(lind, 4, ",")
+                SFL(1) = NthField(lind, 5, ",")
+                SFL(2) = NthField(lind, 6, ",")
+                SFL(3) = NthField(lind, 7, ",")
+                SFL(4) = NthField(lind, 8, ",")
+                SFL(5) = NthField(lind, 9, ",")
 
                 ' An "N/A" entry becomes zero.
-                If NthField(lmrow2, 4, ",") = "N/A" Then
+                If NthField(linln, 4, ",") = "N/A" Then
                     kfd = 0 : lkfl = 0
                 Else
-                    kfd = NthField(lmrow2, 4, ",") : lkfl = NthField(lmrow2, 5, ",")
+                    kfd = NthField(linln, 4, ",") : lkfl = NthField(linln, 5, ",")
                 End If
                 fmm = "FMM^" & Format(kfd, "#0.00") & "^" & Format(lkfl, "#0.00") & "^"
                 fmd = "FMD^" & Format(DMU(5), "#0.00") & "^" & Format(DML(5), "#0.00") & "^"
-                sfdtag = "SFD^" & Format(DMU(1), "#0.00") & "^" & Format(DML(1), "#0.00") & "^"
-                fmltag = "FML^" & Format(SFU(5), "#0.00") & "^" & Format(SFL(5), "#0.00") & "^"
-                sfltag = "SFL^" & Format(SFU(1), "#0.00") & "^" & Format(SFL(1), "#0.00") & "^"
+                sll = "SFD^" & Format(DMU(1), "#0.00") & "^" & Format(DML(1), "#0.00") & "^"
+                fll = "FML^" & Format(SFU(5), "#0.00") & "^" & Format(SFL(5), "#0.00") & "^"
+                slr = "SFL^" & Format(SFU(1), "#0.00") & "^" & Format(SFL(1), "#0.00") & "^"
 
                 ' This is immediately prefixed with the member index and the coordinates of both
                 ' ends.
-                Memb(ss) = kfilx1 & fmd & sfdtag & fmltag & sfltag & fmm
+                Memb(ss) = kfilx1 & fmd & sll & fll & slr & fmm
 
                 Memb(ss) = ss & "," & Format(Nox(n), "#0.0##") & "," & Format(Noy(n), "#0.0##") & "," _
                 & Format(Noz(n), "#0.0##") & "," & Format(Nox(nn), "#0.0##") & "," & Format(Noy(nn), "#0.0##") & "," _

@@ -20,7 +20,7 @@ Partial Public Class FootingCalculator
         Dim doc As Document = Autodesk.AutoCAD.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument
         Dim db As Database = doc.Database
         Dim flname, stdfname, mestdfname, nodestdfname, eqcsv As String
-        Dim comp_pos, passno As Integer
+        Dim comp_pos, p2 As Integer
         flname = doc.Name
         comp_pos = InStrRev(flname, ".", -1, CompareMethod.Text)
         ' Left keeps the last dot, so "model.dwg" becomes "model.STD". Anything after the last
@@ -29,18 +29,18 @@ Partial Public Class FootingCalculator
         mestdfname = ""
         nodestdfname = ""
         eqcsv = ""
-        passno = 1
+        p2 = 1
         Dim tempag, tempag1 As String
         ' Pass 1 writes the X files and pass 2 the Y files. The model file is parsed again on each
         ' pass.
         Try
-        Do While passno <= 2
-            If passno = 1 Then
+        Do While p2 <= 2
+            If p2 = 1 Then
                 mestdfname = "STAADEQX_MEMB.TXT"
                 nodestdfname = "STAADEQX_NODE.TXT"
                 eqcsv = "STAADEQX.CSV"
             End If
-            If passno = 2 Then
+            If p2 = 2 Then
                 mestdfname = "STAADEQY_MEMB.TXT"
                 nodestdfname = "STAADEQY_NODE.TXT"
                 eqcsv = "STAADEQY.CSV"
@@ -211,7 +211,7 @@ Partial Public Class FootingCalculator
             FileClose(1)
             FileClose(2)
             FileClose(3)
-            passno = passno + 1
+            p2 = p2 + 1
         Loop
 
 
@@ -223,7 +223,7 @@ Partial Public Class FootingCalculator
         mestdfname1 = "STAADEQ_MEMB.TXT"
         nodestdfname1 = "STAADEQ_NODE.TXT"
         Dim xval, yval, combstart, combend As Single
-        Dim xkey, ykey, xpart, ypart As String
+        Dim xflex, yflex, myflex, xat As String
         FileOpen(5, mestdfname1, Microsoft.VisualBasic.OpenMode.Output)
         FileOpen(1, mestdfnameX, Microsoft.VisualBasic.OpenMode.Input)
         FileOpen(3, mestdfnameY, Microsoft.VisualBasic.OpenMode.Input)
@@ -239,16 +239,16 @@ Partial Public Class FootingCalculator
             ' Lines without "/" are not written at all.
             If Not commpos = 0 Then
 
-                xkey = Mid(tempag, 1, commpos - 1)
+                xflex = Mid(tempag, 1, commpos - 1)
                 equpos = InStr(1, tempag1, "/")
-                ykey = Mid(tempag1, 1, equpos - 1)
+                yflex = Mid(tempag1, 1, equpos - 1)
                 ' Lines are paired by the text before "/". If it differs, the X line is written
                 ' unchanged.
-                If xkey = ykey Then
-                    xpart = Mid(tempag, commpos + 1)
-                    ypart = Mid(tempag1, equpos + 1)
-                    xval = NthField(xpart, 2, "^")
-                    yval = NthField(ypart, 2, "^")
+                If xflex = yflex Then
+                    myflex = Mid(tempag, commpos + 1)
+                    xat = Mid(tempag1, equpos + 1)
+                    xval = NthField(myflex, 2, "^")
+                    yval = NthField(xat, 2, "^")
                     ' This is the 100 % plus 30 % rule on magnitudes: the larger absolute value
                     ' plus 0.3 times the smaller. X 50 and Y -20 give 50 + 6 = 56, and X 10 and Y
                     ' 40 give 40 + 3 = 43. Signs are not kept.
@@ -259,30 +259,30 @@ Partial Public Class FootingCalculator
                     End If
                     ' combstart holds the start-end value and combend the far-end value. Fields 2 and
                     ' 3 are FMD values, and fields 5 and 6 below are SFD values.
-                    xval = NthField(xpart, 3, "^")
-                    yval = NthField(ypart, 3, "^")
+                    xval = NthField(myflex, 3, "^")
+                    yval = NthField(xat, 3, "^")
                     If Math.Abs(xval) >= Math.Abs(yval) Then
                         combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
                         combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
                     amvi = "FMQ^" & Format(combstart, "#0.00") & "^" & Format(combend, "#0.00") & "^"
-                    xval = NthField(xpart, 5, "^")
-                    yval = NthField(ypart, 5, "^")
+                    xval = NthField(myflex, 5, "^")
+                    yval = NthField(xat, 5, "^")
                     If Math.Abs(xval) >= Math.Abs(yval) Then
                         combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
                         combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
-                    xval = NthField(xpart, 6, "^")
-                    yval = NthField(ypart, 6, "^")
+                    xval = NthField(myflex, 6, "^")
+                    yval = NthField(xat, 6, "^")
                     If Math.Abs(xval) >= Math.Abs(yval) Then
                         combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                     Else
                         combend = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                     End If
                     amfj = "SFQ^" & Format(combstart, "#0.00") & "^" & Format(combend, "#0.00") & "^"
-                    tempag = xkey & "/" & amvi & amfj
+                    tempag = xflex & "/" & amvi & amfj
                 End If
                 Print(5, tempag & vbLf)
 
@@ -304,14 +304,14 @@ Partial Public Class FootingCalculator
 
             If Not commpos = 0 Then
 
-                xkey = Mid(tempag, 1, commpos - 1)
+                xflex = Mid(tempag, 1, commpos - 1)
                 equpos = InStr(1, tempag1, "/")
-                ykey = Mid(tempag1, 1, equpos - 1)
-                If xkey = ykey Then
-                    xpart = Mid(tempag, commpos + 1)
-                    ypart = Mid(tempag1, equpos + 1)
-                    xval = NthField(xpart, 2, "^")
-                    yval = NthField(ypart, 2, "^")
+                yflex = Mid(tempag1, 1, equpos - 1)
+                If xflex = yflex Then
+                    myflex = Mid(tempag, commpos + 1)
+                    xat = Mid(tempag1, equpos + 1)
+                    xval = NthField(myflex, 2, "^")
+                    yval = NthField(xat, 2, "^")
                     If Math.Abs(xval) >= Math.Abs(yval) Then
                         combend = Math.Abs(xval)
                     Else
@@ -323,16 +323,16 @@ Partial Public Class FootingCalculator
                     Vfj = ""
                     ' DMD at field 3 means the node ends a vertical member and gives FMD. DMU
                     ' there gives FMU, both from fields 5 and 7.
-                    If NthField(xpart, 3, "^") = "DMD" Then
-                        xval = NthField(xpart, 5, "^")
-                        yval = NthField(ypart, 5, "^")
+                    If NthField(myflex, 3, "^") = "DMD" Then
+                        xval = NthField(myflex, 5, "^")
+                        yval = NthField(xat, 5, "^")
                         If Math.Abs(xval) >= Math.Abs(yval) Then
                             combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
                             combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        xval = NthField(xpart, 7, "^")
-                        yval = NthField(ypart, 7, "^")
+                        xval = NthField(myflex, 7, "^")
+                        yval = NthField(xat, 7, "^")
                         If Math.Abs(xval) >= Math.Abs(yval) Then
                             combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
@@ -340,16 +340,16 @@ Partial Public Class FootingCalculator
                         End If
                         Vfi = "FMD" & "^" & "0" & "^" & Format(combstart, "#0.00") & "^" & "90" & "^" & Format(combend, "#0.00") & "^"
                     End If
-                    If NthField(xpart, 3, "^") = "DMU" Then
-                        xval = NthField(xpart, 5, "^")
-                        yval = NthField(ypart, 5, "^")
+                    If NthField(myflex, 3, "^") = "DMU" Then
+                        xval = NthField(myflex, 5, "^")
+                        yval = NthField(xat, 5, "^")
                         If Math.Abs(xval) >= Math.Abs(yval) Then
                             combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
                             combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        xval = NthField(xpart, 7, "^")
-                        yval = NthField(ypart, 7, "^")
+                        xval = NthField(myflex, 7, "^")
+                        yval = NthField(xat, 7, "^")
                         If Math.Abs(xval) >= Math.Abs(yval) Then
                             combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
@@ -359,16 +359,16 @@ Partial Public Class FootingCalculator
                     End If
                     ' Field 8 holds DMU only when the node both ends one vertical member and
                     ' starts another.
-                    If NthField(xpart, 8, "^") = "DMU" Then
-                        xval = NthField(xpart, 10, "^")
-                        yval = NthField(ypart, 10, "^")
+                    If NthField(myflex, 8, "^") = "DMU" Then
+                        xval = NthField(myflex, 10, "^")
+                        yval = NthField(xat, 10, "^")
                         If Math.Abs(xval) >= Math.Abs(yval) Then
                             combstart = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
                             combstart = Math.Abs(yval) + (0.3 * Math.Abs(xval))
                         End If
-                        xval = NthField(xpart, 12, "^")
-                        yval = NthField(ypart, 12, "^")
+                        xval = NthField(myflex, 12, "^")
+                        yval = NthField(xat, 12, "^")
                         If Math.Abs(xval) >= Math.Abs(yval) Then
                             combend = Math.Abs(xval) + (0.3 * Math.Abs(yval))
                         Else
@@ -376,7 +376,7 @@ Partial Public Class FootingCalculator
                         End If
                         Vfj = "FMU" & "^" & "0" & "^" & Format(combstart, "#0.00") & "^" & "90" & "^" & Format(combend, "#0.00") & "^"
                     End If
-                    tempag = xkey & "/" & amvi & Vfi & Vfj
+                    tempag = xflex & "/" & amvi & Vfi & Vfj
                 End If
                 Print(6, tempag & vbLf)
 

@@ -216,16 +216,16 @@ Partial Public Class FootingCalculator
 
         'SLAB SPECS
 
-        Dim L0 As Single, L1 As Single, L2 As Single, L3 As Single, LSD As Single, LLD As Single, FRAC As Single
+        Dim LO As Single, L1 As Single, L2 As Single, L3 As Single, LSD As Single, LLD As Single, NLOOP3 As Single
         Dim MX1 As Single, MY1 As Single, TLOAD As Single
         Dim P1 As Single, P2 As Single
         Dim ER As Single, NLOOP1 As Integer, NLOOP2 As Integer, NC As Integer
         Dim SDIA As Integer, LDIA As Integer, I As Integer
         Dim BL As Single, BND As Single, BSP As Single, LSPACING As Integer
         Dim LNTP As Single, LLDA As Single
-        Dim MX1P As Single, MY1P As Single, DMN As Single, DM1A As Single, EDG As Single, PDEST4 As Single, XUL As Single, PDEST6 As Single, PTMAX As Single
+        Dim MX1P As Single, MY1P As Single, DMN As Single, DM1A As Single, EDG As Single, PDEST4 As Single, EPS As Single, PDEST6 As Single, AST1 As Single
         Dim XUR As Single, PSTEEL As Single, ACRR As Single, AL As Single, SPACING As Integer, BAR As Single
-        Dim ILG As Single, FCR As Single, YC As Single, MCR As Single, ES As Single, EC As Single, MM3 As Single, EB As Single
+        Dim ILG As Single, FCR As Single, YC As Single, MCR As Single, M3 As Single, EC As Single, MM3 As Single, EB As Single
         Dim PM1 As Single, QM1 As Single, XUIT1 As Single, XUIT3 As Single, ICR As Single, Ie As Single
         Dim DISPL1 As Single, SH As Single, CUR2 As Single, DELFS6 As Single, DISPL2 As Single, CON3 As Single, MDL As Single, DISPL3 As Single, DISPL4 As Single
         Dim DCHK As Single, TINSP As Single, DCHK1 As Single, LLNPR As Single
@@ -240,27 +240,27 @@ Partial Public Class FootingCalculator
         Dim STR As String
         ' The sides are paired as opposites, so the points must go around the slab in order.
         ' The longer side of each pair is taken.
-        L0 = Dist3d(pt1, pt2)
+        LO = Dist3d(pt1, pt2)
         L1 = Dist3d(pt2, pt3)
         L2 = Dist3d(pt3, pt4)
         L3 = Dist3d(pt4, pt1)
-        LSD = Math.Max(L0, L2)
+        LSD = Math.Max(LO, L2)
         LLD = Math.Max(L1, L3)
         LNTP = Min(LSD, LLD)
         LLDA = Math.Max(LSD, LLD)
-        L0 = Dist2d(pt1, pt2)
+        LO = Dist2d(pt1, pt2)
         L1 = Dist2d(pt2, pt3)
         L2 = Dist2d(pt3, pt4)
         L3 = Dist2d(pt4, pt1)
-        LSD = Math.Max(L0, L2)
+        LSD = Math.Max(LO, L2)
         LLD = Math.Max(L1, L3)
-        L0 = Min(LSD, LLD)
+        LO = Min(LSD, LLD)
         L1 = Math.Max(LSD, LLD)
         Dim LX, LY, P5, TL1, TL2 As Single
         Dim I21 As Integer, AOR As Single
-        LX = L0
+        LX = LO
         LY = L1
-        P5 = LNTP / L0
+        P5 = LNTP / LO
         TL1 = LLDA / L1
         ' Each ratio is a span's Dist3d length over its Dist2d length, for example 4.12/4.00 =
         ' 1.03. AOR, the larger one, scales dead load and bar weights.
@@ -331,7 +331,7 @@ LABSTL:
 BOX3:
                 ' LX is the shorter span, so BND is at least 1 and on this branch at most 2. A
                 ' bracket is therefore always found with I ≤ 7. For example, BND = 1.15 gives
-                ' I = 2 and FRAC = 0.5, and case 1 gives MX1 = 0.037 + 0.5·0.006 = 0.040.
+                ' I = 2 and NLOOP3 = 0.5, and case 1 gives MX1 = 0.037 + 0.5·0.006 = 0.040.
                 If BND >= SFSC(I) And BND <= SFSC(I + 1) Then GoTo BOX4
                 I += 1
                 If I <= 7 Then GoTo BOX3
@@ -340,9 +340,9 @@ BOX4:
                 NLOOP2 = I + 1
 
                 'Linear Interpolation
-                FRAC = (BND - SFSC(NLOOP1)) / (SFSC(NLOOP2) - SFSC(NLOOP1))
-                MX1 = XLYKBYLX(I21, NLOOP1) + FRAC * (XLYKBYLX(I21, NLOOP2) - XLYKBYLX(I21, NLOOP1))
-                MY1 = XLYKBYLX(NC, NLOOP1) + FRAC * (XLYKBYLX(NC, NLOOP2) - XLYKBYLX(NC, NLOOP1))
+                NLOOP3 = (BND - SFSC(NLOOP1)) / (SFSC(NLOOP2) - SFSC(NLOOP1))
+                MX1 = XLYKBYLX(I21, NLOOP1) + NLOOP3 * (XLYKBYLX(I21, NLOOP2) - XLYKBYLX(I21, NLOOP1))
+                MY1 = XLYKBYLX(NC, NLOOP1) + NLOOP3 * (XLYKBYLX(NC, NLOOP2) - XLYKBYLX(NC, NLOOP1))
                 P1 = XLYKBYLX(I21, 9)
                 P2 = XLYKBYLX(NC, 9)
 
@@ -367,11 +367,11 @@ BOX4:
             EDG = TN - cover
             PDEST4 = DMN / (1000 * Pow(EDG, 2))
             ' Limiting xu/d uses concrete strain 0.0035 and steel strain 0.002 + 0.87fy/Es; fy
-            ' = 415 gives XUL = 0.479. PDEST6 is then the limiting Mu/bd², about 0.138·fck.
-            ' PTMAX is the matching steel percentage, 0.955% at fck = 20.
-            XUL = 0.0035 / (0.0055 + 0.87 * fy1 / 200000)
-            PDEST6 = 0.36 * XUL * (1 - 0.416 * XUL) * fck
-            PTMAX = PDEST6 * 100 / (0.87 * fy1 * (1 - 0.416 * XUL))
+            ' = 415 gives EPS = 0.479. PDEST6 is then the limiting Mu/bd², about 0.138·fck.
+            ' AST1 is the matching steel percentage, 0.955% at fck = 20.
+            EPS = 0.0035 / (0.0055 + 0.87 * fy1 / 200000)
+            PDEST6 = 0.36 * EPS * (1 - 0.416 * EPS) * fck
+            AST1 = PDEST6 * 100 / (0.87 * fy1 * (1 - 0.416 * EPS))
             ' A section needing more than the limiting moment is rejected and the next
             ' thickness is tried. If no entry passes, the loop ends and later steps use the TN
             ' and PDEST4 last assigned.
@@ -411,9 +411,9 @@ NEXTJ:
         FCR = 0.7 * Sqrt(fck)
         YC = TN / 2
         MCR = FCR * ILG / YC
-        ES = 200000 '   MODULUS OF ELASTICITY OF STEEL
+        M3 = 200000 '   MODULUS OF ELASTICITY OF STEEL
         EC = 5000 * Sqrt(fck)
-        MM3 = ES / EC
+        MM3 = M3 / EC
         ' The area of the bars provided replaces the required area for all deflection work; 8
         ' mm bars at 250 give 0.785·64·4 = 201 mm².
         ACRR = 0.785 * Pow(BL, 2) * (1000.0 / SPACING)
@@ -447,7 +447,7 @@ NEXTJ:
 
         'LONG TERM CHK DEFL FOR LOAD
         CON3 = EC / 2.6
-        MM3 = ES / CON3
+        MM3 = M3 / CON3
         EB = 500
         PM1 = MM3 * ACRR
         QM1 = -MM3 * ACRR * EDG
@@ -486,10 +486,10 @@ NEXTJ:
         If Not (TINSP > DCHK Or LLNPR > DCHK1) Then GoTo BOXHGH
         ' At the largest listed thickness, where no thicker one is left, the design ends with the
         ' steel provided.
-        If TN >= SD(24) And CSng(PSTEEL + 0.05) > PTMAX Then GoTo BOXHGH
+        If TN >= SD(24) And CSng(PSTEEL + 0.05) > AST1 Then GoTo BOXHGH
         NLOOP = NLOOP + 1
         PSTEEL = PSTEEL + 0.05
-        If PSTEEL > PTMAX Then
+        If PSTEEL > AST1 Then
             stk = TN + 5
             GoTo LABSTL
         End If

@@ -8,8 +8,8 @@ Imports Autodesk.AutoCAD.Runtime
 Partial Public Class FootingCalculator
 
     Public ColdselDone As Boolean = False
-    Public ColumnForm As New CadmaxForms.COLINPUT
-    Public BeamForm As New CadmaxForms.BEAMINPUT
+    Public ActiveColumnForm As New CadmaxForms.COLINPUT
+    Public ActiveBeamForm As New CadmaxForms.BEAMINPUT
     Public pfslabinput As New CadmaxForms.SLABINPUT
     Public pfwall As New CadmaxForms.WALLINPUT
     Public pffacia As New CadmaxForms.FACIAINPUT

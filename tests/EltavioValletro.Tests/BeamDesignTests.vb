@@ -13,7 +13,7 @@ Public Class BeamDesignTests
         For Each ends In {({"0,0", "5,0"}), ({"5,0", "5,4"}), ({"5,4", "0,4"}), ({"0,4", "0,0"})}
             d.Run("BEAM", ends)
         Next
-        d.Plugin.BeamForm.EPS = False
+        d.Plugin.ActiveBeamForm.EPS = False
         d.Run("BEAM", "5,0", "6.5,0")
         d.Answer("1")
         d.Run("SLAB", "0,0", "5,0", "5,4", "0,4", "1", "T", "Y", "3")

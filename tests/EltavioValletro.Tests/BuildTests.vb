@@ -4,9 +4,9 @@ Public Class BuildTests
     <Fact>
     Public Sub ColumnDrawsItsLineWithRecordOnTheFormLayer()
         Dim d As New Drawing()
-        d.Plugin.ColumnForm.LRNAME = "COLS"
-        d.Plugin.ColumnForm.DCX = 250
-        d.Plugin.ColumnForm.DCY = 400
+        d.Plugin.ActiveColumnForm.LRNAME = "COLS"
+        d.Plugin.ActiveColumnForm.DCX = 250
+        d.Plugin.ActiveColumnForm.DCY = 400
         d.Run("column", "2,3")
         Dim col = d.Entities().Single()
         Assert.Equal("LINE", col.ObjectId.ObjectClass.DxfName)

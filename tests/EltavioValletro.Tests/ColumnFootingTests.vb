@@ -38,15 +38,15 @@ Public Class ColumnFootingTests
         ' A 230 x 230 column 3 m high is slender about both axes, so its extra moments are reduced
         ' by the balanced loads that FINDPBREC hands back.
         Dim d As New Drawing()
-        d.Plugin.ColumnForm.DCX = 230
-        d.Plugin.ColumnForm.DCY = 230
+        d.Plugin.ActiveColumnForm.DCX = 230
+        d.Plugin.ActiveColumnForm.DCY = 230
         d.Run("COLUMN", "0,0")
         Joint(d, 0, 0, 0, "VALLETRO", "TLD^34.15^10.00^DMU^0^0.00^90^0.00^LMU^0^0.00^90^0.00^")
         Joint(d, 0, 0, 3, "VALLETRO", "TLD^34.15^10.00^DMD^0^3.22^90^1.53^LMD^0^1.02^90^0.47^")
         ' A 300 x 450 column of two storeys under 4000 kN is too small, and its line grows.
-        d.Plugin.ColumnForm.DCX = 300
-        d.Plugin.ColumnForm.DCY = 450
-        d.Plugin.ColumnForm.Elev2 = 6
+        d.Plugin.ActiveColumnForm.DCX = 300
+        d.Plugin.ActiveColumnForm.DCY = 450
+        d.Plugin.ActiveColumnForm.Elev2 = 6
         d.Run("COLUMN", "5,0")
         For Each z In {0, 3, 6}
             Joint(d, 5, 0, z, "VALLETRO", "TLD^3000^1000^DMU^0^0^90^0^LMU^0^0^90^0^")
@@ -100,11 +100,11 @@ Public Class ColumnFootingTests
         ' slender about Y only, and gets the design of the column drawn so, with the combination's own
         ' moments in DS1.
         Dim d As New Drawing()
-        d.Plugin.ColumnForm.DCY = 230
-        d.Plugin.ColumnForm.Elev2 = 3.5
-        d.Plugin.ColumnForm.DCX = 230
+        d.Plugin.ActiveColumnForm.DCY = 230
+        d.Plugin.ActiveColumnForm.Elev2 = 3.5
+        d.Plugin.ActiveColumnForm.DCX = 230
         d.Run("COLUMN", "0,0")
-        d.Plugin.ColumnForm.DCX = 300
+        d.Plugin.ActiveColumnForm.DCX = 300
         d.Run("COLUMN", "5,0")
         For Each x In {0, 5}
             Joint(d, x, 0, 0, "VALLETRO", "TLD^200^0^DMU^0^26.67^90^26.67^")
@@ -122,8 +122,8 @@ Public Class ColumnFootingTests
         ' minimum eccentricity, is about the long side, already the largest of the table, so the
         ' short side grows instead, to 450.
         Dim d As New Drawing()
-        d.Plugin.ColumnForm.DCX = 230
-        d.Plugin.ColumnForm.DCY = 2000
+        d.Plugin.ActiveColumnForm.DCX = 230
+        d.Plugin.ActiveColumnForm.DCY = 2000
         d.Run("COLUMN", "0,0")
         Joint(d, 0, 0, 0, "VALLETRO", "TLD^14000^0^")
         Joint(d, 0, 0, 3, "VALLETRO", "TLD^14000^0^")
@@ -230,7 +230,7 @@ Public Class ColumnFootingTests
     Public Sub ColumnReportsGiveWindOfBothEndsAndTheSignOfEachCombination()
         Dim d As New Drawing()
         Grid(d)
-        d.Plugin.ColumnForm.Elev2 = 12
+        d.Plugin.ActiveColumnForm.Elev2 = 12
         d.Run("COLUMN", "0,0")
         Const design = "^DS1^66.23^23.10^15.68^DS2^0^0^0.020^0.023^0.010^0.500^0.036^0.038^1721^0.038^1.000^0.897^DS3^300^450^1080^6^12^2^16^8^175^"
         Const tld = "TLD^34.15^10.00^DMD^0^11.66^90^8.01^LMD^0^3.74^90^2.44^"
@@ -258,8 +258,8 @@ Public Class ColumnFootingTests
     Public Sub CircularColumnReportsGiveTheSameSteelArea()
         Dim d As New Drawing()
         Grid(d)
-        d.Plugin.ColumnForm.Panel1 = False
-        d.Plugin.ColumnForm.DCD = 400
+        d.Plugin.ActiveColumnForm.Panel1 = False
+        d.Plugin.ActiveColumnForm.DCD = 400
         d.Run("COLUMN", "0,0")
         ' pc = 0.3 % of a 400 mm circle: 0.003 * 0.785 * 400^2 = 377 mm2
         Const design = "^DS1^66.23^23.10^15.68^DS2^0^0^0.020^0.023^0.010^0.3^0.036^0.038^1721^0.038^1.000^0.897^DS3^400^400^377^6^12^^^8^175^"
@@ -303,24 +303,24 @@ Public Class ColumnFootingTests
         Dim d As New Drawing()
         Grid(d)
         ' A1 runs above the last range; its lower range holds four designs, the largest first.
-        d.Plugin.ColumnForm.Elev2 = 15
+        d.Plugin.ActiveColumnForm.Elev2 = 15
         d.Run("COLUMN", "0,0")
         For Each j In {"0,1500,8,16", "3,1500,8,16", "6,1080,6,12", "9,904,8,12", "12,452,4,12", "15,452,4,12"}
             Dim f = j.Split(","c)
             Joint(d, 0, 0, CDbl(f(0)), "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^450^" & f(1) & "^" & f(2) & "^" & f(3) & "^^^8^175^")
         Next
         ' B1 starts above the lower range; A2's joints were left undesigned by DCOLUMN.
-        d.Plugin.ColumnForm.Elev1 = 12
+        d.Plugin.ActiveColumnForm.Elev1 = 12
         d.Run("COLUMN", "5,0")
         Joint(d, 5, 0, 12, "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^300^904^8^12^^^8^175^")
         Joint(d, 5, 0, 15, "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^300^904^8^12^^^8^175^")
-        d.Plugin.ColumnForm.Elev1 = 0
-        d.Plugin.ColumnForm.Elev2 = 3
+        d.Plugin.ActiveColumnForm.Elev1 = 0
+        d.Plugin.ActiveColumnForm.Elev2 = 3
         d.Run("COLUMN", "0,4")
         Joint(d, 0, 4, 0, "VALLETRO", "TLD^1^1^", "ELTAVIO", "")
         Joint(d, 0, 4, 3, "VALLETRO", "TLD^1^1^", "ELTAVIO", "")
         ' B2 has no level in the upper range, but one above it.
-        d.Plugin.ColumnForm.Elev2 = 15
+        d.Plugin.ActiveColumnForm.Elev2 = 15
         d.Run("COLUMN", "5,4")
         Joint(d, 5, 4, 0, "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^450^1500^8^16^^^8^175^")
         Joint(d, 5, 4, 15, "VALLETRO", "TLD^1^1^", "ELTAVIO", "1^DS3^300^450^1500^8^16^^^8^175^")

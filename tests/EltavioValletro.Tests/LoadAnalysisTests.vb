@@ -8,7 +8,7 @@ Public Class LoadAnalysisTests
     ''' a two-way slab on them, a wall on the first beam and a facia on the third.</summary>
     Private Shared Function Frame() As Drawing
         Dim d As New Drawing()
-        d.Plugin.ColumnForm.Elev2 = 6
+        d.Plugin.ActiveColumnForm.Elev2 = 6
         For Each p In {"0,0", "5,0", "5,4", "0,4"}
             d.Run("COLUMN", p)
         Next
@@ -137,17 +137,17 @@ Public Class LoadAnalysisTests
     <Fact>
     Public Sub AnalysePutsAPointLoadAtItsPlanPlaceAndHalvesItOnAHalvedBeam()
         Dim d As New Drawing()
-        d.Plugin.ColumnForm.Elev2 = 6
+        d.Plugin.ActiveColumnForm.Elev2 = 6
         d.Run("COLUMN", "0,0")
         d.Run("COLUMN", "4,0")
-        d.Plugin.ColumnForm.Elev1 = 4.5
-        d.Plugin.ColumnForm.Elev2 = 7.5
+        d.Plugin.ActiveColumnForm.Elev1 = 4.5
+        d.Plugin.ActiveColumnForm.Elev2 = 7.5
         d.Run("COLUMN", "2,0")
-        d.Plugin.BeamForm.Elev2 = 6
+        d.Plugin.ActiveBeamForm.Elev2 = 6
         d.Run("BEAM", "0,0", "4,0")
-        d.Plugin.BeamForm.Elev1 = 7.5
-        d.Plugin.BeamForm.Elev2 = 7.5
-        d.Plugin.BeamForm.SSC = True
+        d.Plugin.ActiveBeamForm.Elev1 = 7.5
+        d.Plugin.ActiveBeamForm.Elev2 = 7.5
+        d.Plugin.ActiveBeamForm.SSC = True
         d.Run("BEAM", "2,0", "2,4")
         d.Run("BEAMLOAD", "ALL")
         d.Run("ANALYSE", "ALL")

@@ -63,10 +63,10 @@ Public Class ModelTests
     <Fact>
     Public Sub BeamWithoutStartSupportIsDrawnFromTheEndAndStoredAsSupportedAtItsStart()
         Dim d As New Drawing()
-        d.Plugin.BeamForm.SPS = False
-        d.Plugin.BeamForm.EPS = True
-        d.Plugin.BeamForm.Elev1 = 3
-        d.Plugin.BeamForm.Elev2 = 3.5
+        d.Plugin.ActiveBeamForm.SPS = False
+        d.Plugin.ActiveBeamForm.EPS = True
+        d.Plugin.ActiveBeamForm.Elev1 = 3
+        d.Plugin.ActiveBeamForm.Elev2 = 3.5
         d.Run("BEAM", "0,0", "4,0")
         Dim beam = CType(d.Entities().Single(), Line)
         Assert.Equal("(4,0,3.5)", beam.StartPoint.ToString())
